@@ -9,13 +9,13 @@ Imports System.Windows.Threading
 ''' Shows an animation that advances every 100 ms and closes itself once the supplied delegate
 ''' returns True. The delegate is polled on every tick.
 ''' </summary>
-Public Class BusyIndicatorWindow
+Public Class BusyWindow
     Inherits WindowLocalizable
     Implements System.ComponentModel.INotifyPropertyChanged
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-    Public Shared ReadOnly _PassedSteps As DependencyProperty = DependencyProperty.Register("PassedSteps", GetType(Single), GetType(BusyIndicatorWindow))
+    Public Shared ReadOnly _PassedSteps As DependencyProperty = DependencyProperty.Register("PassedSteps", GetType(Single), GetType(BusyWindow))
     Private Const TotalSteps As Integer = 40
     Public Property PassedSteps As Single
         Get
@@ -34,7 +34,7 @@ Public Class BusyIndicatorWindow
             Return CSng(TotalSteps - PassedSteps)
         End Get
     End Property
-    Public Shared ReadOnly _Text As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(BusyIndicatorWindow))
+    Public Shared ReadOnly _Text As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(BusyWindow))
     Public Property Text As String
         Get
             Return CStr(GetValue(_Text))

@@ -42,6 +42,23 @@ Public Class ButtonPlus
             SetValue(_BalloonTipMaxWidth, value)
         End Set
     End Property
+    ''' <summary>
+    ''' A glyph code point of the icon font; setting it shows the glyph as the button's content.
+    ''' </summary>
+    Public Shared ReadOnly _IconCode As DependencyProperty = DependencyProperty.Register("IconCode", GetType(String), GetType(ButtonPlus), New PropertyMetadata(Nothing, AddressOf IconCodeChanged))
+    Public Property IconCode As String
+        Get
+            Return GetValue(_IconCode)
+        End Get
+        Set(value As String)
+            SetValue(_IconCode, value)
+        End Set
+    End Property
+    Private Shared Sub IconCodeChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim b As ButtonPlus = DirectCast(d, ButtonPlus)
+        b.Content = e.NewValue
+        b.SetResourceReference(FontFamilyProperty, "IconFont")
+    End Sub
     Public Sub New()
     End Sub
         Private Sub ButtonPlus_MouseEnter(sender As Object, e As Input.MouseEventArgs) Handles Me.MouseEnter

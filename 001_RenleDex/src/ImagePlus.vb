@@ -62,12 +62,12 @@ Public Class ImagePlus
     ''' <summary>
     ''' Only the Color of the brush is used.
     ''' </summary>
-    Public Shared ReadOnly _TargetColor As DependencyProperty = DependencyProperty.Register("TargetColor", GetType(SolidColorBrush), GetType(ImagePlus))
-    Public Property TargetColor As SolidColorBrush
+    Public Shared ReadOnly _TargetColor As DependencyProperty = DependencyProperty.Register("TargetColor", GetType(Media.SolidColorBrush), GetType(ImagePlus))
+    Public Property TargetColor As Media.SolidColorBrush
         Get
             Return GetValue(_TargetColor)
         End Get
-        Set(value As SolidColorBrush)
+        Set(value As Media.SolidColorBrush)
             ' Clearing the cache makes the next render rebuild the bitmap with the new colour.
             Me.m_BitmapImage = Nothing
             SetValue(_TargetColor, value)

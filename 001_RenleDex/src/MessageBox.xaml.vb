@@ -39,7 +39,7 @@ Public Class MessageBox
                     Me.Dispatcher.Invoke(Sub()
                                              Me.Title = origTitle & " (" & i.ToString & ")"
                                          End Sub)
-                    Threading.Thread.Sleep(1000)
+                    System.Threading.Thread.Sleep(1000)
                 Next
                 Me.Dispatcher.Invoke(Sub()
                                          Me.Close()

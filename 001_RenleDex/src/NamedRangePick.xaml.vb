@@ -165,9 +165,9 @@ Public Class NamedRangePick
         If IsNothing(TBFFilter.Text) Then
             EntriesFiltered = New ObservableCollection(Of NamedRangePlus)(Entries.ToList)
         Else
-            ' This is a case-insensitive substring match, so "ab" matches "TAB_1". Filter
-            ' characters such as ? # [ keep their Like meaning.
-            EntriesFiltered = New ObservableCollection(Of NamedRangePlus)(Entries.Where(Function(x) x.Name.ToUpper() Like "*" + TBFFilter.Text.ToUpper() + "*").Select(Function(x) x).ToList())
+            ' This is a case-insensitive substring match, so "ab" matches "TAB_1". Characters
+            ' such as ? # [ are matched as they are.
+            EntriesFiltered = New ObservableCollection(Of NamedRangePlus)(Entries.Where(Function(x) x.Name.ToUpper().Contains(TBFFilter.Text.ToUpper())).Select(Function(x) x).ToList())
         End If
         EntriesSelected.Clear()
         If EntriesFiltered.Where(Function(x) x.Equals(LastSelectedLeft)).Count > 0 Then
@@ -178,19 +178,19 @@ Public Class NamedRangePick
         If Not IsNothing(TBFFilter.Text) AndAlso TBFFilter.Text.Length > 0 Then
             Select Case EntriesFiltered.Count
                 Case 0
-                    TBFFilter.Status = RenleDex.TextBoxFlag.StatusItem.Err
+                    TBFFilter.Status = RenleDex.TextBoxFancy.StatusItem.Err
                     TBFFilter.StatusMessage = CStr(TryFindResource("NamedRangePickStatusErr"))
                 ' An exact single hit gets a short OK message. Several hits show no status.
                 Case 1
-                    TBFFilter.Status = RenleDex.TextBoxFlag.StatusItem.OK
+                    TBFFilter.Status = RenleDex.TextBoxFancy.StatusItem.OK
                     TBFFilter.StatusMessage = CStr(TryFindResource("NamedRangePickStatusOK"))
                     TBFFilter.ShowStatusMessage(2000)
                 Case Else
-                    TBFFilter.Status = RenleDex.TextBoxFlag.StatusItem.None
+                    TBFFilter.Status = RenleDex.TextBoxFancy.StatusItem.None
                     TBFFilter.StatusMessage = Nothing
             End Select
         Else
-            TBFFilter.Status = RenleDex.TextBoxFlag.StatusItem.None
+            TBFFilter.Status = RenleDex.TextBoxFancy.StatusItem.None
             TBFFilter.StatusMessage = Nothing
         End If
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("EntriesFiltered"))

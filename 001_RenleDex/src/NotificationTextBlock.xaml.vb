@@ -1,6 +1,6 @@
 Imports System.Windows.Controls
 Imports System.Windows.Threading
-Partial Public Class NotificationControl
+Partial Public Class NotificationTextBlock
     Inherits UserControl
     Implements System.ComponentModel.INotifyPropertyChanged
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -8,7 +8,7 @@ Partial Public Class NotificationControl
 
 #Region "Properties"
     Public Property PurposeIconCode As String
-    Public Shared ReadOnly _PurposeCaption As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("PurposeCaption", GetType(System.String), GetType(NotificationControl))
+    Public Shared ReadOnly _PurposeCaption As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("PurposeCaption", GetType(System.String), GetType(NotificationTextBlock))
     Public Property PurposeCaption As String
         Get
             Return GetValue(_PurposeCaption)
@@ -39,7 +39,7 @@ Partial Public Class NotificationControl
         Warn = -1
         Err = -2
     End Enum
-    Public Shared ReadOnly _Status As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("Status", GetType(StatusItem), GetType(NotificationControl))
+    Public Shared ReadOnly _Status As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("Status", GetType(StatusItem), GetType(NotificationTextBlock))
     Public Property Status As StatusItem
         Get
             Return GetValue(_Status)

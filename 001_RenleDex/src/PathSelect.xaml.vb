@@ -4,7 +4,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 
-Public Class PathSelectControl
+Public Class PathSelect
     Inherits RoundedCornerBox
     Implements INotifyPropertyChanged
 
@@ -16,10 +16,10 @@ Public Class PathSelectControl
     Public Event TextChanged As TextChangedEventHandler
     Public Property FileFilter As String
     Public Event PathSelectModeChanged As EventHandler
-    Public Shared ReadOnly _ChangeEnabled As DependencyProperty = DependencyProperty.Register("ChangeEnabled", GetType(Boolean), GetType(PathSelectControl))
-    Public Shared ReadOnly _StatusMessage As DependencyProperty = DependencyProperty.Register("StatusMessage", GetType(String), GetType(PathSelectControl))
-    Public Shared ReadOnly _PurposeMessage As DependencyProperty = DependencyProperty.Register("PurposeMessage", GetType(String), GetType(PathSelectControl))
-    Public Shared ReadOnly _PurposeCaption As DependencyProperty = DependencyProperty.Register("PurposeCaption", GetType(String), GetType(PathSelectControl))
+    Public Shared ReadOnly _ChangeEnabled As DependencyProperty = DependencyProperty.Register("ChangeEnabled", GetType(Boolean), GetType(PathSelect))
+    Public Shared ReadOnly _StatusMessage As DependencyProperty = DependencyProperty.Register("StatusMessage", GetType(String), GetType(PathSelect))
+    Public Shared ReadOnly _PurposeMessage As DependencyProperty = DependencyProperty.Register("PurposeMessage", GetType(String), GetType(PathSelect))
+    Public Shared ReadOnly _PurposeCaption As DependencyProperty = DependencyProperty.Register("PurposeCaption", GetType(String), GetType(PathSelect))
     ''' <summary>
     ''' Zero hides the icon, negative values mark problems, and positive values mark a usable path.
     ''' </summary>
@@ -170,15 +170,15 @@ Public Class PathSelectControl
         Get
             Select Case Status
                 Case StatusItem.OK
-                    Return "&#xf00c;"
+                    Return ChrW(&HF00C)
                 Case StatusItem.Open
-                    Return "&#xf00c;"
+                    Return ChrW(&HF00C)
                 Case StatusItem.Warn
-                    Return "&#xf071;"
+                    Return ChrW(&HF071)
                 Case StatusItem.Err
-                    Return "&#xf0e7;"
+                    Return ChrW(&HF0E7)
                 Case Else
-                    Return "&#xf219;"
+                    Return ChrW(&HF219)
             End Select
         End Get
     End Property
@@ -209,13 +209,13 @@ Public Class PathSelectControl
     Private Sub TBFilter_PreviewKeyUp(sender As Object, e As KeyEventArgs)
         Select Case e.Key
             Case Key.Enter
-                ' Removing focus ends editing. TextBox.Text binds on LostFocus by default, so this
-                ' is when typed text reaches Text and PathHandling.Path.
+                ' Removing focus ends editing. Typed text already reached Text and
+                ' PathHandling.Path on each keystroke, before TextChanged is forwarded.
                 Keyboard.ClearFocus()
                 e.Handled = True
 
             Case Key.Escape
-                ' The cleared box is committed on the focus loss below, so Text becomes empty.
+                ' Clearing the box empties Text at once.
                 If ClearOnEscapeKey Then TBFilter.Clear()
                 Keyboard.ClearFocus()
                 e.Handled = True
@@ -245,9 +245,9 @@ Public Class PathSelectControl
 
     Sub New()
         InitializeComponent()
-        ' Bindings placed on this control by a parent also resolve against the control itself, not
-        ' against the parent's data context.
-        DataContext = Me
+        ' The bindings inside resolve against this control; bindings a parent places on the control
+        ' itself keep the parent's data context.
+        MainGrid.DataContext = Me
         ' The Boolean dependency property defaults to False, so editing is switched on explicitly.
         ChangeEnabled = True
     End Sub

@@ -24,6 +24,8 @@ Partial Public Class PivotPick
 
 #Region "Properties"
 
+    Private _WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
+
     Public Property WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
         Set(value As ExcelCallBackHelper.GetWorkbookDelegate)
             _WBCallBack = value
@@ -338,11 +340,11 @@ Partial Public Class PivotPick
         If IsNothing(TBFFilterPtp.Text) Then
             EntriesFilteredPtp = New ObservableCollection(Of PivotTablePlus)(EntriesPtp.ToList)
         Else
-            ' This is a case-insensitive substring match through the Like operator: "sa" matches
-            ' "Sales2". Characters such as *, ?, # and [ typed into the box act as Like pattern
-            ' syntax. Empty text becomes "**" and matches every entry.
+            ' This is a case-insensitive substring match: "sa" matches "Sales2". Characters such
+            ' as *, ?, # and [ typed into the box are matched as they are. Empty text matches
+            ' every entry.
             EntriesFilteredPtp = New ObservableCollection(Of PivotTablePlus)(EntriesPtp.Where(
-                                                         Function(x) x.Name.ToUpper Like "*" & TBFFilterPtp.Text.ToUpper & "*").Select(Function(x) x).ToList)
+                                                         Function(x) x.Name.ToUpper.Contains(TBFFilterPtp.Text.ToUpper)).Select(Function(x) x).ToList)
         End If
 
         'selection handling
@@ -357,18 +359,18 @@ Partial Public Class PivotPick
             ' matches, or an empty box, clear the status.
             Select Case EntriesFilteredPtp.Count
                 Case 0
-                    TBFFilterPtp.Status = TextBoxFilter.StatusItem.Err
+                    TBFFilterPtp.Status = TextBoxFancy.StatusItem.Err
                     TBFFilterPtp.StatusMessage = TryFindResource("PivotPickStatusErr")
                 Case 1
-                    TBFFilterPtp.Status = TextBoxFilter.StatusItem.OK
+                    TBFFilterPtp.Status = TextBoxFancy.StatusItem.OK
                     TBFFilterPtp.StatusMessage = TryFindResource("PivotPickStatusOK")
                     TBFFilterPtp.ShowStatusMessage(2000)
                 Case Else
-                    TBFFilterPtp.Status = TextBoxFilter.StatusItem.None
+                    TBFFilterPtp.Status = TextBoxFancy.StatusItem.None
                     TBFFilterPtp.StatusMessage = Nothing
             End Select
         Else
-            TBFFilterPtp.Status = TextBoxFilter.StatusItem.None
+            TBFFilterPtp.Status = TextBoxFancy.StatusItem.None
             TBFFilterPtp.StatusMessage = Nothing
         End If
 
@@ -393,7 +395,7 @@ Partial Public Class PivotPick
             EntriesFilteredPfp = New ObservableCollection(Of PivotFieldPlus)(EntriesPfp.ToList)
         Else
             EntriesFilteredPfp = New ObservableCollection(Of PivotFieldPlus)(EntriesPfp.Where(
-                                                         Function(x) x.Name.ToUpper Like "*" & TBFFilterPfp.Text.ToUpper & "*").Select(Function(x) x).ToList)
+                                                         Function(x) x.Name.ToUpper.Contains(TBFFilterPfp.Text.ToUpper)).Select(Function(x) x).ToList)
         End If
 
         'selection handling
@@ -409,18 +411,18 @@ Partial Public Class PivotPick
         If Not IsNothing(TBFFilterPfp.Text) AndAlso TBFFilterPfp.Text.Length > 0 Then
             Select Case EntriesFilteredPfp.Count
                 Case 0
-                    TBFFilterPfp.Status = TextBoxFilter.StatusItem.Err
+                    TBFFilterPfp.Status = TextBoxFancy.StatusItem.Err
                     TBFFilterPfp.StatusMessage = TryFindResource("PivotPickStatusErr")
                 Case 1
-                    TBFFilterPfp.Status = TextBoxFilter.StatusItem.OK
+                    TBFFilterPfp.Status = TextBoxFancy.StatusItem.OK
                     TBFFilterPfp.StatusMessage = TryFindResource("PivotPickStatusOK")
                     TBFFilterPfp.ShowStatusMessage(2000)
                 Case Else
-                    TBFFilterPfp.Status = TextBoxFilter.StatusItem.None
+                    TBFFilterPfp.Status = TextBoxFancy.StatusItem.None
                     TBFFilterPfp.StatusMessage = Nothing
             End Select
         Else
-            TBFFilterPfp.Status = TextBoxFilter.StatusItem.None
+            TBFFilterPfp.Status = TextBoxFancy.StatusItem.None
             TBFFilterPfp.StatusMessage = Nothing
         End If
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("EntriesFilteredPfp"))

@@ -10,20 +10,20 @@ Imports Microsoft.Office.Interop
 Imports ListBox = System.Windows.Controls.ListBox
 Imports TextBox = System.Windows.Controls.TextBox
 
-Partial Public Class ReferenceEditControl
+Partial Public Class ReferenceEdit
     Inherits RoundedCornerBox
     Implements INotifyPropertyChanged
 
     'public variables
-    Public Shared ReadOnly _CustomRangeValidityCheckSet As DependencyProperty = DependencyProperty.Register("CustomRangeValidityCheckSet", GetType(CustomRangeValidityCheck), GetType(ReferenceEditControl))
-    Public Shared ReadOnly _ReferenceToRangeRequired As DependencyProperty = DependencyProperty.Register("ReferenceToRangeRequired", GetType(Boolean), GetType(ReferenceEditControl))
-    Public Shared ReadOnly _NotNull As DependencyProperty = DependencyProperty.Register("NotNull", GetType(Boolean), GetType(ReferenceEditControl))
-    Public Shared ReadOnly _DesiredState As DependencyProperty = DependencyProperty.Register("DesiredState", GetType(RangeValidityCheck.CellContentDesiredState), GetType(ReferenceEditControl))
-    Public Shared ReadOnly _Text As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(ReferenceEditControl))
+    Public Shared ReadOnly _CustomRangeValidityCheckSet As DependencyProperty = DependencyProperty.Register("CustomRangeValidityCheckSet", GetType(CustomRangeValidityCheck), GetType(ReferenceEdit))
+    Public Shared ReadOnly _ReferenceToRangeRequired As DependencyProperty = DependencyProperty.Register("ReferenceToRangeRequired", GetType(Boolean), GetType(ReferenceEdit))
+    Public Shared ReadOnly _NotNull As DependencyProperty = DependencyProperty.Register("NotNull", GetType(Boolean), GetType(ReferenceEdit))
+    Public Shared ReadOnly _DesiredState As DependencyProperty = DependencyProperty.Register("DesiredState", GetType(RangeValidityCheck.CellContentDesiredState), GetType(ReferenceEdit))
+    Public Shared ReadOnly _Text As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(ReferenceEdit))
 
-    Public Shared ReadOnly _PurposeCaption As DependencyProperty = DependencyProperty.Register("PurposeCaption", GetType(String), GetType(ReferenceEditControl))
-    Public Shared ReadOnly _PurposeMessage As DependencyProperty = DependencyProperty.Register("PurposeMessage", GetType(String), GetType(ReferenceEditControl))
-    Public Shared ReadOnly _StatusMessage As DependencyProperty = DependencyProperty.Register("StatusMessage", GetType(String), GetType(ReferenceEditControl))
+    Public Shared ReadOnly _PurposeCaption As DependencyProperty = DependencyProperty.Register("PurposeCaption", GetType(String), GetType(ReferenceEdit))
+    Public Shared ReadOnly _PurposeMessage As DependencyProperty = DependencyProperty.Register("PurposeMessage", GetType(String), GetType(ReferenceEdit))
+    Public Shared ReadOnly _StatusMessage As DependencyProperty = DependencyProperty.Register("StatusMessage", GetType(String), GetType(ReferenceEdit))
 
     ''' <summary>
     ''' Returning Nothing makes RangeCheck fall back to its default OK status.
@@ -45,7 +45,7 @@ Partial Public Class ReferenceEditControl
 
     Public Event TextChanged As TextChangedEventHandler
     Public Event RangeValidityChanged As EventHandler
-    Private _ExcelSelectionInsertCallback As Action(Of ReferenceEditControl)
+    Private _ExcelSelectionInsertCallback As Action(Of ReferenceEdit)
 
     Private ReadOnly m_rangeCheckTimer As DispatcherTimer
     Private m_dirty As Boolean = True ' Catch any initial change
@@ -59,11 +59,11 @@ Partial Public Class ReferenceEditControl
 
     Public Shadows Event GotFocus As EventHandler
 
-    Property ExcelSelectionInsertCallback As Action(Of ReferenceEditControl)
+    Property ExcelSelectionInsertCallback As Action(Of ReferenceEdit)
         Get
             Return _ExcelSelectionInsertCallback
         End Get
-        Set(value As Action(Of ReferenceEditControl))
+        Set(value As Action(Of ReferenceEdit))
             _ExcelSelectionInsertCallback = value
         End Set
     End Property
@@ -130,12 +130,13 @@ Partial Public Class ReferenceEditControl
             Return GetValue(_Text)
         End Get
         Set(value As String)
-            ' With TextChangedEventEnabled off while the value flows to TBFilter,
+            ' With m_textSetByCode on while the value flows to TBFilter,
             ' SelectedRange_TextChanged does not open the suggestion list for a change made by
-            ' code. TBFilter_TextChanged still marks the reference for recheck.
-            TextChangedEventEnabled = False
+            ' code; TextChanged is still raised unless the caller turned TextChangedEventEnabled off.
+            ' TBFilter_TextChanged still marks the reference for recheck.
+            m_textSetByCode = True
             SetValue(_Text, value)
-            TextChangedEventEnabled = True
+            m_textSetByCode = False
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Text)))
         End Set
     End Property
@@ -221,11 +222,11 @@ Partial Public Class ReferenceEditControl
                 Case StatusItem.None
                     Return Nothing
                 Case StatusItem.OK
-                    Return "&#xf00c;"
+                    Return ChrW(&HF00C)
                 Case StatusItem.Warn
-                    Return "&#xf071;"
+                    Return ChrW(&HF071)
                 Case StatusItem.Err
-                    Return "&#xf0e7;"
+                    Return ChrW(&HF0E7)
                 Case Else
                     Return Nothing
             End Select
@@ -281,6 +282,10 @@ Partial Public Class ReferenceEditControl
     End Sub
 
     Private _TextChangedEventEnabled As Boolean = True
+    ''' <summary>
+    ''' True while code writes the text; SelectedRange_TextChanged then opens no suggestion list.
+    ''' </summary>
+    Private m_textSetByCode As Boolean
     Property TextChangedEventEnabled As Boolean
         Get
             Return _TextChangedEventEnabled
@@ -292,15 +297,14 @@ Partial Public Class ReferenceEditControl
 
     ''' <summary>
     ''' Marks the reference for recheck on every text change, including changes made by code while
-    ''' TextChangedEventEnabled is off.
+    ''' TextChangedEventEnabled is off. TextChanged itself is raised once, by SelectedRange_TextChanged.
     ''' </summary>
     Private Sub TBFilter_TextChanged(sender As Object, e As TextChangedEventArgs) Handles TBFilter.TextChanged
         m_dirty = True ' Notify timer
-        RaiseEvent TextChanged(sender, e)
     End Sub
 
     Private Sub FadeOutDoubleAnimation_Completed(sender As Object, e As EventArgs)
-        BalloonTipAdorners.SetIsVisible(sender, False)
+        BalloonTipAdorners.SetIsVisible(StatusIcon, False)
     End Sub
 
     Private _ExcelApp As Object
@@ -322,10 +326,14 @@ Partial Public Class ReferenceEditControl
         End Set
     End Property
 
-    Public ReadOnly Property WBCallBack() As ExcelCallBackHelper.GetWorkbookDelegate
+    Private _WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
+    Public Property WBCallBack() As ExcelCallBackHelper.GetWorkbookDelegate
         Get
             Return _WBCallBack
         End Get
+        Set(value As ExcelCallBackHelper.GetWorkbookDelegate)
+            _WBCallBack = value
+        End Set
     End Property
     ''' <summary>
     ''' Invokes WBCallBack on every read and returns Nothing when no callback is set.
@@ -366,7 +374,8 @@ Partial Public Class ReferenceEditControl
     'constructor
     Public Sub New()
         InitializeComponent()
-        DataContext = Me
+        ' The XAML binds to this control by ElementName, so the DataContext handed down by the host
+        ' stays for the host's own bindings on it.
         OleMessageFilter.Register()
 
         m_rangeCheckTimer = New DispatcherTimer()
@@ -422,7 +431,7 @@ Partial Public Class ReferenceEditControl
                     StatusMessage = FindResource("ReferenceEditRangeValidityWorkbookMissing")
                 Else
                     Select Case RangeValidityCheck.RangeIsValid(Text, DesiredState, ReferenceToRangeRequired, "!", "<<", ">>")
-                        Case RangeValidityCheck.RangeValidity.Valid
+                        Case RangeValidityCheck.RangeValidity.OK
                             Dim RunDefaultCheck As Boolean = True
                             ' The custom check runs only for references already judged Valid. If
                             ' it throws or returns Nothing, the default OK status is used.
@@ -442,19 +451,19 @@ Partial Public Class ReferenceEditControl
                                 Status = StatusItem.OK
                                 StatusMessage = FindResource("ReferenceEditRangeValidityOK")
                             End If
-                        Case RangeValidityCheck.RangeValidity.HasFormula
+                        Case RangeValidityCheck.RangeValidity.FormulaOverwriteWarning
                             Status = StatusItem.Warn
                             StatusMessage = FindResource("ReferenceEditRangeValidityFormulaOverwriteWarning")
-                        Case RangeValidityCheck.RangeValidity.Empty
+                        Case RangeValidityCheck.RangeValidity.EmptyCellWarning
                             Status = StatusItem.Warn
                             StatusMessage = FindResource("ReferenceEditRangeValidityEmptyCellWarning")
-                        Case RangeValidityCheck.RangeValidity.Undefined
+                        Case RangeValidityCheck.RangeValidity.Failure
                             Status = StatusItem.Err
                             StatusMessage = FindResource("ReferenceEditRangeValidityFailure")
                         Case RangeValidityCheck.RangeValidity.Missing
                             Status = StatusItem.Warn
                             StatusMessage = FindResource("ReferenceEditRangeValidityMissing")
-                        Case RangeValidityCheck.RangeValidity.ReferenceToRangeRequired
+                        Case RangeValidityCheck.RangeValidity.ReferenceToRangeRequiredWarning
                             Status = StatusItem.Warn
                             StatusMessage = FindResource("ReferenceEditRangeValidityReferenceToRangeRequiredWarning")
                     End Select
@@ -477,7 +486,7 @@ Partial Public Class ReferenceEditControl
 
     Private Sub SelectedRange_TextChanged(sender As Object, e As TextChangedEventArgs) Handles TBFilter.TextChanged
         If TextChangedEventEnabled Then
-            AutoCompleteInitialize()
+            If Not m_textSetByCode Then AutoCompleteInitialize()
             RaiseEvent TextChanged(sender, e)
         End If
     End Sub
@@ -518,7 +527,7 @@ Partial Public Class ReferenceEditControl
     Private Sub AssignRangeButton_Click(sender As Object, e As RoutedEventArgs)
         ' ExcelSelectionInsertCallback must be set before this button is used; it receives this
         ' control.
-        ExcelSelectionInsertCallback(Me)
+        ExcelSelectionInsertCallback.Invoke(Me)
     End Sub
 
     Private Sub ShowRangeButton_Click(sender As Object, e As RoutedEventArgs)
@@ -704,9 +713,9 @@ Partial Public Class ReferenceEditControl
 
     Private Sub AutoCompleteSuggestionBox_Click(sender As Object, e As EventArgs)
         AutoCompletePopup.IsOpen = False
-        TextChangedEventEnabled = False
+        m_textSetByCode = True
         TBFilter.Text = DirectCast(sender, MenuItem).Header
-        TextChangedEventEnabled = True
+        m_textSetByCode = False
         TBFilter.Focus()
         TBFilter.Select(TBFilter.Text.Length, 0)
     End Sub
@@ -764,11 +773,11 @@ Partial Public Class ReferenceEditControl
             Case AutoCompleteSuggestionListEntry.PageButtonType.Down
                 AutoCompleteSuggestionBox_NextPage()
             Case AutoCompleteSuggestionListEntry.PageButtonType.None
-                ' Events are muted so that writing the chosen text does not reopen the list. The
-                ' recheck flag is still set by TBFilter_TextChanged.
-                TextChangedEventEnabled = False
+                ' m_textSetByCode keeps writing the chosen text from reopening the list; TextChanged
+                ' is raised. The recheck flag is still set by TBFilter_TextChanged.
+                m_textSetByCode = True
                 TBFilter.Text = entry.Text
-                TextChangedEventEnabled = True
+                m_textSetByCode = False
                 AutoCompletePopup.IsOpen = False
                 TBFilter.Focus()
                 TBFilter.Select(TBFilter.Text.Length, 0)

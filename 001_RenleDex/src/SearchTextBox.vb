@@ -7,7 +7,7 @@ Imports System.Windows.Controls
 ''' Search or filter box. Enter and Escape end editing by dropping keyboard focus, and Escape can
 ''' optionally clear the text.
 ''' </summary>
-Public Class SearchTextBox
+Public Class TextBoxFancy
     Inherits RoundedCornerBox
     Implements INotifyPropertyChanged
 
@@ -16,15 +16,14 @@ Public Class SearchTextBox
     Public Sub New()
         InitializeComponent()
         Status = StatusItem.None
-        ' Bindings inside the control resolve against its own properties, so a data context from
-        ' the parent is replaced. Outside bindings to it need an explicit source.
-        DataContext = Me
+        ' The XAML binds to this control by ElementName, so the data context from the parent stays
+        ' for the parent's own bindings on it.
     End Sub
 
 #Region "Text"
     Public Shadows Event TextChanged As TextChangedEventHandler
 
-    Public Shared ReadOnly _Text As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(SearchTextBox))
+    Public Shared ReadOnly _Text As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(TextBoxFancy), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault))
     Public Property Text As String
         Get
             Return CStr(GetValue(_Text))
@@ -47,14 +46,22 @@ Public Class SearchTextBox
     Public ReadOnly Property PurposeIconCode As String
         Get
             Select Case Purpose
-                Case PurposeItem.Search : Return "&#xf002;"
-                Case PurposeItem.Filter : Return "&#xf0b0;"
+                Case PurposeItem.Search : Return ChrW(&HF002)
+                Case PurposeItem.Filter : Return ChrW(&HF0B0)
                 Case PurposeItem.None : Return Nothing
                 Case Else : Return Nothing
             End Select
         End Get
     End Property
     Public Property ClearOnEscapeKey As Boolean = False
+    Public Property TextWrapping As TextWrapping
+        Get
+            Return TBFilter.TextWrapping
+        End Get
+        Set(value As TextWrapping)
+            TBFilter.TextWrapping = value
+        End Set
+    End Property
     ''' <summary>
     ''' This is not a dependency property, so it cannot be a binding target. It reads and writes the
     ''' inner text box directly.
@@ -75,7 +82,7 @@ Public Class SearchTextBox
 #End Region
 
 #Region "PurposeMessage"
-    Public Shared ReadOnly _PurposeCaption As DependencyProperty = DependencyProperty.Register("PurposeCaption", GetType(String), GetType(SearchTextBox))
+    Public Shared ReadOnly _PurposeCaption As DependencyProperty = DependencyProperty.Register("PurposeCaption", GetType(String), GetType(TextBoxFancy))
     Public Property PurposeCaption As String
         Get
             Return CStr(GetValue(_PurposeCaption))
@@ -85,7 +92,19 @@ Public Class SearchTextBox
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PurposeCaption"))
         End Set
     End Property
-    Public Shared ReadOnly _PurposeMessage As DependencyProperty = DependencyProperty.Register("PurposeMessage", GetType(String), GetType(SearchTextBox))
+    Public Shared ReadOnly _PurposeMessage As DependencyProperty = DependencyProperty.Register("PurposeMessage", GetType(String), GetType(TextBoxFancy))
+    ''' <summary>
+    ''' The hint shown in the empty box; setting it sets PurposeMessage.
+    ''' </summary>
+    Public Shared ReadOnly _HintText As DependencyProperty = DependencyProperty.Register("HintText", GetType(String), GetType(TextBoxFancy), New PropertyMetadata(Nothing, Sub(d, e) CType(d, TextBoxFancy).PurposeMessage = CStr(e.NewValue)))
+    Public Property HintText As String
+        Get
+            Return CStr(GetValue(_HintText))
+        End Get
+        Set(value As String)
+            SetValue(_HintText, value)
+        End Set
+    End Property
     Public Property PurposeMessage As String
         Get
             Return CStr(GetValue(_PurposeMessage))
@@ -116,8 +135,12 @@ Public Class SearchTextBox
         OK = +1
         Warn = -1
         Err = -2
+        Valid = +2
+        Invalid = -3
+        NotSet = -4
+        Unknown = -5
     End Enum
-    Public Shared ReadOnly _Status As DependencyProperty = DependencyProperty.Register("Status", GetType(StatusItem), GetType(SearchTextBox))
+    Public Shared ReadOnly _Status As DependencyProperty = DependencyProperty.Register("Status", GetType(StatusItem), GetType(TextBoxFancy), New PropertyMetadata(StatusItem.None, Sub(d, e) CType(d, TextBoxFancy).StatusIconCodeChanged()))
     Public Property Status As StatusItem
         Get
             Return CType(GetValue(_Status), StatusItem)
@@ -127,7 +150,23 @@ Public Class SearchTextBox
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Status"))
         End Set
     End Property
-    Public Shared ReadOnly _StatusMessage As DependencyProperty = DependencyProperty.Register("StatusMessage", GetType(String), GetType(SearchTextBox))
+    ''' <summary>
+    ''' Runs on every change of Status, bound ones included.
+    ''' </summary>
+    Private Sub StatusIconCodeChanged()
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StatusIconCode"))
+    End Sub
+    Public ReadOnly Property StatusIconCode As String
+        Get
+            Select Case Status
+                Case StatusItem.OK, StatusItem.Valid : Return ChrW(&HF00C)
+                Case StatusItem.Warn, StatusItem.NotSet, StatusItem.Unknown : Return ChrW(&HF071)
+                Case StatusItem.Err, StatusItem.Invalid : Return ChrW(&HF0E7)
+                Case Else : Return Nothing
+            End Select
+        End Get
+    End Property
+    Public Shared ReadOnly _StatusMessage As DependencyProperty = DependencyProperty.Register("StatusMessage", GetType(String), GetType(TextBoxFancy))
     Public Property StatusMessage As String
         Get
             Return CStr(GetValue(_StatusMessage))
@@ -183,7 +222,7 @@ Public Class SearchTextBox
     End Sub
 
     Private Sub FadeOutDoubleAnimation_Completed(ByVal sender As Object, ByVal e As EventArgs)
-        BalloonTipAdorning.BalloonTipAdorners.SetIsVisible(DirectCast(sender, UIElement), False)
+        BalloonTipAdorning.BalloonTipAdorners.SetIsVisible(StatusIcon, False)
     End Sub
 
 #End Region

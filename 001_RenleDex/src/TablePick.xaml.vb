@@ -20,6 +20,7 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
     Private _selectionChangeHighlightExcelRangeEnabled As Boolean = True
     Private BinderLop As DataGridSelectedItemsBinder
     Private BinderLcp As DataGridSelectedItemsBinder
+    Private _WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
 
     Public Property WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
         Get
@@ -375,10 +376,10 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
         If IsNothing(TBFFilterLop.Text) Then
             EntriesFilteredLop = New ObservableCollection(Of ListObjectPlus)(EntriesLop.ToList)
         Else
-            ' The filter is case-insensitive because both sides are upper-cased. It uses the VB
-            ' Like operator, so ?, # and [ ] typed into the filter act as patterns. For example
+            ' The filter is case-insensitive because both sides are upper-cased. It is a plain
+            ' substring match, so ?, # and [ ] typed into the filter match themselves. For example
             ' "sa" matches "Sales" and "Visa".
-            EntriesFilteredLop = New ObservableCollection(Of ListObjectPlus)(EntriesLop.Where(Function(x) x.Name.ToUpper Like "*" & TBFFilterLop.Text.ToUpper & "*").Select(Function(x) x).ToList)
+            EntriesFilteredLop = New ObservableCollection(Of ListObjectPlus)(EntriesLop.Where(Function(x) x.Name.ToUpper.Contains(TBFFilterLop.Text.ToUpper)).Select(Function(x) x).ToList)
         End If
         EntriesSelectedLop.Clear()
 
@@ -393,19 +394,19 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
             ' status.
             Select Case EntriesFilteredLop.Count
                 Case 0
-                    TBFFilterLop.Status = TextBoxFilter.StatusItem.Err
+                    TBFFilterLop.Status = TextBoxFancy.StatusItem.Err
                     TBFFilterLop.StatusMessage = TryFindResource("TablePickStatusErr")
                 Case 1
-                    TBFFilterLop.Status = TextBoxFilter.StatusItem.OK
+                    TBFFilterLop.Status = TextBoxFancy.StatusItem.OK
                     TBFFilterLop.StatusMessage = TryFindResource("TablePickStatusOK")
                     TBFFilterLop.ShowStatusMessage(2000)
 
                 Case Else
-                    TBFFilterLop.Status = TextBoxFilter.StatusItem.None
+                    TBFFilterLop.Status = TextBoxFancy.StatusItem.None
                     TBFFilterLop.StatusMessage = Nothing
             End Select
         Else
-            TBFFilterLop.Status = TextBoxFilter.StatusItem.None
+            TBFFilterLop.Status = TextBoxFancy.StatusItem.None
             TBFFilterLop.StatusMessage = Nothing
         End If
 
@@ -423,7 +424,7 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
         If IsNothing(TBFFilterLcp.Text) Then
             EntriesFilteredLcp = New ObservableCollection(Of ListColumnPlus)(EntriesLcp.ToList)
         Else
-            EntriesFilteredLcp = New ObservableCollection(Of ListColumnPlus)(EntriesLcp.Where(Function(x) x.Name.ToUpper Like "*" & TBFFilterLcp.Text.ToUpper & "*").Select(Function(x) x).ToList)
+            EntriesFilteredLcp = New ObservableCollection(Of ListColumnPlus)(EntriesLcp.Where(Function(x) x.Name.ToUpper.Contains(TBFFilterLcp.Text.ToUpper)).Select(Function(x) x).ToList)
         End If
         EntriesSelectedLcp.Clear()
         'If the Item is still visible keep it selected
@@ -435,18 +436,18 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
         If Not IsNothing(TBFFilterLcp.Text) AndAlso TBFFilterLcp.Text.Length > 0 Then
             Select Case EntriesFilteredLcp.Count
                 Case 0
-                    TBFFilterLcp.Status = TextBoxFilter.StatusItem.Err
+                    TBFFilterLcp.Status = TextBoxFancy.StatusItem.Err
                     TBFFilterLcp.StatusMessage = TryFindResource("TablePickStatusErr")
                 Case 1
-                    TBFFilterLcp.Status = TextBoxFilter.StatusItem.OK
+                    TBFFilterLcp.Status = TextBoxFancy.StatusItem.OK
                     TBFFilterLcp.StatusMessage = TryFindResource("TablePickStatusOK")
                     TBFFilterLcp.ShowStatusMessage(2000)
                 Case Else
-                    TBFFilterLcp.Status = TextBoxFilter.StatusItem.None
+                    TBFFilterLcp.Status = TextBoxFancy.StatusItem.None
                     TBFFilterLcp.StatusMessage = Nothing
             End Select
         Else
-            TBFFilterLcp.Status = TextBoxFilter.StatusItem.None
+            TBFFilterLcp.Status = TextBoxFancy.StatusItem.None
             TBFFilterLcp.StatusMessage = Nothing
         End If
 

@@ -8,7 +8,7 @@ Public Class ChartHelper
     '''</summary>
     Public Shared Function ChartHasSecondaryAxis(ch As Chart) As Boolean
         ' Either a secondary category axis or a secondary value axis is enough to return True.
-        Return CBool(ch(XlAxisType.xlCategory, XlAxisGroup.xlSecondary)) OrElse CBool(ch(XlAxisType.xlValue, XlAxisGroup.xlSecondary))
+        Return CBool(ch.HasAxis(XlAxisType.xlCategory, XlAxisGroup.xlSecondary)) OrElse CBool(ch.HasAxis(XlAxisType.xlValue, XlAxisGroup.xlSecondary))
     End Function
 
 

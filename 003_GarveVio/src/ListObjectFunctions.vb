@@ -119,7 +119,7 @@ Public Module ListObjectFunctions
                 Dim loOnSheetsCount As Integer = loOnSheets.Count
                 For cI As Integer = 1 To loOnSheetsCount
                     Dim lo As Excel.ListObject = loOnSheets.Item(cI)
-                    Dim lOP As New ListObjectPlus(lo.Name, ws.Name, lo.Range)
+                    Dim lOP As New ListObjectPlus(lo.Name, ws.Name, lo.Range.Address)
                     If WithListColumns Then
                         lOP.ListColumns = ListObjectFunctions.GetListColmnPluses(lo)
                     End If

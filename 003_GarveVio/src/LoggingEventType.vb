@@ -1,11 +1,17 @@
 ''' <summary>
-''' Values rise with severity; NotDefined (0) is the enum's default value.
+''' Debug to Fatal rise with severity; None (0) is the enum's default value. Info and Exception are
+''' other names for Information and Error. OK marks a completed step and Start, the same value, the
+''' entry that opens one; both are logged as information.
 ''' </summary>
 Public Enum LoggingEventType As Integer
-    NotDefined = 0
+    None = 0
     Debug = 1
     Information = 2
     Warning = 3
     [Error] = 4
     Fatal = 5
+    OK = 6
+    Info = Information
+    Exception = [Error]
+    Start = OK
 End Enum

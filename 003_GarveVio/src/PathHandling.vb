@@ -11,6 +11,11 @@ Public Class PathHandling
         FileOpen
         FileSave
         FolderSelect
+        FileOpenImplicit
+        FileSaveImplicit
+        FolderImplicit
+        OpenExcel
+        Backgroundimage
     End Enum
 
     ''' <summary>
@@ -100,7 +105,7 @@ Public Class PathHandling
         Dim output As String = Nothing
         Dim success As Boolean = False
         Select Case purpose
-            Case PurposeItem.FileOpen
+            Case PurposeItem.FileOpen, PurposeItem.FileOpenImplicit, PurposeItem.OpenExcel
                 Dim ofd As Microsoft.Win32.OpenFileDialog = New Microsoft.Win32.OpenFileDialog
                 ofd.Filter = fileFilter
                 ' The current Path, possibly relative, seeds the dialog.
@@ -111,7 +116,7 @@ Public Class PathHandling
                     output = ofd.FileName
                     success = True
                 End If
-            Case PurposeItem.FileSave
+            Case PurposeItem.FileSave, PurposeItem.FileSaveImplicit
                 Dim sfd As Microsoft.Win32.SaveFileDialog = New Microsoft.Win32.SaveFileDialog
                 sfd.Filter = fileFilter
                 sfd.FileName = Me.Path
@@ -120,7 +125,7 @@ Public Class PathHandling
                     output = sfd.FileName
                     success = True
                 End If
-            Case PurposeItem.FolderSelect
+            Case PurposeItem.FolderSelect, PurposeItem.FolderImplicit, PurposeItem.Backgroundimage
                 ' The folder picker is disposable, hence Using.
                 Using CFD As Microsoft.WindowsAPICodePack.Dialogs.CommonOpenFileDialog = New Microsoft.WindowsAPICodePack.Dialogs.CommonOpenFileDialog
                     CFD.InitialDirectory = Me.Path

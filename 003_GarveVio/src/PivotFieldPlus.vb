@@ -2,6 +2,7 @@ Public Class PivotFieldPlus
     Public Enum FieldTypeEnum
         RowField
         ColumnField
+        NotSet
     End Enum
     Public Property Name As String
     Public Property FieldType As FieldTypeEnum

@@ -19,13 +19,14 @@ Public Module PowerpointFunctions
         Return valueholder
     End Function
 
-    Public Sub SetPowerpointRegistryOption(ByVal OfficeVersion As String, ByVal name As String, ByVal value As Integer)
+    Public Function SetPowerpointRegistryOption(ByVal OfficeVersion As String, ByVal name As String, ByVal value As Integer) As Integer
         Dim strRegPath As String = "SOFTWARE\\Microsoft\\Office\\" & OfficeVersion & "\\Powerpoint\\Options"
         ' The key is opened for writing. If it does not exist, nothing is written and no error is
-        ' raised; a missing value is created.
+        ' raised; a missing value is created. The value now stored is returned (0 without the key).
         Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(strRegPath, True)
         If key IsNot Nothing Then key.SetValue(name, CInt(value), RegistryValueKind.DWord)
-    End Sub
+        Return GetPowerpointRegistryOption(OfficeVersion, name)
+    End Function
 
     Public Function GetPowerPointVersionMajor(ByRef pptApp As Microsoft.Office.Interop.PowerPoint.Application) As Double
         Dim strLastError As String = ""
@@ -66,10 +67,10 @@ Public Module PowerpointFunctions
         If major = 15 Then Return 2013
         ' Major version 16 is shared by 2016 and later releases, which are told apart by the value
         ' names under the licensing key. The first name that matches wins, and 2016 is returned
-        ' when none match.
+        ' when none match or the key is missing.
         If major = 16 Then
             Dim strRegPath As String = "SOFTWARE\\Microsoft\\Office\\" & pptApp.Version & "\\Common\\Licensing\\LicensingNext"
-            Dim registryKeyList As List(Of String) = Registry.CurrentUser.OpenSubKey(strRegPath).GetValueNames.ToList
+            Dim registryKeyList As List(Of String) = If(Registry.CurrentUser.OpenSubKey(strRegPath)?.GetValueNames, New String() {}).ToList
             For Each KeyName In registryKeyList
                 ' 365 is tested before any year, and 2019 is tested before the general "202" scan.
                 If KeyName.Contains("365") Then Return 365
@@ -127,7 +128,7 @@ Public Module PowerpointFunctions
             ' Marking the presentation as saved lets Close run without a save prompt, so unsaved
             ' changes are discarded.
             pptPresentation.Saved = MsoTriState.msoTrue
-            pptPresentation.Windows(1).Activate()
+            If pptPresentation.Windows.Count > 0 Then pptPresentation.Windows(1).Activate()
             pptPresentation.Close()
 
         Catch ex As Exception
@@ -260,6 +261,47 @@ Public Module PowerpointFunctions
             log.Log(New LogEntry(LoggingEventType.Warning, New JSONLogEntryException("Error setting COM addin state", ex, "progid", targetAddin.ProgId, "state", state).Serialize(), ex))
         Catch ex As Exception
             log.Log(New LogEntry(LoggingEventType.Warning, New JSONLogEntryException("Error setting COM addin state", ex, "progid", targetAddin.ProgId, "state", state).Serialize(), ex))
+        End Try
+    End Sub
+
+    Public Function DisablePPTAddins(ByVal ppt As Microsoft.Office.Interop.PowerPoint.Application, ByVal negativeList As List(Of String), ByRef log As HSLogger) As Dictionary(Of String, Boolean)
+        Dim AddInList As New Dictionary(Of String, Boolean)
+        Dim addinCollection As AddIns = Nothing
+        Try
+            addinCollection = ppt.AddIns
+            For i = 1 To addinCollection.Count
+                Dim currentAddin As PowerPoint.AddIn = addinCollection.Item(i)
+                ' As for the COM add-ins: loaded add-ins outside negativeList are recorded and unloaded.
+                If Not negativeList.Contains(currentAddin.Name) AndAlso currentAddin.Loaded = MsoTriState.msoTrue Then
+                    AddInList.Add(currentAddin.Name, True)
+                    SetPPTAddinState(currentAddin, False, log)
+                End If
+                MarshalHelper.Release(currentAddin)
+            Next
+        Catch ex As Exception
+            log.Log(New LogEntry(LoggingEventType.Warning, New JSONLogEntryException("Error disabling addin states", ex).Serialize(), ex))
+        Finally
+            MarshalHelper.Release(addinCollection)
+        End Try
+        Return AddInList
+    End Function
+
+    Public Sub RestorePPTAddins(ByVal ppt As Microsoft.Office.Interop.PowerPoint.Application, ByVal negativeList As List(Of String), ByVal addinLoadedList As Dictionary(Of String, Boolean), ByRef log As HSLogger)
+        Dim addinCollection As AddIns = Nothing
+        Try
+            addinCollection = ppt.AddIns
+            For i = 1 To addinCollection.Count
+                Dim currentAddin As PowerPoint.AddIn = addinCollection.Item(i)
+                Dim loadedState As Boolean = False
+                ' As for the COM add-ins: an add-in missing from the dictionary ends up unloaded.
+                addinLoadedList.TryGetValue(currentAddin.Name, loadedState)
+                If Not negativeList.Contains(currentAddin.Name) Then SetPPTAddinState(currentAddin, loadedState, log)
+                MarshalHelper.Release(currentAddin)
+            Next
+        Catch ex As Exception
+            log.Log(New LogEntry(LoggingEventType.Warning, New JSONLogEntryException("Error restoring addin states", ex).Serialize(), ex))
+        Finally
+            MarshalHelper.Release(addinCollection)
         End Try
     End Sub
 
@@ -686,16 +728,16 @@ Public Module PowerpointFunctions
         ' nothing moves.
         For i As Integer = startSlideIndex To endSlideIndex
             Dim localSlide As Slide = slides.Item(i)
-            ' Keys are compared as text, so "10" sorts before "9". A slide without the tag gets a
-            ' Nothing key.
+            ' Numeric keys are compared as numbers and come before text keys. A slide without the
+            ' tag gets a Nothing key.
             lst.Add(New KeyValuePair(Of Object, Integer)(CStr(ReadTag(localSlide, SortValueTag)), localSlide.SlideID))
             MarshalHelper.Release(localSlide)
         Next
 
         If dir = System.ComponentModel.ListSortDirection.Ascending Then
-            lst = (From item In lst Order By item.Key).ToList()
+            lst = (From item In lst Order By Not IsNumeric(item.Key), If(IsNumeric(item.Key), CDbl(item.Key), 0), item.Key).ToList()
         Else
-            lst = (From item In lst Order By item.Key Descending).ToList()
+            lst = (From item In lst Order By Not IsNumeric(item.Key) Descending, If(IsNumeric(item.Key), CDbl(item.Key), 0) Descending, item.Key Descending).ToList()
         End If
 
         For Each kvp In lst

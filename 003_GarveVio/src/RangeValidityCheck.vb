@@ -33,7 +33,7 @@ Public Class RangeValidityCheck
     Private m_WorksheetNames As List(Of String)
     Private m_ChartNames As List(Of String)
     Private m_NamedRanges As List(Of NamedRangePlus) 'global variable, as clear isn't working, if a name was created and not deleted
-    Private m_ListObjects As List(Of ListObjectPlus)
+    Private m_ListObjects As New List(Of ListObjectPlus)
     Private m_allowSpillRange As Boolean
 
 
@@ -52,7 +52,7 @@ Public Class RangeValidityCheck
     Private m_lastWbNamesCount As Integer = -1
 
 
-    Public ReadOnly Property WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
+    Public Property WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
     Private Sub NewSheet(ByVal Sh As Object)
         ' TypeName returns the COM type name, which is compared with the interop interface name.
         ' Other sheet types are ignored.

@@ -49,9 +49,9 @@ Public Class HSLogger
 
     Public Sub Log(entry As LogEntry) Implements ILogger.Log
         Select Case entry.Severity
-            Case LoggingEventType.Debug
+            Case LoggingEventType.Debug, LoggingEventType.None
                 m_Adaptee.Debug(entry.Message, entry.Exception)
-            Case LoggingEventType.Information
+            Case LoggingEventType.Information, LoggingEventType.OK
                 m_Adaptee.Info(entry.Message, entry.Exception)
             Case LoggingEventType.Warning
                 m_Adaptee.Warn(entry.Message, entry.Exception)
