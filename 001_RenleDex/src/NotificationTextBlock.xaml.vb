@@ -52,6 +52,20 @@ Partial Public Class NotificationTextBlock
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("PurposeBitmapImageSource"))
         End Set
     End Property
+    ''' <summary>
+    ''' The picture of the current Status beside the caption, Nothing for None and Notice. The
+    ''' pictures are blank placeholders (My.Resources).
+    ''' </summary>
+    Public ReadOnly Property PurposeBitmapImageSource As System.Windows.Media.Imaging.BitmapImage
+        Get
+            Select Case Status
+                Case StatusItem.OK : Return GarveVio.ImageFunctionality.ConvertBitmapToBitmapImage(My.Resources.check)
+                Case StatusItem.Warn : Return GarveVio.ImageFunctionality.ConvertBitmapToBitmapImage(My.Resources.exclamation_triangle)
+                Case StatusItem.Err : Return GarveVio.ImageFunctionality.ConvertBitmapToBitmapImage(My.Resources.bolt)
+                Case Else : Return Nothing
+            End Select
+        End Get
+    End Property
 #End Region
 #End Region
     Sub New()

@@ -711,6 +711,9 @@ Partial Public Class ReferenceEdit
         Return False
     End Function
 
+    ''' <summary>
+    ''' An entry of TBFilter's suggestion menu was clicked; its header is the suggestion's text.
+    ''' </summary>
     Private Sub AutoCompleteSuggestionBox_Click(sender As Object, e As EventArgs)
         AutoCompletePopup.IsOpen = False
         m_textSetByCode = True

@@ -60,5 +60,23 @@ Namespace My.Resources
                 Return CType(ResourceManager.GetObject("caret_down", resourceCulture), System.Drawing.Bitmap)
             End Get
         End Property
+
+        Friend ReadOnly Property check() As System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("check", resourceCulture), System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property exclamation_triangle() As System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("exclamation_triangle", resourceCulture), System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property bolt() As System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("bolt", resourceCulture), System.Drawing.Bitmap)
+            End Get
+        End Property
     End Module
 End Namespace
