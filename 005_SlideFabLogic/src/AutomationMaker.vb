@@ -114,6 +114,14 @@ Public Class AutomationMaker
         normal
     End Enum
 
+    ''' <summary>
+    ''' Compared with the ResultType of LicenseValidation.LicenseValidatedInternal: a valid licence
+    ''' is the full version, every other result the limited one.
+    ''' </summary>
+    Public Enum AM_ValidationResultType
+        FullVersion = Licensee.LicenseActionResultType.Valid
+    End Enum
+
 #Region "AutomationMaker Properties"
 
 

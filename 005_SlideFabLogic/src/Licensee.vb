@@ -270,14 +270,14 @@ Public Class Licensee
     End Function
 
     Private Shared Function ParseDate(d As String) As Date
-        Dim provider As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        Dim provider As Global.System.Globalization.CultureInfo = Global.System.Globalization.CultureInfo.InvariantCulture
         Dim format As String = "MM/dd/yyyy"
         Return Date.ParseExact(d, format, provider)
     End Function
 
     Private Shared Function RetrieveLicenseTypeSettings() As Dictionary(Of String, String)
 
-        Dim cert As New Security.Cryptography.X509Certificates.X509Certificate2(My.Resources.certificate)
+        Dim cert As New Global.System.Security.Cryptography.X509Certificates.X509Certificate2(My.Resources.certificate)
         Dim securityHelper As New SecurityHelper
 
         Dim response As Dictionary(Of String, String) = Nothing

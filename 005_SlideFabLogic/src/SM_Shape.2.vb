@@ -112,7 +112,7 @@ Partial Public Class SM_Shape
                         Case SM_ExportMode.Picture
                             ' The clipboard is cleared whether or not the paste succeeded. The
                             ' copy is only picked up on success.
-                            Dim pasteSucceeded As Boolean = ClipBoardHelper.CopyPasteUntilSuccess(AddressOf CopyInSourceWorkbook, AddressOf PasteInSlide, AddressOf GetShapeCount, log, 200)
+                            Dim pasteSucceeded As Boolean = ClipBoardHelper.CopyPasteUntilSuccess(Sub() ShapeToCopy.CopyPicture(), Sub() shapeToCopyTo.Paste(), Function() shapeToCopyTo.Count, log, 200)
                             ClipBoardHelper.ClearClipboard(log, 100)
                             If pasteSucceeded Then
                                 ' A paste appends the new shape at the end of the slide's
@@ -171,7 +171,7 @@ Partial Public Class SM_Shape
                                         ' The Finally always leaves it False, whatever it was
                                         ' before.
                                         app.Interactive = True
-                                        MiscFunctions.ReTryUntilSuccess(AddressOf ActivateChartData, log, 100, 10)
+                                        MiscFunctions.ReTryUntilSuccess(Sub() shapeChart.ChartData.Activate(), log, 100, 10)
 
                                         chartWorkbook = CType(shapeChart.ChartData.Workbook, Excel.Workbook) 'This appears to solve a problem with empty sheets (the problem could perhaps be solved more directly through autocalculation settings)
                                         xlWindows = chartWorkbook.Windows
@@ -197,7 +197,7 @@ Partial Public Class SM_Shape
                                         ' its failures are not logged.
                                         If IsDBNull(ShapeToCopy.NumberFormat) Then
                                             'number format can not be read from array selection so take it from first cell
-                                            MiscFunctions.ReTryUntilSuccess(AddressOf CopyNumberFormatFromFirstCell, Nothing, 0, 10)
+                                            MiscFunctions.ReTryUntilSuccess(Sub() rangeOnHelpSheet.NumberFormat = CType(ShapeToCopy.Cells(1, 1), Excel.Range).NumberFormat, Nothing, 0, 10)
                                         Else
                                             'number format is the same for each cell in the array so take the number format from the complete range
                                             rangeOnHelpSheet.Value(Type.Missing) = ShapeToCopy.Value(Type.Missing)
@@ -532,7 +532,7 @@ Partial Public Class SM_Shape
                                             ' stored in that case, the TryGetValue below fails,
                                             ' and the text is written into the placeholder's own
                                             ' table.
-                                            ClipBoardHelper.CopyPasteUntilSuccess(Sub() Shape.Copy(), AddressOf NewMethod, AddressOf GetShapeCountHelp, log, 200)
+                                            ClipBoardHelper.CopyPasteUntilSuccess(Sub() Shape.Copy(), Sub() helpSlideShapes.Paste(), Function() helpSlideShapes.Count, log, 200)
                                             ClipBoardHelper.ClearClipboard(log, 100)
                                             ' The pasted copy is the last shape on the help
                                             ' slide.
@@ -557,7 +557,7 @@ Partial Public Class SM_Shape
                                 ' slide, then copies per-cell formatting from Excel. Errors in
                                 ' a single cell are ignored.
                                 If tableReferences.TryGetValue(PowerpointFunctions.ReadTag(currentSlide, "SLIDEFAB_SLIDEID") & "_" & Shape.Id, tableToCopyTo) Then
-                                    ClipBoardHelper.CopyPasteUntilSuccess(AddressOf CopyInSlide, AddressOf PasteTableInSlide, AddressOf GetShapeCount, log, 200)
+                                    ClipBoardHelper.CopyPasteUntilSuccess(Sub() tableToCopyTo.Copy(), Sub() shapeToCopyTo.Paste(), Function() shapeToCopyTo.Count, log, 200)
                                     ClipBoardHelper.ClearClipboard(log, 100)
                                     CopiedShape = shapeToCopyTo.Item(shapeToCopyTo.Count)
                                     pptTable = CopiedShape.Table
@@ -892,7 +892,7 @@ Partial Public Class SM_Shape
                                     Dim nrOfShapes As Integer = shapeToCopyTo.Count
                                     Dim helpSheet As Excel.Worksheet = helpWorksheet
 
-                                    Dim success As Boolean = ClipBoardHelper.CopyPasteUntilSuccess(AddressOf CopyInSourceWorkbookForShape, AddressOf PasteInSlideForShape, AddressOf GetShapeCount, log, 200)
+                                    Dim success As Boolean = ClipBoardHelper.CopyPasteUntilSuccess(Sub() currentShape.Copy(), Sub() helpSheet.Paste(), Function() helpShapes.Count, log, 200)
                                     ClipBoardHelper.ClearClipboard(log, 100)
                                     helpSheet = Nothing
 
@@ -934,7 +934,7 @@ Partial Public Class SM_Shape
                                                     temporyHelperShape.ScaleHeight(currentHeight / height, MsoTriState.msoFalse, MsoScaleFrom.msoScaleFromTopLeft)
                                                 Case SM_ResizeMode.ScaleToFit
                                                     'scaleToFit
-                                                    If width / currentWidth < height / currentHeight Then
+                                                    If width / currentWidth > height / currentHeight Then
                                                         temporyHelperShape.ScaleWidth(currentWidth / width, MsoTriState.msoFalse, MsoScaleFrom.msoScaleFromTopLeft)
                                                         'height changed
                                                         tempResizeMode = SM_ResizeMode.ResizeHeight
@@ -1002,7 +1002,7 @@ Partial Public Class SM_Shape
 
                                         ' The resized helper shape is copied again and pasted
                                         ' onto the slide as a picture.
-                                        pasteSuccess = ClipBoardHelper.CopyPasteUntilSuccess(AddressOf CopyInSourceWorkbookForShapePic, AddressOf PasteInSlideForShapePic, AddressOf GetShapeCountPic, log, 200)
+                                        pasteSuccess = ClipBoardHelper.CopyPasteUntilSuccess(Sub() temporyHelperShape.CopyPicture(), Sub() shapeToCopyTo.Paste(), Function() shapeToCopyTo.Count, log, 200)
                                         ClipBoardHelper.ClearClipboard(log, 100)
 
                                         If shapeToCopyTo.Count > 0 Then
@@ -1075,10 +1075,11 @@ Partial Public Class SM_Shape
                             Dim chartWorkbookHelp As Excel.Workbook = Nothing
                             Dim chartWorkSheetHelp As Excel.Sheets = Nothing
                             Dim chartWorksheetOnHelpWorkbook As Excel.Worksheet = Nothing
+                            Dim chartWorkbookMode As ApplicationFunctions.ExcelProcessingMode = Nothing
                             Try
                                 application = wb.Application
-                                ' Interactive is switched on for the chart work and reset
-                                ' through Restore in the Finally, which is retried there.
+                                ' Interactive is switched on for the chart work and set
+                                ' back to False in the Finally, which is retried there.
                                 application.Interactive = True
 
                                 currentChart = RangeFunctions.GetChartFromString(wb, SourceAddress)
@@ -1097,12 +1098,14 @@ Partial Public Class SM_Shape
                                     Dim templateIsClone As Boolean = (currentChart.ChartType = CType(-4111, Excel.XlChartType))
 
                                     If templateIsClone Then
-                                        ' CopiedShape is not assigned here, so the routine has
-                                        ' to set it. Creation is retried through
+                                        ' The new chart takes the Excel chart's size, so the
+                                        ' resize pass below keeps its proportions. A combination
+                                        ' starts as clustered columns; each series gets its own
+                                        ' type below. Creation is retried through
                                         ' ReTryUntilSuccess.
-                                        If CopiedShape Is Nothing Then MiscFunctions.ReTryUntilSuccess(AddressOf WriteChartInPowerpointUsingDesignTemplate, log, 100, 25)
+                                        If CopiedShape Is Nothing Then MiscFunctions.ReTryUntilSuccess(Sub() CopiedShape = shapeToCopyTo.AddChart(XlChartType.xlColumnClustered, currentLeft, currentTop, currentChartArea.Width, currentChartArea.Height), log, 100, 25)
                                     Else
-                                        If CopiedShape Is Nothing Then MiscFunctions.ReTryUntilSuccess(AddressOf WriteChartInPowerpointNotUsingTemplate, log, 100, 25)
+                                        If CopiedShape Is Nothing Then MiscFunctions.ReTryUntilSuccess(Sub() CopiedShape = shapeToCopyTo.AddChart(CType(currentChart.ChartType, XlChartType), currentLeft, currentTop, currentChartArea.Width, currentChartArea.Height), log, 100, 25)
                                     End If
 
                                     ' If neither routine produced CopiedShape, this raises and
@@ -1136,7 +1139,16 @@ Partial Public Class SM_Shape
                                     chartWorkbookHelp = CType(chartData.Workbook, Excel.Workbook)
                                     currentApplication = chartWorkbookHelp.Application
 
-                                    Call New ApplicationFunctions.ExcelProcessingMode(currentApplication).Disable()
+                                    chartWorkbookMode = New ApplicationFunctions.ExcelProcessingMode(currentApplication)
+                                    chartWorkbookMode.Disable()
+                                    ' The data sheet is cleared and its window minimised, as in
+                                    ' Chart mode.
+                                    chartWorkSheetHelp = chartWorkbookHelp.Worksheets
+                                    chartWorksheetOnHelpWorkbook = CType(chartWorkSheetHelp(1), Excel.Worksheet)
+                                    WorksheetFunctions.ClearUsedrange(chartWorksheetOnHelpWorkbook)
+                                    currentWindows = chartWorkbookHelp.Windows
+                                    currentInspector = currentWindows(1)
+                                    currentInspector.WindowState = Excel.XlWindowState.xlMinimized
 
                                     'Make sure that the series are explicitely plotted either by columns or by rows
                                     Dim primaryPlotByDirection As Excel.XlRowCol
@@ -1166,7 +1178,7 @@ Partial Public Class SM_Shape
                                     ' nothing for that group.
                                     Dim plotByDirections As Excel.XlRowCol() = {primaryPlotByDirection, secondaryPlotByDirection}
 
-                                    MiscFunctions.ReTryUntilSuccess(AddressOf HelperFunctions.SetChartSeriesToPlotBy, log, 0, 10)
+                                    MiscFunctions.ReTryUntilSuccess(Sub() If plotByDirections(0) <> 0 Then cht.PlotBy = plotByDirections(0), log, 0, 10)
 
                                     ' For axis groups plotted by columns, the row and column
                                     ' sort settings and their directions are swapped in place.
@@ -1809,11 +1821,11 @@ Partial Public Class SM_Shape
                                             ' Each character of the title is compared with the
                                             ' whole-title font, and only properties that differ
                                             ' are set, so bold, coloured or resized runs inside
-                                            ' the title carry over. ChartTitle(i, 1) addresses a
-                                            ' single character.
+                                            ' the title carry over. ChartTitle.Characters(i, 1)
+                                            ' addresses a single character.
                                             For charIndex As Integer = 1 To CType(currentChart.ChartTitle.Text, String).Length
-                                                Dim currentOriginalFont As Excel.Font = CType(currentChart.ChartTitle(charIndex, 1).Font, Excel.Font)
-                                                Dim currentPresentationFont As PowerPoint.ChartFont = CType(cht.ChartTitle(charIndex, 1).Font, PowerPoint.ChartFont)
+                                                Dim currentOriginalFont As Excel.Font = CType(currentChart.ChartTitle.Characters(charIndex, 1).Font, Excel.Font)
+                                                Dim currentPresentationFont As PowerPoint.ChartFont = CType(cht.ChartTitle.Characters(charIndex, 1).Font, PowerPoint.ChartFont)
                                                 If currentOriginalFont.Name <> Nothing And currentOriginalFont.Name <> currentOriginalTitle.Name Then currentPresentationFont.Name = currentOriginalFont.Name
                                                 If currentOriginalFont.Size <> currentOriginalTitle.Size Then currentPresentationFont.Size = currentOriginalFont.Size
                                                 If currentOriginalFont.Bold <> currentOriginalTitle.Bold Then currentPresentationFont.Bold = currentOriginalFont.Bold
@@ -1867,6 +1879,7 @@ Partial Public Class SM_Shape
                                                     For groupIndex As Integer = 1 To chartGrs.Count
 
                                                         Dim chartGr As PowerPoint.ChartGroup = chartGrs.Item(groupIndex)
+                                                        If CInt(chartGr.AxisGroup) <> CInt(secGr) Then Continue For
                                                         Dim filteredIsSupported As Boolean = True
                                                         ' Reading IsFiltered on the first category is only a
                                                         ' probe. When it raises, empty categories are
@@ -1936,7 +1949,7 @@ Partial Public Class SM_Shape
                                                                                 category.IsFiltered =
                                                                                     RangeFunctions.RangeIsEmpty(
                                                                                         CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Columns(catNr), Excel.Range))
-                                                                            Else
+                                                                            ElseIf RangeFunctions.RangeIsEmpty(CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Columns(catNr), Excel.Range)) Then
                                                                                 CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Columns(catNr), Excel.Range).Delete(
                                                                                     Excel.XlDeleteShiftDirection.xlShiftToLeft)
                                                                             End If
@@ -1945,7 +1958,7 @@ Partial Public Class SM_Shape
                                                                                 category.IsFiltered =
                                                                                     RangeFunctions.RangeIsEmpty(
                                                                                         CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Rows(catNr), Excel.Range))
-                                                                            Else
+                                                                            ElseIf RangeFunctions.RangeIsEmpty(CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Rows(catNr), Excel.Range)) Then
                                                                                 CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Rows(catNr), Excel.Range).Delete(
                                                                                     Excel.XlDeleteShiftDirection.xlShiftUp)
                                                                             End If
@@ -2016,20 +2029,20 @@ Partial Public Class SM_Shape
                                 If Not IsNothing(application) Then
                                     ' Runs only when the application reference was obtained,
                                     ' whichever way the branch ended.
-                                    MiscFunctions.ReTryUntilSuccess(AddressOf Restore, log, 0, 10)
+                                    MiscFunctions.ReTryUntilSuccess(Sub() application.Interactive = False, log, 0, 10)
                                     MarshalHelper.Release(application)
                                 End If
                                 If Not IsNothing(chartWorkbookHelp) Then
                                     ' The chart data workbook is reset in every case. It is
                                     ' closed and the application quit only when some sort
                                     ' setting is present for either axis group.
-                                    MiscFunctions.ReTryUntilSuccess(AddressOf ResetChartWorkbook, log, 100, 10)
+                                    MiscFunctions.ReTryUntilSuccess(Sub() chartWorkbookMode.Restore(), log, 100, 10)
                                     If (Not String.IsNullOrEmpty(SortChartSeriesRows(0))) OrElse
                                        (Not String.IsNullOrEmpty(SortChartSeriesColumns(0))) OrElse
                                        (Not String.IsNullOrEmpty(SortChartSeriesRows(1))) OrElse
                                        (Not String.IsNullOrEmpty(SortChartSeriesColumns(1))) Then
-                                        MiscFunctions.ReTryUntilSuccess(AddressOf Close, log, 100, 10)
-                                        MiscFunctions.ReTryUntilSuccess(AddressOf Quit, log, 100, 10)
+                                        MiscFunctions.ReTryUntilSuccess(Sub() chartWorkbookHelp.Close(), log, 100, 10)
+                                        MiscFunctions.ReTryUntilSuccess(Sub() currentApplication.Quit(), log, 100, 10)
                                     End If
                                 End If
                                 MarshalHelper.Release(cht)
@@ -2089,11 +2102,11 @@ Partial Public Class SM_Shape
                             Case SM_ResizeMode.ResizeWidth
                                 Shape.Height = currentHeight
                             Case SM_ResizeMode.ScaleToFit
-                                If currentWidth / currentWidth < currentHeight / currentHeight Then
-                                    'width smaller in relation to its box
+                                If currentWidth / Shape.Width < currentHeight / Shape.Height Then
+                                    'box narrower in relation to the shape, so the width binds
                                     Shape.Width = currentWidth
                                 Else
-                                    'height smaller in relation to its box (or equal)
+                                    'box lower in relation to the shape (or equal), so the height binds
                                     Shape.Height = currentHeight
                                 End If
                         End Select

@@ -19,8 +19,8 @@ Partial Public Class SM_Shape
         ' Interior of the range gives the stored format, so comparing the two detects
         ' conditional changes.
         Dim displayFormat As DisplayFormat = range.DisplayFormat
-        Dim excelInterior As Interior = displayFormat.Interior
-        Dim sourceInterior As Interior = range.Interior '1052306
+        Dim excelInterior As Microsoft.Office.Interop.Excel.Interior = displayFormat.Interior
+        Dim sourceInterior As Microsoft.Office.Interop.Excel.Interior = range.Interior '1052306
         Dim cellFill As Microsoft.Office.Interop.PowerPoint.FillFormat = cellShape.Fill
         Dim cellFillColorFormat = cellFill.ForeColor
 
@@ -205,7 +205,7 @@ Partial Public Class SM_Shape
                                 ' Characters(-1, -1) covers the whole text, so the loop visits
                                 ' every character of the cell text once.
                                 For characterIndex = 1 To cellTextRange.Characters(-1, -1).Count
-                                    Dim excelCharacterValue As Microsoft.Office.Interop.Excel.Font = range.DisplayFormat(characterIndex, 1).Font
+                                    Dim excelCharacterValue As Microsoft.Office.Interop.Excel.Font = range.DisplayFormat.Characters(characterIndex, 1).Font
                                     Dim powerpointCharacterValue As Microsoft.Office.Interop.PowerPoint.Font = cellTextRange.Characters(characterIndex, 1).Font
 
                                     If nameNull = True Then

@@ -326,7 +326,7 @@ Public Class SM_Slide
                                                                                 Catch ex As Exception
                                                                                     log.Log(New LogEntry(LoggingEventType.Error, (New JSONLogEntryException("Error handling think-cell slide", ex)).Serialize, ex))
                                                                                 End Try
-                                                                            End Sub))
+                                                                            End Sub), New Object() {})
                         End If
 
                         log.Log(New LogEntry(LoggingEventType.Info, (New JSONLogEntryBase("Loading slide with created think-cell chart from file")).Serialize))

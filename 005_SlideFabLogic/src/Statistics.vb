@@ -122,11 +122,12 @@ Public Class Statistics
         ' Without a dispatcher the collections keep their entries, and only the loop images are
         ' released.
         If Not IsNothing(UIDispatcher) Then
-            UIDispatcher.Invoke(
+            ' Invoke(Delegate, Object()) is the overload Mono's WindowsBase has as well.
+            UIDispatcher.Invoke(New Action(
                 Sub()
                     If Not IsNothing(Images) Then Images.Clear()
                     If Not IsNothing(ImagesExceptLast) Then ImagesExceptLast.Clear()
-                End Sub)
+                End Sub), New Object() {})
         End If
 
         Call GC.Collect()
@@ -166,6 +167,8 @@ Public Class Statistics
                 NotifyStaticPropertyChanged("RemainingNumLoopsForCurrentSlide")
 
             Case StatItemLevel.Shape
+                _NumShapesInScopeIncluded = ShapesInScopeIncluded.Count
+                _NumShapesInScopeIncludedOK = ShapesInScopeIncludedOK.Count
                 NotifyStaticPropertyChanged("NumShapesInScope")
 
                 NotifyStaticPropertyChanged("NumShapesInScopeForCurrentLoop")
@@ -346,16 +349,16 @@ Public Class Statistics
             ' ImagesExceptLast is always Images without its last entry. Example: Images A, B plus
             ' C gives ImagesExceptLast A, B and Images A, B, C.
             If Images.Count > 0 Then
-                UIDispatcher.Invoke(
+                UIDispatcher.Invoke(New Action(
                     Sub()
                         ImagesExceptLast.Add(Images.Last)
-                    End Sub)
+                    End Sub), New Object() {})
             End If
 
             ' Both collections are changed through the dispatcher because WPF views bound to an
             ' ObservableCollection must receive changes on the UI thread. Invoke is synchronous,
             ' so the add is done before the notifications below.
-            UIDispatcher.Invoke(Sub() Images.Add(image))
+            UIDispatcher.Invoke(New Action(Sub() Images.Add(image)), New Object() {})
             NotifyStaticPropertyChanged("Image")
             NotifyStaticPropertyChanged("Images")
             NotifyStaticPropertyChanged("ImagesExceptLast")
@@ -1290,6 +1293,15 @@ Public Class Statistics
         End Sub
 
     End Class
+
+    Public Interface IStatItemIncluded
+        Property Included As Boolean
+    End Interface
+
+    Public Interface IStatItemCalculatingTime
+        Sub CalculationStart()
+        Sub CalculationStop()
+    End Interface
 
     Public Class StatItemShape
 

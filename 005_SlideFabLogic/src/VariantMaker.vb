@@ -265,9 +265,9 @@ Public Class VariantMaker
                 For pivotIndex = 1 To numPivotTables
                     Dim pivotTable As Microsoft.Office.Interop.Excel.PivotTable = worksheet.PivotTables(pivotIndex)
                     ptName = pivotTable.Name
-                    Dim numPivotFields As Integer = pivotTable().count
+                    Dim numPivotFields As Integer = pivotTable.PivotFields().Count
                     For pivotFieldIndex = 1 To numPivotFields
-                        Dim pivotFiled As Microsoft.Office.Interop.Excel.PivotField = pivotTable(pivotFieldIndex)
+                        Dim pivotFiled As Microsoft.Office.Interop.Excel.PivotField = pivotTable.PivotFields(pivotFieldIndex)
                         If pivotTable.PivotCache.OLAP Then
                             'PivotField has to be set with Source Caption
                             If pivotFiled.SourceCaption = filteringPivotField Then

@@ -67,6 +67,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Name As String = "Microsoft Excel"
         Public ReadOnly Property Version As String = "16.0"
         Public ReadOnly Property PathSeparator As String = IO.Path.DirectorySeparatorChar.ToString
+        Public ReadOnly Property AutoRecover As New AutoRecover
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean = True
         Public Property EnableEvents As Boolean = True
@@ -264,6 +265,14 @@ Namespace Microsoft.Office.Interop.Excel
             Me.XL = xl
             _fullName = fullName
             _window = New Window(Me)
+        End Sub
+
+        ''' <summary>ClosedXML keeps no data connections, so a workbook has none.</summary>
+        Public ReadOnly Property Connections As New Connections
+
+        ''' <summary>With no connections to refresh, this recalculates the formulas.</summary>
+        Public Sub RefreshAll()
+            XL.RecalculateAllFormulas()
         End Sub
 
         Friend Function Wrap(ws As IXLWorksheet) As Worksheet
@@ -576,6 +585,22 @@ Namespace Microsoft.Office.Interop.Excel
             Return pts.Item(Index)
         End Function
 
+        ''' <summary>There is no clipboard here: nothing is pasted.</summary>
+        Public Sub Paste(Optional Destination As Object = Nothing, Optional Link As Object = Nothing)
+        End Sub
+
+        Public ReadOnly Property ProtectContents As Boolean
+            Get
+                Return XL.IsProtected
+            End Get
+        End Property
+
+        Public ReadOnly Property Protection As Protection
+            Get
+                Return New Protection(XL)
+            End Get
+        End Property
+
         Public ReadOnly Property Shapes As Shapes
             Get
                 Return New Shapes(Me)
@@ -798,6 +823,12 @@ Namespace Microsoft.Office.Interop.Excel
             _wb = wb
             Hwnd = ExcelError.NextHwnd()
         End Sub
+
+        ''' <summary>A workbook has one window here, so closing it closes the workbook.</summary>
+        Public Function Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing, Optional RouteWorkbook As Object = Nothing) As Boolean
+            _wb.Close(SaveChanges, Filename, RouteWorkbook)
+            Return True
+        End Function
 
         Public ReadOnly Property Parent As Object
             Get
@@ -1208,6 +1239,17 @@ Namespace Microsoft.Office.Interop.Excel
             Return Fields(XL.RowLabels.Select(Function(f) f.SourceName), Index)
         End Function
 
+        Public ReadOnly Property PivotCache As New PivotCache
+
+        ''' <summary>The page filter of each field, by field name, kept while the workbook is open.</summary>
+        Friend ReadOnly Property PageFilters As Dictionary(Of String, Object)
+            Get
+                Return PageFilterStore.GetValue(XL, Function(k) New Dictionary(Of String, Object))
+            End Get
+        End Property
+
+        Private Shared ReadOnly PageFilterStore As New System.Runtime.CompilerServices.ConditionalWeakTable(Of IXLPivotTable, Dictionary(Of String, Object))
+
         Public Function ColumnFields(Optional Index As Object = Nothing) As Object
             Return Fields(XL.ColumnLabels.Select(Function(f) f.SourceName), Index)
         End Function
@@ -1264,6 +1306,44 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        Public ReadOnly Property SourceName As String
+            Get
+                Return Name
+            End Get
+        End Property
+
+        Public ReadOnly Property SourceCaption As String
+            Get
+                Return Name
+            End Get
+        End Property
+
+        Public Property EnableMultiplePageItems As Boolean
+
+        ''' <summary>The page filter's item; "(All)" when the field is not filtered.</summary>
+        Public Property CurrentPage As Object
+            Get
+                Dim v As Object = Nothing
+                Return If(_pt.PageFilters.TryGetValue(Name, v), v, "(All)")
+            End Get
+            Set(value As Object)
+                _pt.PageFilters(Name) = value
+            End Set
+        End Property
+
+        Public Property CurrentPageName As String
+            Get
+                Return CStr(CurrentPage)
+            End Get
+            Set(value As String)
+                CurrentPage = value
+            End Set
+        End Property
+
+        Public Sub ClearAllFilters()
+            _pt.PageFilters.Remove(Name)
+        End Sub
+
         ''' <summary>
         ''' ClosedXML does not hand out a pivot cache's records, so the stand-in's fields list
         ''' no items.
@@ -1317,8 +1397,44 @@ Namespace Microsoft.Office.Interop.Excel
 #End Region
 
 #Region "Charts and shapes (in memory)"
+    Public Class AutoRecover
+        Public Property Enabled As Boolean = True
+    End Class
+
+    Public Class Connections
+        Public ReadOnly Property Count As Integer = 0
+    End Class
+
+    Public Class Protection
+        Private ReadOnly _ws As IXLWorksheet
+
+        Friend Sub New(ws As IXLWorksheet)
+            _ws = ws
+        End Sub
+
+        Public ReadOnly Property AllowFormattingColumns As Boolean
+            Get
+                Return Not _ws.IsProtected OrElse _ws.Protection.AllowedElements.HasFlag(XLSheetProtectionElements.FormatColumns)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>ClosedXML reads no OLAP sources: every cache is a plain one.</summary>
+    Public Class PivotCache
+        Public ReadOnly Property OLAP As Boolean = False
+    End Class
+
+    ''' <summary>The chart interface of the object model, which Chart implements.</summary>
+    Public Interface _Chart
+        Function FullSeriesCollection(Optional Index As Object = Nothing) As Object
+        Property HasAxis(Optional Index1 As Object = Nothing, Optional Index2 As Object = Nothing) As Object
+        Function Axes(Optional Type As Object = Nothing, Optional AxisGroup As Object = Nothing) As Object
+    End Interface
+
     Public Class Chart
+        Implements _Chart
         Private ReadOnly _axes As New Dictionary(Of String, Boolean)
+        Private ReadOnly _axisObjects As New Dictionary(Of String, Axis)
 
         ''' <summary>parent is the workbook for a chart sheet, else the ChartObject.</summary>
         Friend Sub New(parent As Object, n As String)
@@ -1335,7 +1451,7 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly SeriesList As SeriesCollection
 
         ''' <summary>Primary axes exist and secondary ones do not, until set.</summary>
-        Public Property HasAxis(Optional Index1 As Object = Nothing, Optional Index2 As Object = Nothing) As Object
+        Public Property HasAxis(Optional Index1 As Object = Nothing, Optional Index2 As Object = Nothing) As Object Implements _Chart.HasAxis
             Get
                 Dim key As String = CInt(If(Index1, XlAxisType.xlValue)) & "/" & CInt(If(Index2, XlAxisGroup.xlPrimary))
                 Dim v As Boolean
@@ -1352,9 +1468,25 @@ Namespace Microsoft.Office.Interop.Excel
             Return SeriesList.Item(Index)
         End Function
 
-        Public Function FullSeriesCollection(Optional Index As Object = Nothing) As Object
+        Public Function FullSeriesCollection(Optional Index As Object = Nothing) As Object Implements _Chart.FullSeriesCollection
             Return SeriesCollection(Index)
         End Function
+
+        Public Function Axes(Optional Type As Object = Nothing, Optional AxisGroup As Object = Nothing) As Object Implements _Chart.Axes
+            Dim key As String = CInt(If(Type, XlAxisType.xlValue)) & "/" & CInt(If(AxisGroup, XlAxisGroup.xlPrimary))
+            If Not _axisObjects.ContainsKey(key) Then _axisObjects(key) = New Axis
+            Return _axisObjects(key)
+        End Function
+
+        Public ReadOnly Property ChartTitle As New ChartTitle
+        Public ReadOnly Property ChartArea As New ChartArea With {.Width = 360, .Height = 216}
+        Public ReadOnly Property PlotArea As New ChartArea With {.Left = 10, .Top = 10, .Width = 340, .Height = 196}
+        Public ReadOnly Property HasPivotFields As Boolean = False
+
+        ''' <summary>Writes the chart's type as a template file; no renderer reads it here.</summary>
+        Public Sub SaveChartTemplate(Filename As String)
+            IO.File.WriteAllText(Filename, "ChartType=" & ChartType)
+        End Sub
 
         Public Sub Activate()
             Dim co As ChartObject = TryCast(Parent, ChartObject)
@@ -1390,6 +1522,10 @@ Namespace Microsoft.Office.Interop.Excel
             Return s
         End Function
 
+        Friend Sub Remove(s As Series)
+            _list.Remove(s)
+        End Sub
+
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _list.ToList.GetEnumerator
         End Function
@@ -1409,6 +1545,90 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Values As Object
         Public Property XValues As Object
         Public Property PlotOrder As Integer = 1
+        Public Property ChartType As Integer
+        Public Property IsFiltered As Boolean
+        Private ReadOnly _points As New List(Of Point)
+
+        ''' <summary>One point per value.</summary>
+        Public Function Points(Optional Index As Object = Nothing) As Object
+            Dim n As Integer = If(TypeOf Values Is Array, CType(Values, Array).Length, 0)
+            While _points.Count < n : _points.Add(New Point) : End While
+            Dim pts As New Points(_points.Take(n).ToList)
+            If IsOmitted(Index) Then Return pts
+            Return pts.Item(Index)
+        End Function
+
+        Public Sub Delete()
+            Parent.SeriesList.Remove(Me)
+        End Sub
+    End Class
+
+    Public Class Points
+        Implements IEnumerable
+        Private ReadOnly _list As List(Of Point)
+
+        Friend Sub New(list As List(Of Point))
+            _list = list
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _list.Count
+            End Get
+        End Property
+
+        Public Function Item(Index As Object) As Point
+            Return _list(CInt(Index) - 1)
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _list.GetEnumerator
+        End Function
+    End Class
+
+    Public Class Point
+        Public Property HasDataLabel As Boolean
+        Public ReadOnly Property DataLabel As New DataLabel
+    End Class
+
+    Public Class DataLabel
+        Public Property Caption As String = ""
+    End Class
+
+    Public Class ChartTitle
+        Public Property Text As String = ""
+        Public ReadOnly Property Font As New Font
+
+        Public ReadOnly Property Characters(Optional Start As Object = Nothing, Optional Length As Object = Nothing) As ChartCharacters
+            Get
+                Return New ChartCharacters(Font)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Characters of a chart text; the stand-in keeps one font for the whole text.</summary>
+    Public Class ChartCharacters
+        Friend Sub New(f As Font)
+            Font = f
+        End Sub
+
+        Public ReadOnly Property Font As Font
+    End Class
+
+    Public Class ChartArea
+        Public Property Left As Double
+        Public Property Top As Double
+        Public Property Width As Double
+        Public Property Height As Double
+    End Class
+
+    Public Class Axis
+        Public Property HasTitle As Boolean
+        Public ReadOnly Property AxisTitle As New AxisTitle
+    End Class
+
+    Public Class AxisTitle
+        Public Property Caption As String = ""
     End Class
 
     Public Class ChartObjects
@@ -1559,6 +1779,8 @@ Namespace Microsoft.Office.Interop.Excel
 
         Friend Sub New(ws As Worksheet)
             Sheet = ws
+            TextFrame2 = New TextFrame2(Me)
+            Text.Geometry = Function() {Left, Top, Width, If(TextFrame2.WordWrap = Microsoft.Office.Core.MsoTriState.msoFalse, 0, 1)}
         End Sub
 
         Public ReadOnly Property Parent As Object
@@ -1567,6 +1789,38 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        Friend ReadOnly Text As New Microsoft.Office.Core.TextStore
+        Public ReadOnly Property TextFrame2 As TextFrame2
+        Public Property Rotation As Single
+        Public Property LockAspectRatio As Microsoft.Office.Core.MsoTriState = Microsoft.Office.Core.MsoTriState.msoFalse
+
+        ''' <summary>Scales the width by factor, keeping the edge or middle that scale names.</summary>
+        Public Sub ScaleWidth(Factor As Single, RelativeToOriginalSize As Microsoft.Office.Core.MsoTriState, Optional Scale As Object = Nothing)
+            Dim w As Single = Width * Factor
+            Select Case CInt(If(Scale, 0))
+                Case Microsoft.Office.Core.MsoScaleFrom.msoScaleFromMiddle : Left -= (w - Width) / 2
+                Case Microsoft.Office.Core.MsoScaleFrom.msoScaleFromBottomRight : Left -= w - Width
+            End Select
+            If LockAspectRatio = Microsoft.Office.Core.MsoTriState.msoTrue Then Height *= Factor
+            Width = w
+        End Sub
+
+        Public Sub ScaleHeight(Factor As Single, RelativeToOriginalSize As Microsoft.Office.Core.MsoTriState, Optional Scale As Object = Nothing)
+            Dim h As Single = Height * Factor
+            Select Case CInt(If(Scale, 0))
+                Case Microsoft.Office.Core.MsoScaleFrom.msoScaleFromMiddle : Top -= (h - Height) / 2
+                Case Microsoft.Office.Core.MsoScaleFrom.msoScaleFromBottomRight : Top -= h - Height
+            End Select
+            If LockAspectRatio = Microsoft.Office.Core.MsoTriState.msoTrue Then Width *= Factor
+            Height = h
+        End Sub
+
+        ''' <summary>There is no clipboard here: nothing is copied.</summary>
+        Public Sub Copy()
+        End Sub
+
+        Public Sub CopyPicture(Optional Appearance As Object = Nothing, Optional Format As Object = Nothing)
+        End Sub
         Public Property Name As String
         Public Property Left As Single
         Public Property Top As Single
@@ -1606,6 +1860,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Visible As Microsoft.Office.Core.MsoTriState = Microsoft.Office.Core.MsoTriState.msoTrue
         Public Property Transparency As Single
         Public ReadOnly Property ForeColor As New ColorFormat
+        Public ReadOnly Property BackColor As New ColorFormat
     End Class
 
     Public Class LineFormat
@@ -1613,6 +1868,35 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Transparency As Single
         Public Property Weight As Single = 0.75
         Public ReadOnly Property ForeColor As New ColorFormat
+        Public ReadOnly Property BackColor As New ColorFormat
+    End Class
+
+    ''' <summary>The text frame of a worksheet shape (Office text model).</summary>
+    Public Class TextFrame2
+        Private ReadOnly _shape As Shape
+
+        Friend Sub New(shape As Shape)
+            _shape = shape
+        End Sub
+
+        Public ReadOnly Property HasText As Microsoft.Office.Core.MsoTriState
+            Get
+                Return If(_shape.Text.Text.Length > 0, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
+            End Get
+        End Property
+
+        Public ReadOnly Property TextRange As Microsoft.Office.Core.TextRange2
+            Get
+                Return New Microsoft.Office.Core.TextRange2(_shape.Text, 0, _shape.Text.Text.Length, 1, -1)
+            End Get
+        End Property
+
+        Public Property AutoSize As Microsoft.Office.Core.MsoAutoSize = Microsoft.Office.Core.MsoAutoSize.msoAutoSizeNone
+        Public Property WordWrap As Microsoft.Office.Core.MsoTriState = Microsoft.Office.Core.MsoTriState.msoTrue
+        Public Property MarginLeft As Single = 7.2F
+        Public Property MarginRight As Single = 7.2F
+        Public Property MarginTop As Single = 3.6F
+        Public Property MarginBottom As Single = 3.6F
     End Class
 #End Region
 

@@ -132,4 +132,18 @@ Namespace Microsoft.Office.Interop.Excel
         xlPart = 2
     End Enum
 
+    Public Enum XlChartType
+        xlColumnClustered = 51
+        xlLine = 4
+        xlPie = 5
+        xlBarClustered = 57
+        xlCombination = -4111
+        xlWaterfall = 119
+    End Enum
+
+    Public Enum XlColorIndex
+        xlColorIndexAutomatic = -4105
+        xlColorIndexNone = -4142
+    End Enum
+
 End Namespace

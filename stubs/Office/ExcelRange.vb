@@ -43,7 +43,7 @@ Namespace Microsoft.Office.Interop.Excel
         Columns
     End Enum
 
-    Public Class Range
+    Partial Public Class Range
         Implements IEnumerable
 
         Friend ReadOnly Sheet As Worksheet

@@ -75,8 +75,16 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public ReadOnly Property GradientStops As New GradientStops
         Public Property Visible As MsoTriState = MsoTriState.msoTrue
         Public Property Transparency As Single
+        Public Property GradientAngle As Single
+        Public ReadOnly Property GradientStyle As MsoGradientStyle
+        Public ReadOnly Property GradientVariant As Integer
 
         Public Sub Solid()
+        End Sub
+
+        Public Sub TwoColorGradient(Style As MsoGradientStyle, [Variant] As Integer)
+            _GradientStyle = Style
+            _GradientVariant = [Variant]
         End Sub
     End Class
 
