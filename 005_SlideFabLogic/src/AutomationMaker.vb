@@ -376,10 +376,12 @@ Public Class AutomationMaker
                 PowerpointFunctions.SetPowerpointRegistryOption(officeVersion, autoRecoveryName, 0)
                 PowerpointFunctions.SetPowerpointRegistryOption(officeVersion, KeepUnsavedChangesName, 0)
                 log.Log(New LogEntry(LoggingEventType.Information, New JSONLogEntryBase("Memorizing current settings").Serialize(), Nothing))
-                ' The shared properties keep the original values while the changed settings are in
-                ' place; they are set back to 0 after the restore.
-                LastPowerpointAutosaveEnabled = lastAutoRecovery
-                LastPPTKeepUnsavedChanges = lastKeepUnsaved
+                ' The saved settings keep the original values (AutoRecover on 1, off -1) while the
+                ' changed ones are in place, for the constructor's restore after a crash; they are
+                ' set back to 0 after the restore.
+                My.Settings.LastPowerpointAutosaveEnabled = If(lastAutoRecovery > 0, 1, -1)
+                My.Settings.LastPPTKeepUnsavedChanges = lastKeepUnsaved
+                My.Settings.Save()
                 log.Log(New LogEntry(LoggingEventType.Information, New JSONLogEntryBase("Getting Powerpoint application object").Serialize(), Nothing))
                 If pptApp Is Nothing Then
                     MsgBox("Powerpoint could not be initialized. Process aborted.")
@@ -661,9 +663,9 @@ Public Class AutomationMaker
                                             currentVariant = PowerpointFunctions.ReadTag(variantSlide, "SLIDEFAB_VARIANTVALUE")
                                         End If
                                         ' Each slide is compared with the next one, and the last
-                                        ' slide compares against Nothing, so the final run is
-                                        ' always flushed. Example: variants A, A, B flush slides 1
-                                        ' to 2 at slide 2 and slide 3 at slide 3.
+                                        ' slide always ends a run, so the final run is flushed.
+                                        ' Example: variants A, A, B flush slides 1 to 2 at slide 2
+                                        ' and slide 3 at slide 3.
                                         For slideIndex As Integer = 1 To outputSlides.Count
                                             Dim nextVariant As String
                                             If slideIndex < outputSlides.Count Then
@@ -672,7 +674,7 @@ Public Class AutomationMaker
                                             Else
                                                 nextVariant = Nothing
                                             End If
-                                            If currentVariant <> nextVariant Then
+                                            If currentVariant <> nextVariant OrElse slideIndex = outputSlides.Count Then
                                                 log.Log(New LogEntry(LoggingEventType.Information, New JSONLogEntryBase("Considering next variant", "variant", currentVariant).Serialize(), Nothing))
                                                 Dim decompositionSlides As Slides = OutputPresentationDecomposition.Slides
                                                 ' The decomposition presentation was opened from the
@@ -852,6 +854,7 @@ Public Class AutomationMaker
                                     IO.File.Delete(tempVariantInputFile)
                                 Catch ex As Exception
                                 End Try
+                                If Not IsNothing(PresentationOpenCallback) Then PresentationOpenCallback.Invoke(Statistics.ActualOutputPresentationPath)
                             Else
                                 Statistics.ActualOutputPresentationPath = tempInputFile
                                 Statistics.ActualOutputPresentationOnlyTemp = True
@@ -927,8 +930,9 @@ Public Class AutomationMaker
                     If lastAutoRecovery > -1 Then
                         PowerpointFunctions.SetPowerpointRegistryOption(officeVersion, autoRecoveryName, lastAutoRecovery)
                         PowerpointFunctions.SetPowerpointRegistryOption(officeVersion, KeepUnsavedChangesName, lastKeepUnsaved)
-                        LastPowerpointAutosaveEnabled = 0
-                        LastPPTKeepUnsavedChanges = 0
+                        My.Settings.LastPowerpointAutosaveEnabled = 0
+                        My.Settings.LastPPTKeepUnsavedChanges = 0
+                        My.Settings.Save()
                     End If
                     ' Forces finalization of the runtime callable wrappers still held, so their
                     ' COM references on PowerPoint and Excel are released.
@@ -1224,7 +1228,7 @@ Public Class AutomationMaker
                 Dim sourceDesign As Design = Nothing
                 Try
                     Try
-                        targetSlide = outputSlides(outputSlides.Count)
+                        targetSlide = outputSlides(outputSlides.Count - endIndex + slideIndex)
                         sourceDesign = sourceSlide.Design
                         ' Designs are matched by index, which relies on both presentations coming
                         ' from the same temp file.

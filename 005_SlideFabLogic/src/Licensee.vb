@@ -300,7 +300,6 @@ Public Class Licensee
                     Return JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(response("licenses"))
                 End If
             End If
-            Return response
         Else
             InvalidateSettings()
             MsgBox("Unable to connect to https://vendor.example/ for retrieving license parameters." & vbCrLf & "Please make sure that internet access is available and try again." & vbCrLf & vbCrLf & "In the meantime SlideFab can be used in unregistered mode.")

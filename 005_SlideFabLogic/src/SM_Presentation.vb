@@ -280,8 +280,8 @@ Imports System.Runtime.InteropServices
             Dim slideTransition As SlideShowTransition = slide.Slide.SlideShowTransition
             'First check if the excludeHiddenSlides flag should already exclude the slide
             If (Not CBool(True.ToString) = Me.ExcludeHiddenSlides) OrElse (slideTransition.Hidden <> MsoTriState.msoTrue) Then
+                Dim sortOrder As Excel.Range = Nothing
                 If CustomSortOrder Then
-                    Dim sortOrder As Excel.Range
                     sortOrder = RangeFunctions.GetRangeFromString(wb, CustomSortOrderCellAddress)
                 End If
 
@@ -318,7 +318,7 @@ Imports System.Runtime.InteropServices
                                         appEx.Calculate() 'Trigger Calculation
                                     End If
                                 End If
-                                Dim currentSlide As PF_Slide = slide.PreFlight(wb, currentSlideLoop, outputFileNameRange)
+                                Dim currentSlide As PF_Slide = slide.PreFlight(wb, currentSlideLoop, sortOrder)
                                 ' LoopValue is set after slide.PreFlight, so that call cannot
                                 ' see it.
                                 currentSlide.LoopValue = i
@@ -339,7 +339,7 @@ Imports System.Runtime.InteropServices
                     ' A slide without a loop is recorded as a loop of one so the preview
                     ' treats every slide alike.
                     Dim currentSlideLoop As New PF_SlideLoop(retVal, slide.Slide.SlideID) With {.LoopCount = CStr(1)}
-                    Dim currentSlide As PF_Slide = slide.PreFlight(wb, currentSlideLoop, outputFileNameRange)
+                    Dim currentSlide As PF_Slide = slide.PreFlight(wb, currentSlideLoop, sortOrder)
                     currentSlide.LoopValue = 1
                     currentSlideLoop.PFSlides.Add(currentSlide)
                     retVal.PFSlideLoops.Add(currentSlideLoop)

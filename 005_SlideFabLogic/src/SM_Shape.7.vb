@@ -17,11 +17,11 @@ Partial Public Class SM_Shape
             ' merely contain these digits are left unchanged.
             r.Replace(-2146826281, "#DIV/0!", XlLookAt.xlWhole)
             r.Replace(-2146826246, "#N/A", XlLookAt.xlWhole)
-            r.Replace(-2146826259, "#NAME", XlLookAt.xlWhole)
-            r.Replace(-2146826288, "#NULL", XlLookAt.xlWhole)
-            r.Replace(-2146826252, "#NUM", XlLookAt.xlWhole)
-            r.Replace(-2146826273, "#VALUE", XlLookAt.xlWhole)
-            r.Replace(-2146826265, "#REF", XlLookAt.xlWhole)
+            r.Replace(-2146826259, "#NAME?", XlLookAt.xlWhole)
+            r.Replace(-2146826288, "#NULL!", XlLookAt.xlWhole)
+            r.Replace(-2146826252, "#NUM!", XlLookAt.xlWhole)
+            r.Replace(-2146826273, "#VALUE!", XlLookAt.xlWhole)
+            r.Replace(-2146826265, "#REF!", XlLookAt.xlWhole)
         Catch ex As System.Runtime.InteropServices.COMException
             ' The range address is logged in A1 style so the failing cells can be located.
             log.Log(New LogEntry(LoggingEventType.Fatal, New JSONLogEntryException("Error replacing err codes", ex, {"r", r.Address(, , XlReferenceStyle.xlA1)}).Serialize, ex))

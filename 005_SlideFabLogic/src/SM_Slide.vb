@@ -214,7 +214,7 @@ Public Class SM_Slide
                     If Not IsNothing(rangeNotes) AndAlso rangeNotes.Cells.Count = 1 Then
                         Dim shapeNotesBody As PptShape = Nothing
                         For i As Integer = 1 To Slide.NotesPage.Shapes.Placeholders.Count
-                            Dim sh As PptShape = Slide.NotesPage.Shapes.Item(i)
+                            Dim sh As PptShape = Slide.NotesPage.Shapes.Placeholders(i)
 
                             If sh.PlaceholderFormat.Type = PowerPoint.PpPlaceholderType.ppPlaceholderBody Then
                                 shapeNotesBody = Slide.NotesPage.Shapes.Placeholders(i)

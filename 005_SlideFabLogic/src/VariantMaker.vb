@@ -52,7 +52,7 @@ Public Class VariantMaker
             If Not (IsNothing(codeBeforeAssignment)) AndAlso codeBeforeAssignment.Length > 0 Then
                 ' Each line of the tag is passed on as a separate macro call, in the order
                 ' written.
-                Dim arrCodeBeforeAssignment() = codeBeforeAssignment.Split(vbNewLine)
+                Dim arrCodeBeforeAssignment() = codeBeforeAssignment.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                 For Each s As String In arrCodeBeforeAssignment
                     ApplicationFunctions.ApplicationRun(s, app, wb, log)
                 Next
@@ -95,7 +95,7 @@ Public Class VariantMaker
 
             'Run VBA Macro after Input Variable Assignment
             If Not (IsNothing(codeAfterAssignment)) AndAlso codeAfterAssignment.Length > 0 Then
-                Dim arrCodeAfterAssignment() = codeAfterAssignment.Split(vbNewLine)
+                Dim arrCodeAfterAssignment() = codeAfterAssignment.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                 For Each s As String In arrCodeAfterAssignment
                     ApplicationFunctions.ApplicationRun(s, app, wb, log)
                 Next
@@ -444,7 +444,7 @@ Public Class VariantMaker
         'Run VBA Macro before Input Variable Assignment
         Try
             If Not (IsNothing(codeBeforeAssignment)) AndAlso codeBeforeAssignment.Length > 0 Then
-                Dim arrCodeBeforeAssignment() = codeBeforeAssignment.Split(vbNewLine)
+                Dim arrCodeBeforeAssignment() = codeBeforeAssignment.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                 For Each s As String In arrCodeBeforeAssignment
                     ApplicationFunctions.ApplicationRun(s, app, wb, Nothing)
                 Next
@@ -480,7 +480,7 @@ Public Class VariantMaker
         'Run VBA Macro after Input Variable Assignment
         Try
             If Not (IsNothing(codeAfterAssignment)) AndAlso codeAfterAssignment.Length > 0 Then
-                Dim arrCodeAfterAssignment() = codeAfterAssignment.Split(vbNewLine)
+                Dim arrCodeAfterAssignment() = codeAfterAssignment.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                 For Each s As String In arrCodeAfterAssignment
                     ApplicationFunctions.ApplicationRun(s, app, wb, Nothing)
                 Next

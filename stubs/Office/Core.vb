@@ -502,3 +502,21 @@ Namespace Microsoft.Office.Core
     End Class
 
 End Namespace
+
+' The task-pane and ribbon enums of Office core that the VSTO stand-in uses.
+Namespace Microsoft.Office.Core
+
+    Public Enum MsoCTPDockPosition
+        msoCTPDockPositionLeft = 0
+        msoCTPDockPositionTop = 1
+        msoCTPDockPositionRight = 2
+        msoCTPDockPositionBottom = 3
+        msoCTPDockPositionFloating = 4
+    End Enum
+
+    Public Enum RibbonControlSize
+        RibbonControlSizeRegular = 0
+        RibbonControlSizeLarge = 1
+    End Enum
+
+End Namespace

@@ -405,9 +405,13 @@ Namespace Microsoft.Office.Interop.Excel
             If Not IsOmitted(SaveChanges) AndAlso CBool(SaveChanges) Then
                 If Not IsOmitted(Filename) Then SaveAs(Filename) Else Save()
             End If
+            Closing?.Invoke()
             _app.Workbooks.List.Remove(Me)
             XL.Dispose()
         End Sub
+
+        ''' <summary>Run as the workbook closes (a chart's data workbook hands its cells back).</summary>
+        Friend Closing As Action
     End Class
 
     ''' <summary>Worksheets, Sheets or Charts of a workbook, read afresh on each use.</summary>

@@ -114,16 +114,42 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public Property Alignment As PpParagraphAlignment = PpParagraphAlignment.ppAlignLeft
     End Class
 
+    ''' <summary>The link of a shape: for a chart, a workbook's path, optionally followed by
+    ''' "!" and the sheet that holds its data (else the first sheet).</summary>
     Public Class LinkFormat
+        Private ReadOnly owner As Shape
+
+        Friend Sub New(owner As Shape)
+            Me.owner = owner
+        End Sub
+
         ''' <summary>"NULL" for a shape that is not linked, as the callers test.</summary>
         Public Property SourceFullName As String = "NULL"
         Public Property AutoUpdate As PpUpdateOption = PpUpdateOption.ppUpdateOptionManual
 
+        ''' <summary>A linked chart takes its data afresh from the source's sheet.</summary>
         Public Sub Update()
+            If SourceFullName = "NULL" OrElse owner.Chart Is Nothing Then Return
+            Dim parts As String() = SourceFullName.Split("!"c)
+            If Not IO.File.Exists(parts(0)) Then Throw New COMException("The linked file isn't available: " & parts(0))
+            Using book As New ClosedXML.Excel.XLWorkbook(parts(0))
+                Dim ws = If(parts.Length > 1, book.Worksheet(parts(1)), book.Worksheet(1))
+                Dim used = ws.RangeUsed()
+                Dim grid As New List(Of List(Of Object))
+                If used IsNot Nothing Then
+                    For r As Integer = 1 To used.LastRow().RowNumber()
+                        grid.Add(Enumerable.Range(1, used.LastColumn().ColumnNumber()).Select(Function(c) ws.Cell(r, c).Value).Select(Function(v) If(v.IsBlank, Nothing, If(v.IsNumber, CObj(v.GetNumber()), CObj(v.ToString())))).ToList())
+                    Next
+                End If
+                owner.Chart.ChartData.Workbook = Nothing
+                owner.Chart.ChartData.Grid = grid
+            End Using
         End Sub
 
+        ''' <summary>The shape keeps what it shows; a chart's data is its own from then on.</summary>
         Public Sub BreakLink()
             SourceFullName = "NULL"
+            If owner.Chart IsNot Nothing Then owner.Chart.ChartData.IsLinked = False
         End Sub
     End Class
 
@@ -190,9 +216,15 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public Property IsLinked As Boolean
         Public Property Workbook As Object
 
+        ''' <summary>Closing the workbook keeps its data in the chart.</summary>
         Public Sub Activate()
             If Workbook IsNot Nothing Then Return
-            Workbook = New Microsoft.Office.Interop.Excel.Application().Workbooks.Add()
+            Dim book = New Microsoft.Office.Interop.Excel.Application().Workbooks.Add()
+            Workbook = book
+            book.Closing = Sub()
+                               Grid = ReadGrid()
+                               Workbook = Nothing
+                           End Sub
             Dim ws As Object = Workbook.Worksheets(1)
             For r As Integer = 0 To Grid.Count - 1
                 For c As Integer = 0 To Grid(r).Count - 1

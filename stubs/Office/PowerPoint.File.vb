@@ -94,6 +94,8 @@ Namespace Microsoft.Office.Interop.PowerPoint
             If sh.Rotation <> 0 Then e.Add(New XAttribute("rotation", sh.Rotation))
             If sh.Type = MsoShapeType.msoPlaceholder Then e.Add(New XAttribute("placeholder", sh.PlaceholderType.ToString().Substring(13)))
             If sh.Table IsNot Nothing Then e.Add(New XAttribute("rows", sh.Table.Rows.Count), New XAttribute("columns", sh.Table.Columns.Count))
+            If sh.PictureFile IsNot Nothing Then e.Add(New XAttribute("picture", sh.PictureFile))
+            If sh.LinkFormat.SourceFullName <> "NULL" Then e.Add(New XAttribute("link", sh.LinkFormat.SourceFullName))
             WriteTags(e, sh.Tags)
             If sh.Chart IsNot Nothing Then e.Add(ChartElement(sh.Chart))
             Dim t = sh.Text
@@ -129,6 +131,11 @@ Namespace Microsoft.Office.Interop.PowerPoint
             If e.Attribute("placeholder") IsNot Nothing Then sh.PlaceholderType = CType([Enum].Parse(GetType(PpPlaceholderType), "ppPlaceholder" & CStr(e.Attribute("placeholder")), True), PpPlaceholderType)
             If type = MsoShapeType.msoTable Then sh.Table = New Table(sh, CInt(Num(e, "rows", 1)), CInt(Num(e, "columns", 1)))
             If type = MsoShapeType.msoChart Then sh.Chart = ReadChart(e.Element("chart"))
+            sh.PictureFile = CStr(e.Attribute("picture"))
+            If e.Attribute("link") IsNot Nothing Then
+                sh.LinkFormat.SourceFullName = CStr(e.Attribute("link"))
+                If sh.Chart IsNot Nothing Then sh.Chart.ChartData.IsLinked = True
+            End If
             ReadTags(e, sh.Tags)
             For Each r In e.Elements("run")
                 Dim f As CharFormat = ReadFormat(r)

@@ -780,11 +780,13 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Return s
         End Function
 
-        ''' <summary>A picture shape for the file; the picture itself is not kept.</summary>
+        ''' <summary>A picture shape for the file, which it keeps by its full path; the picture
+        ''' itself is not kept.</summary>
         Public Function AddPicture(FileName As String, LinkToFile As MsoTriState, SaveWithDocument As MsoTriState, Left As Single, Top As Single, Optional Width As Single = -1, Optional Height As Single = -1) As Shape
             If Not IO.File.Exists(FileName) Then Throw New COMException("Picture not found: " & FileName)
             Dim s = Add(MsoShapeType.msoPicture, Left, Top, If(Width < 0, 100, Width), If(Height < 0, 100, Height))
             s.Name = "Picture " & s.Id
+            s.PictureFile = IO.Path.GetFullPath(FileName)
             Return s
         End Function
 
@@ -882,8 +884,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public Property Type As MsoShapeType
         Public Property Left As Single
         Public Property Top As Single
-        Public Property Width As Single
-        Public Property Height As Single
+        Private widthValue, heightValue As Single
         Public Property Rotation As Single
         Public Property Visible As MsoTriState = MsoTriState.msoTrue
         Public Property AlternativeText As String = ""
@@ -894,8 +895,31 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public Property HasDiagram As MsoTriState = MsoTriState.msoFalse
         Public ReadOnly Property Fill As New FillFormat
         Public ReadOnly Property Line As New LineFormat
-        Public ReadOnly Property LinkFormat As New LinkFormat
+        Public ReadOnly Property LinkFormat As New LinkFormat(Me)
         Public ReadOnly Property PictureFormat As New PictureFormat
+        ''' <summary>A picture's file (the picture itself is not kept).</summary>
+        Friend PictureFile As String
+
+        ''' <summary>With the aspect ratio locked, setting the width sets the height in proportion, and the other way round.</summary>
+        Public Property Width As Single
+            Get
+                Return widthValue
+            End Get
+            Set(value As Single)
+                If LockAspectRatio = MsoTriState.msoTrue AndAlso widthValue > 0 Then heightValue *= value / widthValue
+                widthValue = value
+            End Set
+        End Property
+
+        Public Property Height As Single
+            Get
+                Return heightValue
+            End Get
+            Set(value As Single)
+                If LockAspectRatio = MsoTriState.msoTrue AndAlso heightValue > 0 Then widthValue *= value / heightValue
+                heightValue = value
+            End Set
+        End Property
         ''' <summary>The chart of a chart shape (Nothing otherwise).</summary>
         Public Property Chart As Chart
         Private ReadOnly actions As New Dictionary(Of PpMouseActivation, ActionSetting)
@@ -1165,9 +1189,10 @@ Namespace Microsoft.Office.Interop.PowerPoint
     Public Class Font
         Inherits TextPart
 
+        ''' <summary>Of mixed sizes the first character's is read.</summary>
         Public Property Size As Single
             Get
-                Return CSng(If(Store.ReadFormat(PartStart, PartLength, Function(f) f.Size), 0.0F))
+                Return CSng(If(Store.ReadFormat(PartStart, PartLength, Function(f) f.Size), Store.FormatsOf(PartStart, PartLength)(0).Size))
             End Get
             Set(value As Single)
                 Store.WriteFormat(PartStart, PartLength, Sub(f) f.Size = value)
