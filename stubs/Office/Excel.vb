@@ -1477,9 +1477,24 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function Axes(Optional Type As Object = Nothing, Optional AxisGroup As Object = Nothing) As Object Implements _Chart.Axes
+            ' Without a type: the category and value axes of the group, as a list.
+            If IsOmitted(Type) Then Return {XlAxisType.xlCategory, XlAxisType.xlValue}.Select(Function(t) Axes(t, AxisGroup)).ToList
             Dim key As String = CInt(If(Type, XlAxisType.xlValue)) & "/" & CInt(If(AxisGroup, XlAxisGroup.xlPrimary))
-            If Not _axisObjects.ContainsKey(key) Then _axisObjects(key) = New Axis
+            If Not _axisObjects.ContainsKey(key) Then _axisObjects(key) = New Axis With {.Type = CType(If(Type, XlAxisType.xlValue), XlAxisType)}
             Return _axisObjects(key)
+        End Function
+
+        ''' <summary>One group per axis group its series use; categories from the group's first series.</summary>
+        Public Function ChartGroups(Optional Index As Object = Nothing) As Object
+            Dim groups As New ChartGroups
+            For Each g In SeriesList.Cast(Of Series).GroupBy(Function(x) x.AxisGroup)
+                Dim group As New ChartGroup With {.AxisGroup = g.Key}
+                Dim names = TryCast(g.First.XValues, Array)
+                If names IsNot Nothing Then group.Categories.AddRange(names.Cast(Of Object).Select(Function(n) New ChartCategory With {.Name = CStr(n)}))
+                groups.List.Add(group)
+            Next
+            If IsOmitted(Index) Then Return groups
+            Return groups.Item(Index)
         End Function
 
         Public ReadOnly Property ChartTitle As New ChartTitle
@@ -1629,6 +1644,72 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Axis
         Public Property HasTitle As Boolean
         Public ReadOnly Property AxisTitle As New AxisTitle
+        Public Property Type As XlAxisType
+
+        ''' <summary>Only value axes have a scale type; a category axis throws, as in Excel.</summary>
+        Public ReadOnly Property ScaleType As Integer
+            Get
+                If Type = XlAxisType.xlCategory Then Throw ExcelError.Create("Unable to get the ScaleType property of the Axis class")
+                Return -4132 ' xlScaleLinear
+            End Get
+        End Property
+    End Class
+
+    Public Class ChartGroup
+        Public Property AxisGroup As XlAxisGroup
+        Friend ReadOnly Categories As New List(Of ChartCategory)
+
+        Public Function FullCategoryCollection(Optional Index As Object = Nothing) As Object
+            Dim all As New CategoryCollection(Categories)
+            If IsOmitted(Index) Then Return all
+            Return all.Item(Index)
+        End Function
+    End Class
+
+    Public Class ChartGroups
+        Implements IEnumerable
+        Friend ReadOnly List As New List(Of ChartGroup)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return List.Count
+            End Get
+        End Property
+
+        Public Function Item(Index As Object) As ChartGroup
+            Return List(CInt(Index) - 1)
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return List.GetEnumerator()
+        End Function
+    End Class
+
+    Public Class ChartCategory
+        Public Property Name As String
+    End Class
+
+    Public Class CategoryCollection
+        Implements IEnumerable
+        Private ReadOnly _list As List(Of ChartCategory)
+
+        Friend Sub New(list As List(Of ChartCategory))
+            _list = list
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _list.Count
+            End Get
+        End Property
+
+        Public Function Item(Index As Object) As ChartCategory
+            Return _list(CInt(Index) - 1)
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _list.GetEnumerator()
+        End Function
     End Class
 
     Public Class AxisTitle

@@ -879,6 +879,10 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Text.Geometry = Function() {Left, Top, Width, If(WordWrapValue = MsoTriState.msoTrue, 1, 0)}
         End Sub
 
+        ''' <summary>No window here: the selection is not kept.</summary>
+        Public Sub [Select](Optional Replace As MsoTriState = MsoTriState.msoTrue)
+        End Sub
+
         Public ReadOnly Property Id As Integer
         Public Property Name As String
         Public Property Type As MsoShapeType
