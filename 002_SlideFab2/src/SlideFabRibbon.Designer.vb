@@ -400,3 +400,13 @@ Partial Class SlideFabRibbon
     Friend WithEvents BKillExcel As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents TBPreflight As Microsoft.Office.Tools.Ribbon.RibbonToggleButton
 End Class
+
+Partial Class ThisRibbonCollection
+
+    <System.Diagnostics.DebuggerNonUserCode()>
+    Friend ReadOnly Property SlideFabRibbon() As SlideFabRibbon
+        Get
+            Return Me.GetRibbon(Of SlideFabRibbon)()
+        End Get
+    End Property
+End Class

@@ -119,7 +119,7 @@ Public Class SlideFabRibbon
     Private Sub TBInputOutput_Click(sender As Object, e As RibbonControlEventArgs) Handles TBAdvanced.Click
         ' In single-pane mode, checking this toggle first hides the automation and slide-link
         ' panes.
-        If Not ProjectSettings.Multipane AndAlso TBAdvanced.Checked Then
+        If Not SlideFabControls.ProjectSettings.Multipane AndAlso TBAdvanced.Checked Then
             With Globals.ThisAddIn.SlideFabTaskPaneInstances(Globals.ThisAddIn.Application.ActiveWindow.HWND)
                 If .PaneAutomation.Visible Then .PaneAutomation.Visible = False
                 If .PaneSlidesShapes.Visible Then .PaneSlidesShapes.Visible = False
@@ -130,7 +130,7 @@ Public Class SlideFabRibbon
     End Sub
 
     Private Sub TBAutomation_Click(sender As Object, e As RibbonControlEventArgs) Handles TBAutomation.Click
-        If Not ProjectSettings.Multipane AndAlso TBAutomation.Checked Then
+        If Not SlideFabControls.ProjectSettings.Multipane AndAlso TBAutomation.Checked Then
             With Globals.ThisAddIn.SlideFabTaskPaneInstances(Globals.ThisAddIn.Application.ActiveWindow.HWND)
                 If .PaneSlidesShapes.Visible Then .PaneSlidesShapes.Visible = False
                 If .PaneAdvanced.Visible Then .PaneAdvanced.Visible = False
@@ -140,7 +140,7 @@ Public Class SlideFabRibbon
     End Sub
 
     Private Sub TBSlidesShapes_Click(sender As Object, e As RibbonControlEventArgs) Handles TBSlidesShapes.Click
-        If Not ProjectSettings.Multipane AndAlso TBSlidesShapes.Checked Then
+        If Not SlideFabControls.ProjectSettings.Multipane AndAlso TBSlidesShapes.Checked Then
             With Globals.ThisAddIn.SlideFabTaskPaneInstances(Globals.ThisAddIn.Application.ActiveWindow.HWND)
                 If .PaneAutomation.Visible Then .PaneAutomation.Visible = False
                 If .PaneAdvanced.Visible Then .PaneAdvanced.Visible = False
@@ -191,7 +191,7 @@ Public Class SlideFabRibbon
         If TBPreflight.Checked Then
             Dim SlideFabInstance As SlideFabTaskPaneInstance = Globals.ThisAddIn.SlideFabTaskPaneInstances(Globals.ThisAddIn.Application.ActiveWindow.HWND)
             SlideFabInstance.OpenSourceWorkbookAutomatically()
-            If Not ProjectSettings.Multipane AndAlso TBPreflight.Checked Then
+            If Not SlideFabControls.ProjectSettings.Multipane AndAlso TBPreflight.Checked Then
                 With Globals.ThisAddIn.SlideFabTaskPaneInstances(Globals.ThisAddIn.Application.ActiveWindow.HWND)
                     If .PaneAutomation.Visible Then .PaneAutomation.Visible = False
                     If .PaneSlidesShapes.Visible Then .PaneSlidesShapes.Visible = False
@@ -289,6 +289,9 @@ Public Class SlideFabRibbon
         System.Threading.Thread.CurrentThread.CurrentUICulture = System.Globalization.CultureInfo.GetCultureInfo(Locale)
         Globals.ThisAddIn.RefreshLocale()
         SetLanguage()
+        ' SetLanguage leaves the split button on a label no state matches; the active window's
+        ' state is shown again.
+        Globals.ThisAddIn.RefreshRibbon()
     End Sub
 
     Private Sub BTileWindowsHorizontalPX_Click(sender As Object, e As RibbonControlEventArgs) Handles BTileWindowsHorizontalPX.Click, BTileWindowsHorizontalXP.Click
@@ -338,16 +341,16 @@ Public Class SlideFabRibbon
 
     Public Sub SBExcelSelect_SetOpen()
         SBExcelSelect.Label = My.Resources.SlideFabRibbonButtonOpenExcel_Open
-        Dim FolderImage As Drawing.Image = My.Resources.folder_open
+        Dim FolderImage As System.Drawing.Image = My.Resources.folder_open
         ' The icon colour marks the state: black is replaced with (69, 251, 181) when open and
         ' with (255, 145, 140) when closed.
-        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(Drawing.Color.Black, Drawing.Color.FromArgb(69, 251, 181), ListColors(FolderImage)))
+        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(System.Drawing.Color.Black, System.Drawing.Color.FromArgb(69, 251, 181), ListColors(FolderImage)))
     End Sub
 
     Public Sub SBExcelSelect_SetClosed()
         SBExcelSelect.Label = My.Resources.SlideFabRibbonButtonOpenExcel_Closed
-        Dim FolderImage As Drawing.Image = My.Resources.folder
-        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(Drawing.Color.Black, Drawing.Color.FromArgb(255, 145, 140), ListColors(FolderImage)))
+        Dim FolderImage As System.Drawing.Image = My.Resources.folder
+        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(System.Drawing.Color.Black, System.Drawing.Color.FromArgb(255, 145, 140), ListColors(FolderImage)))
     End Sub
 
     Public Sub Enable()

@@ -138,7 +138,7 @@ Partial Public Class SlideFabTaskPaneInstance
         ' The ribbon toggle and pane are set before the VisibleChanged handler is attached.
         ' Restoring therefore writes no tag back and opens nothing per pane; the workbook is
         ' opened once at the end instead.
-        If ProjectSettings.RestorePaneVisibility Then
+        If SlideFabControls.ProjectSettings.RestorePaneVisibility Then
             ' Tag name must match the one written in PaneSlidesShapes_VisibleChanged, spelling
             ' included.
             If True.ToString() = PowerpointFunctions.ReadTag(Pres, "SLIDEFAB_PANEOPENSTATEISLIDESSHAPES") Then
@@ -158,7 +158,7 @@ Partial Public Class SlideFabTaskPaneInstance
         UCAutomation.Controls.Add(AMEH)
         AMEH.Dock = DockStyle.Fill
         PaneAutomation.DockPosition = MsoCTPDockPosition.msoCTPDockPositionLeft
-        If ProjectSettings.RestorePaneVisibility Then
+        If SlideFabControls.ProjectSettings.RestorePaneVisibility Then
             If True.ToString() = PowerpointFunctions.ReadTag(Pres, "SLIDEFAB_PANEOPENSTATEAUTOMATION") Then
                 Globals.Ribbons.SlideFabRibbon.TBAutomation.Checked = True
                 PaneAutomation.Visible = True
@@ -177,7 +177,7 @@ Partial Public Class SlideFabTaskPaneInstance
         UCAdvanced.Controls.Add(IOEH)
         IOEH.Dock = DockStyle.Fill
         PaneAdvanced.DockPosition = MsoCTPDockPosition.msoCTPDockPositionLeft
-        If ProjectSettings.RestorePaneVisibility Then
+        If SlideFabControls.ProjectSettings.RestorePaneVisibility Then
             ' This tag belongs to the advanced pane and must match the one written in
             ' PaneAdvanced_VisibleChanged.
             If True.ToString() = PowerpointFunctions.ReadTag(Pres, "SLIDEFAB_PANEOPENSTATEINPUTOUTPUT") Then
@@ -199,12 +199,13 @@ Partial Public Class SlideFabTaskPaneInstance
         UCPreflight.Controls.Add(PFEH)
         PFEH.Dock = DockStyle.Fill
         PanePreflight.DockPosition = MsoCTPDockPosition.msoCTPDockPositionLeft
-        If ProjectSettings.RestorePaneVisibility Then
+        If SlideFabControls.ProjectSettings.RestorePaneVisibility Then
             If True.ToString() = PowerpointFunctions.ReadTag(Pres, "SLIDEFAB_PANEOPENSTATEPREFLIGHT") Then
                 Globals.Ribbons.SlideFabRibbon.TBPreflight.Checked = True
                 PanePreflight.Visible = True
             End If
         End If
+        AddHandler PanePreflight.VisibleChanged, AddressOf PanePreflight_VisibleChanged
         AddHandler UCPreflight.Controls.Item(0).GotFocus, AddressOf PFGotFocus
 
         ' Only these three panes lead to opening the source workbook here, and only if the
@@ -387,7 +388,7 @@ Partial Public Class SlideFabTaskPaneInstance
         ' visibility, whatever caused it.
         Globals.Ribbons.SlideFabRibbon.TBSlidesShapes.Checked = PaneSlidesShapes.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEISLIDESSHAPES", PaneSlidesShapes.Visible)
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEISLIDESSHAPES", PaneSlidesShapes.Visible.ToString())
         End If
 
         If PaneSlidesShapes.Visible Then
@@ -397,7 +398,7 @@ Partial Public Class SlideFabTaskPaneInstance
     Private Sub PaneAutomation_VisibleChanged(sender As Object, e As EventArgs)
         Globals.Ribbons.SlideFabRibbon.TBAutomation.Checked = PaneAutomation.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEAUTOMATION", PaneAutomation.Visible)
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEAUTOMATION", PaneAutomation.Visible.ToString())
         End If
 
         If PaneAutomation.Visible Then
@@ -407,7 +408,7 @@ Partial Public Class SlideFabTaskPaneInstance
     Private Sub PaneAdvanced_VisibleChanged(sender As Object, e As EventArgs)
         Globals.Ribbons.SlideFabRibbon.TBAdvanced.Checked = PaneAdvanced.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEINPUTOUTPUT", PaneAdvanced.Visible)
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEINPUTOUTPUT", PaneAdvanced.Visible.ToString())
         End If
 
         If PaneAdvanced.Visible Then
@@ -419,7 +420,7 @@ Partial Public Class SlideFabTaskPaneInstance
     Private Sub PanePreflight_VisibleChanged(sender As Object, e As EventArgs)
         Globals.Ribbons.SlideFabRibbon.TBPreflight.Checked = PanePreflight.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEPREFLIGHT", PanePreflight.Visible)
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEPREFLIGHT", PanePreflight.Visible.ToString())
         End If
 
         If PanePreflight.Visible Then
@@ -566,12 +567,13 @@ Partial Public Class SlideFabTaskPaneInstance
                     workbook.Application.Visible = True
                 End If
                 ' If Excel cannot be brought forward, Excel is killed and the whole open is
-                ' started again by a recursive call.
+                ' started again by a recursive call, which finishes the work.
                 If Not AppActivateWrapper(workbook) Then
                     'Excel shut itself down, probably because of a corrupt workbook
                     KillExcel(-1)
                     closeSignal = True
                     OpenSourceWorkbook()
+                    Exit Sub
                 End If
 
                 ' Focus goes back to PowerPoint after Excel was activated.
@@ -691,7 +693,7 @@ Partial Public Class SlideFabTaskPaneInstance
             ExcelSourcePathHandling.Path = WB.FullName
             PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILENAMEABSOLUTE", ExcelSourcePathHandling.AbsolutePath)
             PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILENAMERELATIVE", ExcelSourcePathHandling.RelativePath)
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILEPATHSELECTMODERELATIVE", ExcelSourcePathHandling.RelativePath.ToString())
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILEPATHSELECTMODERELATIVE", FileFunctions.IsPathRelative(ExcelSourcePathHandling.Path).ToString())
             SetCaption()
         End If
     End Sub

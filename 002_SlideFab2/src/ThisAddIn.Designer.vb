@@ -26,7 +26,11 @@ Friend NotInheritable Class Globals
 
     Friend Shared Property ThisAddIn As ThisAddIn
     Friend Shared Property Factory As Microsoft.Office.Tools.Factory
-    Friend Shared ReadOnly Property Ribbons As New ThisRibbonCollection
+    Friend Shared ReadOnly Property Ribbons As ThisRibbonCollection
+        Get
+            Return New ThisRibbonCollection(Factory.GetRibbonFactory())
+        End Get
+    End Property
 
 End Class
 
@@ -34,4 +38,9 @@ End Class
 ''' The add-in's ribbons (Globals.Ribbons); the ribbon designer adds one property per ribbon.
 ''' </summary>
 Partial Friend NotInheritable Class ThisRibbonCollection
+    Inherits Microsoft.Office.Tools.Ribbon.RibbonCollectionBase
+
+    Friend Sub New(factory As Microsoft.Office.Tools.Ribbon.RibbonFactory)
+        MyBase.New(factory)
+    End Sub
 End Class

@@ -32,6 +32,7 @@ Partial Public Class Automation
         VariantCondition.Host = Me
 
         Notifications.Locale = locale
+        Notifications.LicenseValidation = licenseValidation
 
 
         ' The three edits share one handler, so listeners see a single ReferenceEditGotFocus event
@@ -59,6 +60,10 @@ Partial Public Class Automation
     Private Sub ReferenceEditGotFocusAction(sender As Object, e As EventArgs)
         RaiseEvent ReferenceEditGotFocus(sender, e)
     End Sub
+
+    Private _ExcelSelectionInsert As Action(Of ReferenceEdit)
+    Private _WBCallBack As GarveVio.ExcelCallBackHelper.GetWorkbookDelegate
+    Private _AutoCompleteSuggestionSetCallback As ReferenceEdit.GetAutoCompleteSuggestionSetDelegate
     ''' <summary>
     ''' The delegate is copied into each edit when it is set, so a new value takes effect only by
     ''' assigning this property again.
@@ -201,7 +206,7 @@ GetType(Automation))
     Public Shared ReadOnly _FilteringPivotField As DependencyProperty = DependencyProperty.Register(
 "FilteringPivotField",
 GetType(String),
-GetType(FileListWindow))
+GetType(Automation))
 
     Property FilteringPivotField As String
         Get

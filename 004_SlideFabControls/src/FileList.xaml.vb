@@ -3,10 +3,10 @@ Imports GarveVio
 Imports System.Windows.Controls
 Imports System.Windows
 
-Public Class FileListWindow
+Public Class FileList
     Implements INotifyPropertyChanged
 
-    Public Shared ReadOnly _FileListString As DependencyProperty = DependencyProperty.Register("FileListString", GetType(String), GetType(FileListWindow))
+    Public Shared ReadOnly _FileListString As DependencyProperty = DependencyProperty.Register("FileListString", GetType(String), GetType(FileList))
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
@@ -20,7 +20,7 @@ Public Class FileListWindow
         End Set
     End Property
 
-    Public Shared ReadOnly _FileFilter As DependencyProperty = DependencyProperty.Register("FileFilter", GetType(String), GetType(FileListWindow))
+    Public Shared ReadOnly _FileFilter As DependencyProperty = DependencyProperty.Register("FileFilter", GetType(String), GetType(FileList))
 
     Public Property FileFilter As String
         Get
@@ -44,6 +44,7 @@ Public Class FileListWindow
     End Sub
 
     Private Sub Cancel_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Close()
     End Sub
 
     Private Sub PathSelect_TextChange(sender As Object, e As TextChangedEventArgs)
@@ -74,10 +75,11 @@ Public Class FileListWindow
             files = System.IO.Directory.GetFiles(PathSelectFiles.AbsolutePath)
         End If
         ' Commas, spaces and pipes all become semicolons, and the normalized text is written back
-        ' to the filter box. For example, ".BMP|.PNG" becomes ".BMP;.PNG".
+        ' to the filter box. For example, ".BMP|.PNG" becomes ".BMP;.PNG". Empty entries (as from
+        ' ", " or a trailing ";") are dropped, since an empty suffix would match every file.
         FileFilter = FileFilter.Replace(",", ";").Replace(" ", ";").Replace("|", ";")
         Dim suffixList As New List(Of String)
-        suffixList.AddRange(FileFilter.Split(";"))
+        suffixList.AddRange(FileFilter.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries))
         Dim fileList As New List(Of String)
         fileList.AddRange(files)
         ' Relative paths are made before filtering, so the suffix test only looks at the end of

@@ -91,15 +91,15 @@ Public Class LicenseSetupWindow
         If IsNothing(LicenseKey) = False Then
             ' There is no Case Else, so any other result leaves the message and status unchanged.
             Select Case DeActivateLicenseFunction(LicenseKey, False).ResultType
-                Case LicenseActionResultType.Noconnection
+                Case LicenseActionResultType.NoInternetConnection
                     ActivationResultMessage = TryFindResource("LicenseSetupNoInternetConnection")
                     ' The change flag is kept, so closing may still ask to save the key.
                     ActivationResultStatus = RenleDex.TextBoxFancy.StatusItem.Invalid
-                Case LicenseActionResultType.Deactivationfailed
+                Case LicenseActionResultType.Failed
                     ActivationResultMessage = TryFindResource("LicenseSetupDeActivationFailed")
                     ActivationResultStatus = RenleDex.TextBoxFancy.StatusItem.NotSet
                     m_LicenseKeyChanged = False
-                Case LicenseActionResultType.DeactivationSuccessful
+                Case LicenseActionResultType.Missing
                     ' Clearing the bound key fires TextChanged and sets the change flag again. It
                     ' must be reset afterwards, as it is below, or closing would prompt.
                     LicenseKey = Nothing
@@ -134,7 +134,7 @@ Public Class LicenseSetupWindow
             ' does not prompt even if activation fails.
             ProjectSettings.LicenseKey = LicenseKey.Trim()
             m_LicenseKeyChanged = False
-            Dim licEnsee = ActivateLicenseFunction(LicenseKey, False)
+            Dim licEnsee = ActivateLicenseFunction(LicenseKey.Trim(), False)
             Select Case licEnsee.ResultType
                 Case LicenseActionResultType.Valid
                     ' For Valid and Expired, the service's message is appended to the localized
@@ -150,10 +150,10 @@ Public Class LicenseSetupWindow
                 Case LicenseActionResultType.Revoked
                     ActivationResultMessage = TryFindResource("LicenseSetupKeyRevoked")
                     ActivationResultStatus = RenleDex.TextBoxFancy.StatusItem.Invalid
-                Case LicenseActionResultType.Noconnection
+                Case LicenseActionResultType.NoInternetConnection
                     ActivationResultMessage = TryFindResource("LicenseSetupNoInternetConnection")
                     ActivationResultStatus = RenleDex.TextBoxFancy.StatusItem.Invalid
-                Case LicenseActionResultType.Nodeploymentsleft
+                Case LicenseActionResultType.NoActivationsLeft
                     ActivationResultMessage = TryFindResource("LicenseSetupNoActivationsLeft")
                     ActivationResultStatus = RenleDex.TextBoxFancy.StatusItem.Invalid
                 ' Every other result type, including ones added later, shows the generic failure
@@ -196,7 +196,7 @@ Public Class LicenseSetupWindow
     Private Sub BGetFreeTrial_Click(sender As Object, e As RoutedEventArgs)
         Try
             ' Failures to open the page, such as having no default browser, are silently ignored.
-            Diagnostics.Process.Start("https://shop.example/buy/?utm_source=app&utm_medium=license_setup")
+            System.Diagnostics.Process.Start("https://shop.example/buy/?utm_source=app&utm_medium=license_setup")
         Catch ex As Exception
 
         End Try

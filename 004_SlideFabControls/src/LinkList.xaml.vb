@@ -9,7 +9,7 @@ Imports RenleDex
 ''' Lists linked shapes of one presentation and applies link actions to the entries in
 ''' SelectedLinks, rebuilding the list after each action.
 ''' </summary>
-Public Class LinkListWindow
+Public Class LinkList
 	Inherits WindowLocalizable
 	Implements INotifyPropertyChanged
 
@@ -73,7 +73,7 @@ Public Class LinkListWindow
 				Catch ex As Exception
 				End Try
 				If IsNothing(src) Then Continue For
-				If src.Contains(Path.PathSeparator) Then
+				If Not Path.IsPathRooted(src) Then
 					src = Path.Combine(pres.Path, src)
 				End If
 				' Entries keep SlideID and shape Id rather than only the slide number, because the
@@ -196,6 +196,13 @@ Public Class LinkListWindow
 
 		RefreshLinks()
 
+	End Sub
+
+	''' <summary>
+	''' The actions work on SelectedLinks, which follows the rows selected in the grid.
+	''' </summary>
+	Private Sub LinkListDataGrid_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+		SelectedLinks = New ObservableCollection(Of LinkListEntry)(LinkListDataGrid.SelectedItems.Cast(Of LinkListEntry))
 	End Sub
 
 	Private Sub Toggle_Click(sender As Object, e As RoutedEventArgs)

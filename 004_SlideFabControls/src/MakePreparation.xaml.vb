@@ -10,7 +10,7 @@ Imports GarveVio
 Imports GarveVio.AltaVel
 Imports SlideFabLogic
 
-Partial Public Class MakePreparationWindow
+Partial Public Class MakePreparation
     Inherits WindowLocalizable
     Implements INotifyPropertyChanged
 
@@ -40,7 +40,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _PresentationWidth As DependencyProperty = DependencyProperty.Register("PresentationWidth", GetType(Single), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _PresentationWidth As DependencyProperty = DependencyProperty.Register("PresentationWidth", GetType(Single), GetType(MakePreparation))
     Public Property PresentationWidth As Single
         Set
             SetValue(_PresentationWidth, Value)
@@ -51,7 +51,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _PresentationHeight As DependencyProperty = DependencyProperty.Register("PresentationHeight", GetType(Single), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _PresentationHeight As DependencyProperty = DependencyProperty.Register("PresentationHeight", GetType(Single), GetType(MakePreparation))
     Public Property PresentationHeight As Single
         Set
             SetValue(_PresentationHeight, Value)
@@ -62,7 +62,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _PreviewRelativeHeight As DependencyProperty = DependencyProperty.Register("PreviewRelativeHeight", GetType(Single), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _PreviewRelativeHeight As DependencyProperty = DependencyProperty.Register("PreviewRelativeHeight", GetType(Single), GetType(MakePreparation))
     Public Property PreviewRelativeHeight As Single
         Set
             SetValue(_PreviewRelativeHeight, Value)
@@ -73,7 +73,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _RunCurrentItemOnly As DependencyProperty = DependencyProperty.Register("PreviewCurrentItemOnly", GetType(Boolean), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _RunCurrentItemOnly As DependencyProperty = DependencyProperty.Register("RunCurrentItemOnly", GetType(Boolean), GetType(MakePreparation))
     Public Property RunCurrentItemOnly As Boolean
         Set
             SetValue(_RunCurrentItemOnly, Value)
@@ -84,7 +84,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _RunCurrentItemOnlyEnabled As DependencyProperty = DependencyProperty.Register("SafeModeEnabled", GetType(Boolean), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _RunCurrentItemOnlyEnabled As DependencyProperty = DependencyProperty.Register("RunCurrentItemOnlyEnabled", GetType(Boolean), GetType(MakePreparation))
     Public Property RunCurrentItemOnlyEnabled As Boolean
         Set
             SetValue(_RunCurrentItemOnlyEnabled, Value)
@@ -95,7 +95,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _SafeMode As DependencyProperty = DependencyProperty.Register("SafeMode", GetType(Boolean), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _SafeMode As DependencyProperty = DependencyProperty.Register("SafeMode", GetType(Boolean), GetType(MakePreparation))
     Public Property SafeMode As Boolean
         Set
             SetValue(_SafeMode, Value)
@@ -106,7 +106,7 @@ Partial Public Class MakePreparationWindow
         End Get
     End Property
 
-    Public Shared ReadOnly _SafeModeEnabled As DependencyProperty = DependencyProperty.Register("PreviewCurrentItemOnlyEnabled", GetType(Boolean), GetType(MakePreparationWindow))
+    Public Shared ReadOnly _SafeModeEnabled As DependencyProperty = DependencyProperty.Register("SafeModeEnabled", GetType(Boolean), GetType(MakePreparation))
     Public Property SafeModeEnabled As Boolean
         Set
             SetValue(_SafeModeEnabled, Value)
@@ -161,6 +161,7 @@ Partial Public Class MakePreparationWindow
         Else
             RunCurrentItemOnlyEnabled = True
         End If
+        SafeModeEnabled = True
         PresentationHeight = p.PageSetup.SlideHeight
         PresentationWidth = p.PageSetup.SlideWidth
         ' This guards against a zero slide width. For example, a 960 x 540 deck gives 540 / 960 =
@@ -205,7 +206,7 @@ Partial Public Class MakePreparationWindow
     Private Sub Start_Click(sender As Object, e As RoutedEventArgs)
         If CanBeStarted Then
             If IsNothing(WB) Then
-                MessageBox.Show(CStr(FindResource("MakePreparationWorkbookMissing")))
+                System.Windows.MessageBox.Show(CStr(FindResource("MakePreparationWorkbookMissing")))
             Else
                 ProductionMode = True
                 Dim currentPPT = _pres.Application
@@ -271,12 +272,12 @@ Partial Public Class MakePreparationWindow
                         Sub()
                             ProductionMode = False
                             ' The window can close while a run is stopping, because CanBeStopped
-                            ' is false once Abort is set, and Closed then sets AutomationMaker to
-                            ' Nothing before this continuation runs.
+                            ' is false once Abort is set, and Closed then sets AutomationMaker and
+                            ' _log to Nothing before this continuation runs.
                             If Not IsNothing(AutomationMaker) Then
                                 AutomationMaker.Abort = False
                             End If
-                            ErrorCount = _log.ErrorCount + _log.FatalCount
+                            If Not IsNothing(_log) Then ErrorCount = _log.ErrorCount + _log.FatalCount
                             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("RanWithErrors"))
                             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CanBeStopped"))
                             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsStopping"))
@@ -307,7 +308,7 @@ Partial Public Class MakePreparationWindow
         ElseIf CanBeStopped Then
             ' This only sets the flag. The run stops when AutomationMaker checks it, and
             ' IsStopping stays true until then.
-            If MessageBox.Show(CStr(FindResource("MakePreparationConfirmAbortMessage")), CStr(FindResource("MakePreparationConfirmAbortTitle")), MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
+            If System.Windows.MessageBox.Show(CStr(FindResource("MakePreparationConfirmAbortMessage")), CStr(FindResource("MakePreparationConfirmAbortTitle")), MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
                 AutomationMaker.Abort = True
             End If
         End If
@@ -467,7 +468,7 @@ Partial Public Class MakePreparationWindow
 
     Private Sub MakePreparation_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         If CanBeStopped Then
-            MessageBox.Show(CStr(FindResource("MakePreparationCloseImpossibleMessage")), CStr(FindResource("MakePreparationCloseImpossibleTitle")))
+            System.Windows.MessageBox.Show(CStr(FindResource("MakePreparationCloseImpossibleMessage")), CStr(FindResource("MakePreparationCloseImpossibleTitle")))
             e.Cancel = True
         End If
     End Sub
@@ -510,5 +511,20 @@ Partial Public Class MakePreparationWindow
     End Sub
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    ''' <summary>
+    ''' The bindings without a path hand the whole window to their converters, and PropertyChanged
+    ''' does not refresh them, so they are updated here whenever the run state is announced (also
+    ''' from the continuation's thread).
+    ''' </summary>
+    Private Sub RefreshRunStateBindings(sender As Object, e As PropertyChangedEventArgs) Handles Me.PropertyChanged
+        If e.PropertyName <> "CanBeStarted" Then Exit Sub
+        Dispatcher.InvokeAsync(Sub()
+                                   For Each element As FrameworkElement In {CBRunCurrentItemOnly, CBSafeMode, TBSafeMode, ShowLog}
+                                       System.Windows.Data.BindingOperations.GetBindingExpressionBase(element, VisibilityProperty)?.UpdateTarget()
+                                       System.Windows.Data.BindingOperations.GetBindingExpressionBase(element, IsEnabledProperty)?.UpdateTarget()
+                                   Next
+                               End Sub)
+    End Sub
 
 End Class

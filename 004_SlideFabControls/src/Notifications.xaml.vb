@@ -18,7 +18,17 @@ Public Class Notifications
         Set(value As LicenseValidation)
             SetValue(_LicenseValidation, value)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("LicenseValidation"))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("HasNotifications"))
         End Set
+    End Property
+
+    ''' <summary>
+    ''' True while no valid licence is known, so the hosts open their notification area.
+    ''' </summary>
+    Public ReadOnly Property HasNotifications As Boolean
+        Get
+            Return IsNothing(LicenseValidation) OrElse LicenseValidation.LicenseValidatedInternal.ResultType <> Licensee.LicenseActionResultType.Valid
+        End Get
     End Property
 
     Public Sub New()
@@ -48,4 +58,23 @@ Public Class Notifications
         End Try
     End Sub
 
+End Class
+
+''' <summary>
+''' Shows a notification while the licence state (the result type of the last licence action)
+''' is one of the names the parameter lists, comma-separated.
+''' </summary>
+Public Class LicenseStateToVisibilityConverter
+    Implements System.Windows.Data.IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
+        Dim validation = TryCast(value, LicenseValidation)
+        If IsNothing(validation) OrElse IsNothing(validation.LicenseValidatedInternal) Then Return Visibility.Collapsed
+        Dim states = CStr(parameter).Split(","c)
+        Return If(states.Contains(validation.LicenseValidatedInternal.ResultType.ToString), Visibility.Visible, Visibility.Collapsed)
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
+        Throw New NotSupportedException()
+    End Function
 End Class

@@ -1,8 +1,10 @@
 ''' <summary>
 ''' Shared wrappers over My.Settings. Every setter calls Save at once, so assigning several
-''' properties writes the user settings file once per assignment.
+''' properties writes the user settings file once per assignment. LicenseKey and
+''' AutoCheckForUpdates come from SlideFabLogic's settings.
 ''' </summary>
 Public Class ProjectSettings
+    Inherits SlideFabLogic.ProjectSettings
     Public Shared Property Multipane As Boolean
         Get
             Return My.Settings.Multipane

@@ -74,6 +74,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
         ' Notifications and the ReferenceEdit controls are XAML elements, so they can only be used
         ' after InitializeComponent.
         Notifications.Locale = locale
+        Notifications.LicenseValidation = licenseValidation
         ShapeSource.Host = Me
         ShapeCondition.Host = Me
         SlideLoopCount.Host = Me
@@ -92,6 +93,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
         AddHandler SlideCondition.GotFocus, AddressOf ReferenceEditGotFocusAction
         AddHandler SlideNotes.GotFocus, AddressOf ReferenceEditGotFocusAction
         AddHandler ShapeSource.RangeValidityChanged, AddressOf ShapeSource_RangeValidityChanged
+        ShapeSource.CustomRangeValidityCheckSet = AddressOf CustomRangeValidity_ShapeSource
         AddHandler ScaleX.GotFocus, AddressOf ReferenceEditGotFocusAction
         AddHandler ScaleY.GotFocus, AddressOf ReferenceEditGotFocusAction
     End Sub
@@ -322,9 +324,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
                 ' AndAlso binds tighter than OrElse. The stored mode is replaced by the shape's
                 ' default when it is PlainText, when it is LinkedElement but the shape is not
                 ' linked, or when it is PowerpointWaterfall but the shape is linked.
-                If ActiveShapeExportMode = SM_Shape.SM_ExportMode.PlainText OrElse
+                If ActiveShapeExportMode = SM_Shape.SM_ExportMode.Text OrElse
                         ActiveShapeExportMode = SM_Shape.SM_ExportMode.LinkedElement AndAlso Not SM_Shape.IsLinkedElement(ActiveShape) OrElse
-                        ActiveShapeExportMode = SM_Shape.SM_ExportMode.PowerpointWaterfall AndAlso SM_Shape.IsLinkedElement(ActiveShape) Then
+                        ActiveShapeExportMode = SM_Shape.SM_ExportMode.Chart AndAlso SM_Shape.IsLinkedElement(ActiveShape) Then
                     ActiveShapeExportMode = SM_Shape.GetDefaultExportMode(ActiveShape)
                 End If
 
@@ -877,12 +879,18 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     End Sub
 
     ''' <summary>
-    ''' Plain text, picture, indirect shape and filename share one rule: offered only for shapes
-    ''' that are neither chart, table nor linked element.
+    ''' Plain text, formatted text, picture, indirect shape and filename share one rule: offered
+    ''' only for shapes that are neither chart, table nor linked element.
     ''' </summary>
     Public ReadOnly Property ExportModePlainTextVisibility As Boolean
         Get
             Return Not ActiveShapeHasChart AndAlso Not ActiveShapeHasTable AndAlso Not ActiveShapeHasLinkedElement
+        End Get
+    End Property
+
+    Public ReadOnly Property ExportModeFormattedTextVisibility As Boolean
+        Get
+            Return ExportModePlainTextVisibility
         End Get
     End Property
 
@@ -953,7 +961,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
 
     Public ReadOnly Property IncludeFormatsVisibility As Boolean
         Get
-            Return ActiveShapeExportMode = SM_Shape.SM_ExportMode.PlainTextWithFormatting OrElse ActiveShapeExportMode = SM_Shape.SM_ExportMode.Picture
+            Return ActiveShapeExportMode = SM_Shape.SM_ExportMode.Text OrElse ActiveShapeExportMode = SM_Shape.SM_ExportMode.Picture
         End Get
     End Property
 
@@ -1003,30 +1011,56 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     End Property
 
     ''' <summary>
-    ''' Selection handlers write the current property value to the tag. The loader reads it back
-    ''' with CInt, so the stored text has to be the enum's number.
+    ''' Selection handlers take the value of the picked combo box item (its Tag), keep it in the
+    ''' property and write it to the tag. The loader reads it back with CInt, so the stored text has
+    ''' to be the enum's number. A selection that only follows the loaded property (the combo boxes
+    ''' are bound to it) already equals it and writes nothing.
     ''' </summary>
+    Private Function PickedValue(sender As Object, current As Integer) As Integer?
+        Dim picked = DirectCast(sender, ComboBox).SelectedValue
+        If IsNothing(picked) OrElse CInt(picked) = current Then Return Nothing
+        Return CInt(picked)
+    End Function
+
     Private Sub SelectResizeMode(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ActiveShapeResizeMode)
+        If Not picked.HasValue Then Exit Sub
+        ActiveShapeResizeMode = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_RESIZEMODE", ActiveShapeResizeMode)
     End Sub
 
     Private Sub SelectExportMode(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ActiveShapeExportMode)
+        If Not picked.HasValue Then Exit Sub
+        ActiveShapeExportMode = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_EXPORTMODE", ActiveShapeExportMode)
     End Sub
 
     Private Sub SelectHorizontalAlignment(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ActiveShapeHorizontalAlignment)
+        If Not picked.HasValue Then Exit Sub
+        ActiveShapeHorizontalAlignment = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_HORIZONTALALIGNMENT", ActiveShapeHorizontalAlignment)
     End Sub
 
     Private Sub SelectVerticalAlignment(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ActiveShapeVerticalAlignment)
+        If Not picked.HasValue Then Exit Sub
+        ActiveShapeVerticalAlignment = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_VERTICALALIGNMENT", ActiveShapeVerticalAlignment)
     End Sub
 
     Private Sub SelectXAnchor(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ActiveShapeScaleXAnchor)
+        If Not picked.HasValue Then Exit Sub
+        ActiveShapeScaleXAnchor = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_SCALEX_ANCHOR", ActiveShapeScaleXAnchor)
     End Sub
 
     Private Sub SelectYAnchor(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ActiveShapeScaleYAnchor)
+        If Not picked.HasValue Then Exit Sub
+        ActiveShapeScaleYAnchor = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_SCALEY_ANCHOR", ActiveShapeScaleYAnchor)
     End Sub
 
@@ -1423,6 +1457,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     End Property
 
     Private Sub SelectChartRangeSortDirectionRowsPrimary(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ChartRangeSortDirectionRowsPrimary)
+        If Not picked.HasValue Then Exit Sub
+        ChartRangeSortDirectionRowsPrimary = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_SORTCHARTSERIESROWSDIRPRIMARY", ChartRangeSortDirectionRowsPrimary)
     End Sub
 
@@ -1438,6 +1475,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     End Property
 
     Private Sub SelectChartRangeSortDirectionColumnsPrimary(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ChartRangeSortDirectionColumnsPrimary)
+        If Not picked.HasValue Then Exit Sub
+        ChartRangeSortDirectionColumnsPrimary = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_SORTCHARTSERIESCOLUMNSDIRPRIMARY", ChartRangeSortDirectionColumnsPrimary)
     End Sub
 
@@ -1551,6 +1591,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     End Property
 
     Private Sub SelectChartRangeSortDirectionRowsSecondary(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ChartRangeSortDirectionRowsSecondary)
+        If Not picked.HasValue Then Exit Sub
+        ChartRangeSortDirectionRowsSecondary = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_SORTCHARTSERIESROWSDIRSECONDARY", ChartRangeSortDirectionRowsSecondary)
     End Sub
 
@@ -1566,6 +1609,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     End Property
 
     Private Sub SelectChartRangeSortDirectionColumnsSecondary(sender As Object, e As RoutedEventArgs)
+        Dim picked = PickedValue(sender, ChartRangeSortDirectionColumnsSecondary)
+        If Not picked.HasValue Then Exit Sub
+        ChartRangeSortDirectionColumnsSecondary = picked.Value
         PowerpointFunctions.WriteTag(ActiveShape, "SLIDEFAB_SORTCHARTSERIESCOLUMNSDIRSECONDARY", ChartRangeSortDirectionColumnsSecondary)
     End Sub
 
@@ -1589,7 +1635,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
             ' Any exception, such as a Nothing ShapeSourceAddress reaching Contains, is caught
             ' below and reported as no problem.
             Select Case ActiveShapeExportMode
-                Case SM_Shape.SM_ExportMode.IndirectShape
+                Case SM_Shape.SM_ExportMode.Shape
                     ' In IndirectShape mode the cell's value must name a shape that exists in the
                     ' workbook.
                     Dim sourceRange As Core.Excel.Range = RangeFunctions.GetRangeFromString(WB, ShapeSourceAddress)

@@ -7,7 +7,19 @@ Public Class SplashScreen
     Inherits RenleDex.WindowLocalizable
 
     Private _licenseValidation As SlideFabLogic.LicenseValidation
+    Public Shared ReadOnly _Version As DependencyProperty = DependencyProperty.Register("Version", GetType(String), GetType(SplashScreen))
+
+    ''' <summary>
+    ''' A dependency property, so a version set after construction still reaches the binding.
+    ''' </summary>
     Public Property Version As String
+        Get
+            Return GetValue(_Version)
+        End Get
+        Set(value As String)
+            SetValue(_Version, value)
+        End Set
+    End Property
 
 
     Public Sub New(locale As String, licenseValidation As SlideFabLogic.LicenseValidation)

@@ -10,23 +10,23 @@ Imports GarveVio.PowerpointFunctions
 Imports Microsoft.Office.Interop.PowerPoint
 Imports SlideFabLogic
 
-Partial Public Class AdvancedOptionsControl
+Partial Public Class Advanced
     Inherits RenleDex.UserControlLocalizable
     Implements INotifyPropertyChanged
 
 
     'Dependency Properties
-    Public Shared ReadOnly _DisableRefresh As DependencyProperty = DependencyProperty.Register("DisableRefresh", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _CreateSections As DependencyProperty = DependencyProperty.Register("CreateSections", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _DecomposeOutput As DependencyProperty = DependencyProperty.Register("DecomposeOutput", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _AlsoSavePDF As DependencyProperty = DependencyProperty.Register("AlsoSavePDF", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _OpenExcelAutomatically As DependencyProperty = DependencyProperty.Register("OpenExcelAutomatically", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _DecomposeOutputFilenameAddress As DependencyProperty = DependencyProperty.Register("DecomposeOutputFilenameAddress", GetType(String), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _ExcludeHiddenSlides As DependencyProperty = DependencyProperty.Register("ExcludeHiddenSlides", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _CustomSortOrder As DependencyProperty = DependencyProperty.Register("CustomSortOrder", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _CustomSortGlobally As DependencyProperty = DependencyProperty.Register("CustomSortGlobally", GetType(Boolean), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _CustomSortOrderDirection As DependencyProperty = DependencyProperty.Register("CustomSortOrderDirection", GetType(ListSortDirection), GetType(AdvancedOptionsControl))
-    Public Shared ReadOnly _CustomSortOrderCellAddress As DependencyProperty = DependencyProperty.Register("CustomSortOrderCellAddress", GetType(String), GetType(AdvancedOptionsControl))
+    Public Shared ReadOnly _DisableRefresh As DependencyProperty = DependencyProperty.Register("DisableRefresh", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _CreateSections As DependencyProperty = DependencyProperty.Register("CreateSections", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _DecomposeOutput As DependencyProperty = DependencyProperty.Register("DecomposeOutput", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _AlsoSavePDF As DependencyProperty = DependencyProperty.Register("AlsoSavePDF", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _OpenExcelAutomatically As DependencyProperty = DependencyProperty.Register("OpenExcelAutomatically", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _DecomposeOutputFilenameAddress As DependencyProperty = DependencyProperty.Register("DecomposeOutputFilenameAddress", GetType(String), GetType(Advanced))
+    Public Shared ReadOnly _ExcludeHiddenSlides As DependencyProperty = DependencyProperty.Register("ExcludeHiddenSlides", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _CustomSortOrder As DependencyProperty = DependencyProperty.Register("CustomSortOrder", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _CustomSortGlobally As DependencyProperty = DependencyProperty.Register("CustomSortGlobally", GetType(Boolean), GetType(Advanced))
+    Public Shared ReadOnly _CustomSortOrderDirection As DependencyProperty = DependencyProperty.Register("CustomSortOrderDirection", GetType(ListSortDirection), GetType(Advanced))
+    Public Shared ReadOnly _CustomSortOrderCellAddress As DependencyProperty = DependencyProperty.Register("CustomSortOrderCellAddress", GetType(String), GetType(Advanced))
 
 
     Public Property LicenseValidation As LicenseValidation
@@ -35,6 +35,11 @@ Partial Public Class AdvancedOptionsControl
 
     Public Event PropertyChanged(obj As Object, pcea As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
     Public Event ReferenceEditGotFocus As EventHandler
+
+    Private _WBCallBack As ExcelCallBackHelper.GetWorkbookDelegate
+    Private _AutoCompleteSuggestionSetCallback As ReferenceEdit.GetAutoCompleteSuggestionSetDelegate
+    Private _PPT As Microsoft.Office.Interop.PowerPoint.Application
+    Private _ExcelSelectionInsert As Action(Of ReferenceEdit)
 
     Public Property RunBeforeClose As SomeSub
     Public Property RunAfterClosedCancelled As SomeSub
@@ -203,6 +208,7 @@ Partial Public Class AdvancedOptionsControl
         Me.LicenseValidation = validation
 
         Me.Notifications.Locale = localeName
+        Me.Notifications.LicenseValidation = validation
         DecomposeOutputFilename.Host = Me
         CustomSortOrderCell.Host = Me
 
@@ -276,9 +282,10 @@ Partial Public Class AdvancedOptionsControl
         CBCreateSections.IsChecked = ReadTag(ActivePresentation, "SLIDEFAB_CREATESECTIONS").Equals(True.ToString)
         CBDecomposeOutput.IsChecked = ReadTag(ActivePresentation, "SLIDEFAB_DECOMPOSEOUTPUT").Equals(True.ToString)
 
-        ' Checked fires on any change to IsChecked, not only on user input. Binding this to True
-        ' checks the global radio, and its handler writes the tag during load. Setting it to False
-        ' unchecks that radio but does not check the local one.
+        ' Checked fires on any change to IsChecked, not only on user input. Binding this checks
+        ' the global or (inverted) the local radio, and its handler writes the same tag back during
+        ' load. Before the control is loaded the handlers write nothing, so the constructor's
+        ' default does not overwrite a stored local sort.
         ExcludeHiddenSlides = (True.ToString = ReadTag(_ActivePresentation, "SLIDEFAB_EXCLUDEHIDDENSLIDES"))
         CustomSortOrder = (True.ToString = ReadTag(_ActivePresentation, "SLIDEFAB_CUSTOMSORTORDER"))
         ' Any value but "False", including a missing tag, counts as global. This matches
@@ -407,6 +414,7 @@ Partial Public Class AdvancedOptionsControl
     ''' Raised for all three properties because GlobalCustomSortEnabled reads this tag directly.
     ''' </summary>
     Private Sub CustomSortGlobally_Checked(sender As Object, e As RoutedEventArgs)
+        If Not IsLoaded Then Exit Sub
         WriteTag(ActivePresentation, "SLIDEFAB_CUSTOMSORTGLOBALLY", True.ToString)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CustomSortGlobally"))
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("GlobalCustomSortAndCreateSectionsEnabled"))
@@ -414,6 +422,7 @@ Partial Public Class AdvancedOptionsControl
     End Sub
 
     Private Sub CustomSortLocally_Checked(sender As Object, e As RoutedEventArgs)
+        If Not IsLoaded Then Exit Sub
         WriteTag(ActivePresentation, "SLIDEFAB_CUSTOMSORTGLOBALLY", False.ToString)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CustomSortGlobally"))
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("GlobalCustomSortAndCreateSectionsEnabled"))

@@ -2,11 +2,11 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media.Animation
-Public Class PreferencesWindow
+Public Class Preferences
     Inherits RenleDex.WindowLocalizable
     Implements INotifyPropertyChanged
 
-    Public Shared ReadOnly _Multipane As DependencyProperty = DependencyProperty.Register("Multipane", GetType(Boolean), GetType(PreferencesWindow))
+    Public Shared ReadOnly _Multipane As DependencyProperty = DependencyProperty.Register("Multipane", GetType(Boolean), GetType(Preferences))
 
     ''' <summary>
     ''' Bindings write through the dependency property and skip this setter, so PropertyChanged
@@ -24,7 +24,7 @@ Public Class PreferencesWindow
     End Property
 
 
-    Public Shared ReadOnly _OutputPresentationPartitionSizeInSlides As DependencyProperty = DependencyProperty.Register("OutputPresentationPartitionSize", GetType(Integer), GetType(PreferencesWindow))
+    Public Shared ReadOnly _OutputPresentationPartitionSizeInSlides As DependencyProperty = DependencyProperty.Register("OutputPresentationPartitionSize", GetType(Integer), GetType(Preferences))
 
     Public Property OutputPresentationPartitionSizeInSlides As Integer
         Get
@@ -37,7 +37,7 @@ Public Class PreferencesWindow
         End Set
     End Property
 
-Public Shared ReadOnly _AutoCheckForUpdates As DependencyProperty = DependencyProperty.Register("AutoCheckForUpdates", GetType(Boolean), GetType(PreferencesWindow))
+Public Shared ReadOnly _AutoCheckForUpdates As DependencyProperty = DependencyProperty.Register("AutoCheckForUpdates", GetType(Boolean), GetType(Preferences))
 
     Public Property AutoCheckForUpdates As Boolean
         Get
@@ -50,7 +50,7 @@ Public Shared ReadOnly _AutoCheckForUpdates As DependencyProperty = DependencyPr
         End Set
     End Property
 
-    Public Shared ReadOnly _RestorePaneVisibility As DependencyProperty = DependencyProperty.Register("RestorePaneVisibility", GetType(Boolean), GetType(PreferencesWindow))
+    Public Shared ReadOnly _RestorePaneVisibility As DependencyProperty = DependencyProperty.Register("RestorePaneVisibility", GetType(Boolean), GetType(Preferences))
 
     Public Property RestorePaneVisibility As Boolean
         Get

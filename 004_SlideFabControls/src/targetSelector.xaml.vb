@@ -18,7 +18,7 @@ Imports GarveVio.MiscFunctions
 Imports GarveVio.ApplicationFunctions
 Imports GarveVio.MarshalHelper
 
-Partial Public Class PreflightControl
+Partial Public Class Preflight
     Inherits RenleDex.UserControlLocalizable
     Implements INotifyPropertyChanged
 
@@ -31,7 +31,7 @@ Partial Public Class PreflightControl
 
     Private busyWindow As BusyWindow
     Private closeSignal As Boolean
-    Private newWindowThread As Threading.Thread
+    Private newWindowThread As System.Threading.Thread
 
     Public Delegate Sub SomeSub()
 
@@ -64,16 +64,16 @@ Partial Public Class PreflightControl
     Public IsAtLeastPowerPoint365or2019 As Boolean
 
     Public Shared ReadOnly _A_Slides As DependencyProperty =
-        DependencyProperty.Register("A_Slides", GetType(List(Of A_Slide)), GetType(PreflightControl))
+        DependencyProperty.Register("A_Slides", GetType(List(Of A_Slide)), GetType(Preflight))
 
     Public Shared ReadOnly _ShowErrorsOnly As DependencyProperty =
-        DependencyProperty.Register("ShowErrorsOnly", GetType(Boolean), GetType(PreflightControl))
+        DependencyProperty.Register("ShowErrorsOnly", GetType(Boolean), GetType(Preflight), New PropertyMetadata(False, AddressOf FilterChanged))
 
     Public Shared ReadOnly _ErrorStringFilterValue As DependencyProperty =
-        DependencyProperty.Register("ErrorStringFilterValue", GetType(String), GetType(PreflightControl))
+        DependencyProperty.Register("ErrorStringFilterValue", GetType(String), GetType(Preflight), New PropertyMetadata(Nothing, AddressOf FilterChanged))
 
     Public Shared ReadOnly _ErrorStringFilterCollection As DependencyProperty =
-    DependencyProperty.Register("ErrorStringFilterCollection", GetType(List(Of String)), GetType(PreflightControl))
+    DependencyProperty.Register("ErrorStringFilterCollection", GetType(List(Of String)), GetType(Preflight))
 
     Public Property A_Slides() As List(Of A_Slide)
         Get
@@ -123,6 +123,30 @@ Partial Public Class PreflightControl
         End Set
     End Property
 
+    Private Shared Sub FilterChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        ' The check box and the combo box write the dependency properties past the setters.
+        DirectCast(d, Preflight).RaiseTreeViewItemVisibleChanged()
+    End Sub
+
+    Private Sub RaiseTreeViewItemVisibleChanged()
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("TreeViewItemVisible"))
+    End Sub
+
+    ''' <summary>
+    ''' The filter the tree rows apply (PreflightTreeViewItemVisibleConverter): a slide, shape or
+    ''' finding row stays visible when it has an error or ShowErrorsOnly is off, and when no error
+    ''' key is picked or its error keys hold the picked one. A new instance per change makes the
+    ''' bindings evaluate again.
+    ''' </summary>
+    Public ReadOnly Property TreeViewItemVisible As Func(Of Object, Boolean)
+        Get
+            Dim errorsOnly As Boolean = ShowErrorsOnly
+            Dim filterValue As String = ErrorStringFilterValue
+            Return Function(item) (Not errorsOnly OrElse item.HasError) AndAlso
+                (String.IsNullOrEmpty(filterValue) OrElse DirectCast(item.GetErrorString, List(Of String)).Contains(filterValue))
+        End Get
+    End Property
+
 
     Public Sub New(ByVal locale As String, p As PowerPoint.Presentation, ByRef licenseValidation As LicenseValidation)
         MyBase.New(locale)
@@ -133,6 +157,8 @@ Partial Public Class PreflightControl
         Me.DataContext = Me
         Me.LicenseValidation = licenseValidation
         Me.Notifications.Locale = locale
+        Me.Notifications.LicenseValidation = licenseValidation
+        DirectCast(Resources("ErrorStringLocalization"), ErrorStringLocalizationStringConverter).Host = Me
         ' Both lists start empty, so the TreeView and combo box bind to a list rather than Nothing
         ' before the first run.
         A_Slides = New List(Of A_Slide)
@@ -156,7 +182,7 @@ Partial Public Class PreflightControl
     ''' window is open.
     ''' </summary>
     Private Sub ThreadStartingpoint()
-        Threading.Thread.CurrentThread.CurrentUICulture = Globalization.CultureInfo.GetCultureInfo(Me.Notifications.Locale)
+        System.Threading.Thread.CurrentThread.CurrentUICulture = Globalization.CultureInfo.GetCultureInfo(Me.Notifications.Locale)
         busyWindow = New BusyWindow(Notifications.Locale, Function() closeSignal) With {
             .Text = CStr(TryFindResource("PreflightInProgress"))
         }
@@ -171,7 +197,7 @@ Partial Public Class PreflightControl
         closeSignal = False
 
         If IsNothing(Me.WB) Then
-            MessageBox.Show(FindResource("MakePreparationWorkbookMissing"))
+            System.Windows.MessageBox.Show(FindResource("MakePreparationWorkbookMissing"))
             Exit Sub
         End If
 
@@ -185,9 +211,9 @@ Partial Public Class PreflightControl
             End Try
         End If
 
-        newWindowThread = New Threading.Thread(AddressOf ThreadStartingpoint)
+        newWindowThread = New System.Threading.Thread(AddressOf ThreadStartingpoint)
         ' WPF windows need an STA thread.
-        newWindowThread.SetApartmentState(Threading.ApartmentState.STA)
+        newWindowThread.SetApartmentState(System.Threading.ApartmentState.STA)
         ' A background thread does not keep the process alive if the host shuts down.
         newWindowThread.IsBackground = True
         newWindowThread.Start()
@@ -335,11 +361,12 @@ Partial Public Class PreflightControl
                             End If
 
 
-                            ' Always uses the shape's first finding, even if another PF_Shape row
+                            ' Uses the clicked finding, or the shape's first one when the shape row
                             ' was clicked. First cannot fail here, because only shapes with at
                             ' least one finding are listed.
-                            If Not IsNothing(workbook) AndAlso Not String.IsNullOrEmpty(newAShape.PFShapes.First.SourceRangeAddress) Then
-                                Dim rng = GetRangeFromString(Me.WB, newAShape.PFShapes.First.SourceRangeAddress)
+                            Dim shownPFShape As PF_Shape = If(oldPFShape, newAShape.PFShapes.First)
+                            If Not IsNothing(workbook) AndAlso Not String.IsNullOrEmpty(shownPFShape.SourceRangeAddress) Then
+                                Dim rng = GetRangeFromString(Me.WB, shownPFShape.SourceRangeAddress)
                                 ScrollToRange(workbook, rng, True)
 
                                 If Not IsNothing(oldPFShape) Then

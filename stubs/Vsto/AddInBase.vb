@@ -1,7 +1,7 @@
 ' Stand-in for the VSTO runtime: Microsoft.Office.Tools.AddInBase, the base of an add-in's ThisAddIn.
 ' The host program plays Office and the VSTO loader: it creates the add-in with the host
 ' application, then calls Start, GetAutomationObject and [Stop], as Office does when it loads the
-' add-in, when a caller reads COMAddIn.Object and when it closes.
+' add-in (its ribbons load before Startup), when a caller reads COMAddIn.Object and when it closes.
 Namespace Microsoft.Office.Tools
 
     Public MustInherit Class AddInBase
@@ -37,9 +37,17 @@ Namespace Microsoft.Office.Tools
             Return Nothing
         End Function
 
-        ''' <summary>Loader: sets the add-in up and raises Startup.</summary>
+        ''' <summary>The add-in's ribbons; none by default.</summary>
+        Protected Overridable Function CreateRibbonObjects() As Ribbon.RibbonBase()
+            Return {}
+        End Function
+
+        ''' <summary>Loader: sets the add-in up, loads its ribbons as Office does, and raises Startup.</summary>
         Public Sub Start()
             Initialize()
+            For Each r In CreateRibbonObjects()
+                r.PerformLoad()
+            Next
             OnStartup()
         End Sub
 

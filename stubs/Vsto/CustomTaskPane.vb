@@ -15,6 +15,7 @@ Namespace Microsoft.Office.Tools
 
         Public ReadOnly Property Control As UserControl
         Public ReadOnly Property Title As String
+        Public Property DockPosition As Microsoft.Office.Core.MsoCTPDockPosition = Microsoft.Office.Core.MsoCTPDockPosition.msoCTPDockPositionRight
 
         Public Property Visible As Boolean
             Get

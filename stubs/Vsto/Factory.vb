@@ -4,6 +4,12 @@ Namespace Microsoft.Office.Tools
 
     Public Class Factory
 
+        Private ReadOnly m_RibbonFactory As New Ribbon.RibbonFactory
+
+        Public Function GetRibbonFactory() As Ribbon.RibbonFactory
+            Return m_RibbonFactory
+        End Function
+
         Public Function CreateCustomTaskPaneCollection() As CustomTaskPaneCollection
             Return New CustomTaskPaneCollection()
         End Function
