@@ -144,20 +144,50 @@ Namespace Microsoft.Office.Core
         Public Property Position As Single
     End Class
 
-    Public Class GradientStops
+    Friend Module StandInItems
+        ''' <summary>The item at a 1-based index, as the PowerPoint and Office collections look it up.</summary>
+        Friend Function ItemAt(Of T)(items As IList(Of T), index As Integer) As T
+            If index < 1 OrElse index > items.Count Then Throw New COMException("Index out of range: " & index)
+            Return items(index - 1)
+        End Function
+    End Module
+
+    ''' <summary>What the stand-ins' collections share: Count and For Each over their items (the
+    ''' stand-in's own base class; each collection keeps its own Item).</summary>
+    Public MustInherit Class StandInCollection(Of T)
         Implements IEnumerable
-        Friend ReadOnly List As New List(Of GradientStop)
+        ''' <summary>The items: a list of the collection's own, or the one its owner hands in.</summary>
+        Friend ReadOnly List As List(Of T)
+        Private ReadOnly loopOverCopy As Boolean
+
+        ''' <param name="loopOverCopy">For Each runs over a copy, so the loop may close or delete items.</param>
+        Friend Sub New(Optional list As List(Of T) = Nothing, Optional loopOverCopy As Boolean = False)
+            Me.List = If(list, New List(Of T))
+            Me.loopOverCopy = loopOverCopy
+        End Sub
+
+        ''' <summary>The items in order; a collection that reads its source afresh on each use overrides it.</summary>
+        Friend Overridable Function All() As IList(Of T)
+            Return List
+        End Function
 
         Public ReadOnly Property Count As Integer
             Get
-                Return List.Count
+                Return All().Count
             End Get
         End Property
 
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return If(loopOverCopy, All().ToList, All()).GetEnumerator()
+        End Function
+    End Class
+
+    Public Class GradientStops
+        Inherits StandInCollection(Of GradientStop)
+
         Default Public ReadOnly Property Item(Index As Integer) As GradientStop
             Get
-                If Index < 1 OrElse Index > List.Count Then Throw New COMException("Index out of range: " & Index)
-                Return List(Index - 1)
+                Return ItemAt(List, Index)
             End Get
         End Property
 
@@ -170,10 +200,6 @@ Namespace Microsoft.Office.Core
         Public Sub Delete(Optional Index As Integer = -1)
             List.RemoveAt(If(Index < 1, List.Count, Index) - 1)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A COM add-in as the host lists it: ProgId, connection state, automation object.</summary>
@@ -186,14 +212,7 @@ Namespace Microsoft.Office.Core
     End Class
 
     Public Class COMAddIns
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of COMAddIn)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of COMAddIn)
 
         ''' <summary>By 1-based index or by ProgId, as the host's collection.</summary>
         Default Public ReadOnly Property Item(Index As Object) As COMAddIn
@@ -203,18 +222,12 @@ Namespace Microsoft.Office.Core
                     If found Is Nothing Then Throw New COMException("COM add-in not found: " & CStr(Index))
                     Return found
                 End If
-                Dim i As Integer = CInt(Index)
-                If i < 1 OrElse i > List.Count Then Throw New COMException("Index out of range: " & i)
-                Return List(i - 1)
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
 
         Public Sub Update()
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>Formatting of one character.</summary>
@@ -384,18 +397,9 @@ Namespace Microsoft.Office.Core
         Public Property Radius As Single
     End Class
 
-    ''' <summary>Font of a part of a text (Office text model).</summary>
-    Public Class Font2
+    ''' <summary>What the PowerPoint and Office fonts of a text share: name, bold and italic.</summary>
+    Public MustInherit Class FontPart
         Inherits TextPart
-
-        Public Property Size As Single
-            Get
-                Return CSng(If(Store.ReadFormat(PartStart, PartLength, Function(f) f.Size), 0.0F))
-            End Get
-            Set(value As Single)
-                Store.WriteFormat(PartStart, PartLength, Sub(f) f.Size = value)
-            End Set
-        End Property
 
         Public Property Name As String
             Get
@@ -423,6 +427,20 @@ Namespace Microsoft.Office.Core
                 Store.WriteFormat(PartStart, PartLength, Sub(f) f.Italic = IsTrue(value))
             End Set
         End Property
+    End Class
+
+    ''' <summary>Font of a part of a text (Office text model).</summary>
+    Public Class Font2
+        Inherits FontPart
+
+        Public Property Size As Single
+            Get
+                Return CSng(If(Store.ReadFormat(PartStart, PartLength, Function(f) f.Size), 0.0F))
+            End Get
+            Set(value As Single)
+                Store.WriteFormat(PartStart, PartLength, Sub(f) f.Size = value)
+            End Set
+        End Property
 
         ''' <summary>Strike-through as the callers set it (True/False or a tri-state).</summary>
         Public Property StrikeThrough As Object
@@ -444,13 +462,9 @@ Namespace Microsoft.Office.Core
         End Property
     End Class
 
-    ''' <summary>A part of a text (Office text model); TextRange(start, length) gives a sub-part.</summary>
-    Public Class TextRange2
+    ''' <summary>What the PowerPoint and Office text ranges share: their text, start and length.</summary>
+    Public MustInherit Class TextRangePart
         Inherits TextPart
-
-        Friend Sub New(store As TextStore, parentStart As Integer, parentLength As Integer, start As Integer, length As Integer)
-            SetPart(store, parentStart, parentLength, start, length)
-        End Sub
 
         Public Property Text As String
             Get
@@ -478,6 +492,15 @@ Namespace Microsoft.Office.Core
                 Return PartLength
             End Get
         End Property
+    End Class
+
+    ''' <summary>A part of a text (Office text model); TextRange(start, length) gives a sub-part.</summary>
+    Public Class TextRange2
+        Inherits TextRangePart
+
+        Friend Sub New(store As TextStore, parentStart As Integer, parentLength As Integer, start As Integer, length As Integer)
+            SetPart(store, parentStart, parentLength, start, length)
+        End Sub
 
         Public ReadOnly Property Characters(Optional Start As Integer = -1, Optional Length As Integer = -1) As TextRange2
             Get

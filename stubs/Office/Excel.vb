@@ -169,12 +169,11 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbooks
-        Implements IEnumerable
-
-        Friend ReadOnly List As New List(Of Workbook)
+        Inherits Microsoft.Office.Core.StandInCollection(Of Workbook)
         Private ReadOnly _app As Application
 
         Friend Sub New(app As Application)
+            MyBase.New(loopOverCopy:=True)
             _app = app
         End Sub
 
@@ -187,12 +186,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Parent As Object
             Get
                 Return _app
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
             End Get
         End Property
 
@@ -243,10 +236,6 @@ Namespace Microsoft.Office.Interop.Excel
                 wb.Close(False)
             Next
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToList.GetEnumerator
-        End Function
     End Class
 
     Public Class Workbook
@@ -416,7 +405,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>Worksheets, Sheets or Charts of a workbook, read afresh on each use.</summary>
     Public Class Sheets
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of Object)
 
         Private ReadOnly _wb As Workbook
         Private ReadOnly _items As Func(Of List(Of Object))
@@ -425,6 +414,10 @@ Namespace Microsoft.Office.Interop.Excel
             _wb = wb
             _items = items
         End Sub
+
+        Friend Overrides Function All() As IList(Of Object)
+            Return _items()
+        End Function
 
         Public ReadOnly Property Application As Application
             Get
@@ -435,12 +428,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Parent As Object
             Get
                 Return _wb
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items().Count
             End Get
         End Property
 
@@ -459,10 +446,6 @@ Namespace Microsoft.Office.Interop.Excel
             Dim ws As Worksheet = _wb.Wrap(_wb.XL.Worksheets.Add("Sheet" & n))
             _wb.SetActiveSheet(ws)
             Return ws
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items().GetEnumerator
         End Function
     End Class
 
@@ -638,7 +621,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The workbook's defined names, or those of one sheet.</summary>
     Public Class Names
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of Name)
 
         Private ReadOnly _wb As Workbook
         Private ReadOnly _sheet As Worksheet
@@ -649,7 +632,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         ''' <summary>Workbook-level names first, then each sheet's own names as "Sheet!Name".</summary>
-        Friend Function All() As List(Of Name)
+        Friend Overrides Function All() As IList(Of Name)
             Dim result As New List(Of Name)
             If _sheet Is Nothing Then
                 result.AddRange(_wb.XL.DefinedNames.Select(Function(d) New Name(_wb, d, Nothing)))
@@ -661,12 +644,6 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             Return result
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return All().Count
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As Object
             Get
@@ -698,10 +675,6 @@ Namespace Microsoft.Office.Interop.Excel
             Dim d As IXLDefinedName = names.Add(CStr(Name), formula)
             If Not IsOmitted(Visible) Then d.Visible = CBool(Visible)
             Return New Name(_wb, d, _sheet)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return All().GetEnumerator
         End Function
     End Class
 
@@ -785,21 +758,14 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Windows
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of Window)
 
-        Private ReadOnly _list As List(Of Window)
         Private ReadOnly _parent As Object
 
         Friend Sub New(list As List(Of Window), parent As Object)
-            _list = list
+            MyBase.New(list)
             _parent = parent
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As Object
             Get
@@ -809,13 +775,9 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As Window
             Get
-                Return ExcelError.Pick(_list, Index, Function(w) w.Caption)
+                Return ExcelError.Pick(List, Index, Function(w) w.Caption)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator
-        End Function
     End Class
 
     ''' <summary>A workbook's window: no screen here, only its state.</summary>
@@ -896,7 +858,7 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Tables"
     Public Class ListObjects
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of ListObject)
 
         Private ReadOnly _ws As Worksheet
 
@@ -904,7 +866,7 @@ Namespace Microsoft.Office.Interop.Excel
             _ws = ws
         End Sub
 
-        Private Function All() As List(Of ListObject)
+        Friend Overrides Function All() As IList(Of ListObject)
             Return _ws.XL.Tables.Select(Function(t) New ListObject(_ws, t)).ToList
         End Function
 
@@ -914,21 +876,11 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _ws.XL.Tables.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As ListObject
             Get
                 Return ExcelError.Pick(All(), Index, Function(l) l.Name)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return All().GetEnumerator
-        End Function
     End Class
 
     Public Class ListObject
@@ -1056,7 +1008,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class ListColumns
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of ListColumn)
 
         Private ReadOnly _lo As ListObject
 
@@ -1064,7 +1016,7 @@ Namespace Microsoft.Office.Interop.Excel
             _lo = lo
         End Sub
 
-        Private Function All() As List(Of ListColumn)
+        Friend Overrides Function All() As IList(Of ListColumn)
             Return _lo.XL.Fields.OrderBy(Function(f) f.Index).Select(Function(f) New ListColumn(_lo, f)).ToList
         End Function
 
@@ -1074,21 +1026,11 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _lo.XL.Fields.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As ListColumn
             Get
                 Return ExcelError.Pick(All(), Index, Function(c) c.Name)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return All().GetEnumerator
-        End Function
     End Class
 
     Public Class ListColumn
@@ -1185,7 +1127,7 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Pivot tables"
     Public Class PivotTables
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of PivotTable)
 
         Private ReadOnly _ws As Worksheet
 
@@ -1193,15 +1135,9 @@ Namespace Microsoft.Office.Interop.Excel
             _ws = ws
         End Sub
 
-        Private Function All() As List(Of PivotTable)
+        Friend Overrides Function All() As IList(Of PivotTable)
             Return _ws.XL.PivotTables.Select(Function(p) New PivotTable(_ws, p)).ToList
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return All().Count
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As Object
             Get
@@ -1211,10 +1147,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Item(Index As Object) As PivotTable
             Return ExcelError.Pick(All(), Index, Function(p) p.Name)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return All().GetEnumerator
         End Function
     End Class
 
@@ -1271,26 +1203,14 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class PivotFields
-        Implements IEnumerable
-
-        Private ReadOnly _list As List(Of PivotField)
+        Inherits Microsoft.Office.Core.StandInCollection(Of PivotField)
 
         Friend Sub New(list As List(Of PivotField))
-            _list = list
+            MyBase.New(list)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-
         Public Function Item(Index As Object) As PivotField
-            Return ExcelError.Pick(_list, Index, Function(f) f.Name)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator
+            Return ExcelError.Pick(List, Index, Function(f) f.Name)
         End Function
     End Class
 
@@ -1360,26 +1280,14 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class PivotItems
-        Implements IEnumerable
-
-        Private ReadOnly _list As List(Of PivotItem)
+        Inherits Microsoft.Office.Core.StandInCollection(Of PivotItem)
 
         Friend Sub New(list As List(Of PivotItem))
-            _list = list
+            MyBase.New(list)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-
         Public Function Item(Index As Object) As Object
-            Return ExcelError.Pick(_list, Index, Function(p) p.Name)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator
+            Return ExcelError.Pick(List, Index, Function(p) p.Name)
         End Function
     End Class
 
@@ -1516,38 +1424,28 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class SeriesCollection
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of Series)
 
         Private ReadOnly _chart As Chart
-        Private ReadOnly _list As New List(Of Series)
 
         Friend Sub New(c As Chart)
+            MyBase.New(loopOverCopy:=True)
             _chart = c
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-
         Public Function Item(Index As Object) As Series
-            Return ExcelError.Pick(_list, Index, Function(s) s.Name)
+            Return ExcelError.Pick(List, Index, Function(s) s.Name)
         End Function
 
         Public Function NewSeries() As Series
-            Dim s As New Series(_chart, "Series" & (_list.Count + 1))
-            _list.Add(s)
+            Dim s As New Series(_chart, "Series" & (List.Count + 1))
+            List.Add(s)
             Return s
         End Function
 
         Friend Sub Remove(s As Series)
-            _list.Remove(s)
+            List.Remove(s)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.ToList.GetEnumerator
-        End Function
     End Class
 
     Public Class Series
@@ -1583,25 +1481,14 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Points
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of Point)
+        Inherits Microsoft.Office.Core.StandInCollection(Of Point)
 
         Friend Sub New(list As List(Of Point))
-            _list = list
+            MyBase.New(list)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-
         Public Function Item(Index As Object) As Point
-            Return _list(CInt(Index) - 1)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator
+            Return List(CInt(Index) - 1)
         End Function
     End Class
 
@@ -1667,21 +1554,10 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class ChartGroups
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of ChartGroup)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits Microsoft.Office.Core.StandInCollection(Of ChartGroup)
 
         Public Function Item(Index As Object) As ChartGroup
             Return List(CInt(Index) - 1)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
         End Function
     End Class
 
@@ -1690,25 +1566,14 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class CategoryCollection
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of ChartCategory)
+        Inherits Microsoft.Office.Core.StandInCollection(Of ChartCategory)
 
         Friend Sub New(list As List(Of ChartCategory))
-            _list = list
+            MyBase.New(list)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-
         Public Function Item(Index As Object) As ChartCategory
-            Return _list(CInt(Index) - 1)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator()
+            Return List(CInt(Index) - 1)
         End Function
     End Class
 
@@ -1717,7 +1582,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class ChartObjects
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of ChartObject)
 
         Private ReadOnly _ws As Worksheet
 
@@ -1725,15 +1590,9 @@ Namespace Microsoft.Office.Interop.Excel
             _ws = ws
         End Sub
 
-        Private Function All() As List(Of ChartObject)
+        Friend Overrides Function All() As IList(Of ChartObject)
             Return _ws.ShapeList.Where(Function(s) s.ChartObjectValue IsNot Nothing).Select(Function(s) s.ChartObjectValue).ToList
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return All().Count
-            End Get
-        End Property
 
         Public Function Item(Index As Object) As ChartObject
             Return ExcelError.Pick(All(), Index, Function(c) c.Name)
@@ -1744,10 +1603,6 @@ Namespace Microsoft.Office.Interop.Excel
             shp.Name = "Chart " & _ws.ShapeList.Count
             shp.ChartObjectValue = New ChartObject(shp)
             Return shp.ChartObjectValue
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return All().GetEnumerator
         End Function
     End Class
 
@@ -1822,19 +1677,14 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Shapes
-        Implements IEnumerable
+        Inherits Microsoft.Office.Core.StandInCollection(Of Shape)
 
         Private ReadOnly _ws As Worksheet
 
         Friend Sub New(ws As Worksheet)
+            MyBase.New(ws.ShapeList, loopOverCopy:=True)
             _ws = ws
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _ws.ShapeList.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As Object
             Get
@@ -1851,10 +1701,6 @@ Namespace Microsoft.Office.Interop.Excel
             shp.Name = "Rectangle " & (_ws.ShapeList.Count + 1)
             _ws.ShapeList.Add(shp)
             Return shp
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _ws.ShapeList.ToList.GetEnumerator
         End Function
     End Class
 

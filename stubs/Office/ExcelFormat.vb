@@ -227,28 +227,17 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Hyperlinks
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of Hyperlink)
+        Inherits Microsoft.Office.Core.StandInCollection(Of Hyperlink)
 
         Friend Sub New(list As List(Of Hyperlink))
-            _list = list
+            MyBase.New(list)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As Hyperlink
             Get
-                Return _list(CInt(Index) - 1)
+                Return List(CInt(Index) - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator
-        End Function
     End Class
 
     Public Class Hyperlink
@@ -394,24 +383,13 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class ColorStops
-        Implements IEnumerable
-        Private ReadOnly _list As New List(Of ColorStop)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
+        Inherits Microsoft.Office.Core.StandInCollection(Of ColorStop)
 
         Default Public ReadOnly Property Item(Index As Object) As ColorStop
             Get
-                Return _list(CInt(Index) - 1)
+                Return List(CInt(Index) - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator
-        End Function
     End Class
 
     Public Class ColorStop

@@ -388,17 +388,11 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function ClearContents() As Object
-            For Each c As IXLCell In AllCells()
-                c.Clear(XLClearOptions.Contents)
-            Next
-            Return True
+            Return ClearCells(XLClearOptions.Contents)
         End Function
 
         Public Function ClearComments() As Object
-            For Each c As IXLCell In AllCells()
-                c.Clear(XLClearOptions.Comments)
-            Next
-            Return True
+            Return ClearCells(XLClearOptions.Comments)
         End Function
 
         Public Function ClearNotes() As Object
@@ -411,8 +405,12 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function Clear() As Object
+            Return ClearCells(XLClearOptions.All)
+        End Function
+
+        Private Function ClearCells(what As XLClearOptions) As Object
             For Each c As IXLCell In AllCells()
-                c.Clear(XLClearOptions.All)
+                c.Clear(what)
             Next
             Return True
         End Function

@@ -185,28 +185,17 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>Some shapes, as Paste hands them back.</summary>
     Public Class ShapeRange
-        Implements IEnumerable
-        Friend ReadOnly List As List(Of Shape)
+        Inherits StandInCollection(Of Shape)
 
         Friend Sub New(shapes As IEnumerable(Of Shape))
-            List = shapes.ToList()
+            MyBase.New(shapes.ToList())
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As Shape
             Get
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>The data of a chart. Activate opens it as a workbook of a new Excel stand-in
@@ -329,24 +318,13 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>The points of a series (Count as set through Values).</summary>
     Public Class Points
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Point)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of Point)
 
         Default Public ReadOnly Property Item(Index As Integer) As Point
             Get
-                Return Presentations.ItemAt(List, Index)
+                Return ItemAt(List, Index)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A series of a chart; Formula is its =SERIES(name,x,y,n) text.</summary>
@@ -369,22 +347,17 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>The series of a chart, by 1-based index.</summary>
     Public Class SeriesCollection
-        Implements IEnumerable
+        Inherits StandInCollection(Of Series)
         Private ReadOnly chart As Chart
 
         Friend Sub New(chart As Chart)
+            MyBase.New(chart.SeriesList)
             Me.chart = chart
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return chart.SeriesList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Series
             Get
-                Return Presentations.ItemAt(chart.SeriesList, CInt(Index))
+                Return ItemAt(chart.SeriesList, CInt(Index))
             End Get
         End Property
 
@@ -392,10 +365,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Dim s As New Series With {.Owner = chart}
             chart.SeriesList.Add(s)
             Return s
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return chart.SeriesList.GetEnumerator()
         End Function
     End Class
 
@@ -413,24 +382,13 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class CategoryCollection
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of ChartCategory)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of ChartCategory)
 
         Default Public ReadOnly Property Item(Index As Integer) As ChartCategory
             Get
-                Return Presentations.ItemAt(List, Index)
+                Return ItemAt(List, Index)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     Public Class ChartGroup
@@ -444,24 +402,13 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class ChartGroups
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of ChartGroup)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of ChartGroup)
 
         Default Public ReadOnly Property Item(Index As Object) As ChartGroup
             Get
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A chart: its series, groups, axes, title and data; nothing is drawn.</summary>

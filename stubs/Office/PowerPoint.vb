@@ -98,8 +98,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>The open presentations, by 1-based index or by name.</summary>
     Public Class Presentations
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Presentation)
+        Inherits StandInCollection(Of Presentation)
         Private ReadOnly app As Application
         Private untitled As Integer
 
@@ -110,12 +109,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public ReadOnly Property Application As Application
             Get
                 Return app
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
             End Get
         End Property
 
@@ -149,15 +142,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             p.IsReadOnly = [ReadOnly] = MsoTriState.msoTrue
             List.Add(p)
             Return p
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
-
-        Friend Shared Function ItemAt(Of T)(items As IList(Of T), index As Integer) As T
-            If index < 1 OrElse index > items.Count Then Throw New COMException("Index out of range: " & index)
-            Return items(index - 1)
         End Function
     End Class
 
@@ -276,24 +260,13 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class DocumentWindows
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of DocumentWindow)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of DocumentWindow)
 
         Default Public ReadOnly Property Item(Index As Integer) As DocumentWindow
             Get
-                Return Presentations.ItemAt(List, Index)
+                Return ItemAt(List, Index)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>Tags: name/value pairs; names are kept in upper case and looked up without case.
@@ -336,11 +309,11 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Sub
 
         Public Function Name(Index As Integer) As String
-            Return Presentations.ItemAt(Names, Index)
+            Return ItemAt(Names, Index)
         End Function
 
         Public Function Value(Index As Integer) As String
-            Return Presentations.ItemAt(Values, Index)
+            Return ItemAt(Values, Index)
         End Function
 
         Friend Sub CopyTo(target As Tags)
@@ -367,14 +340,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class Designs
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Design)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of Design)
 
         Default Public ReadOnly Property Item(Index As Object) As Design
             Get
@@ -383,7 +349,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                     If d Is Nothing Then Throw New COMException("Design not found: " & CStr(Index))
                     Return d
                 End If
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
 
@@ -395,10 +361,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 List.Add(d)
             End If
             Return d
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
         End Function
     End Class
 
@@ -451,11 +413,11 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Property
 
         Public Function Name(sectionIndex As Integer) As String
-            Return Presentations.ItemAt(Starts, sectionIndex).SectionName
+            Return ItemAt(Starts, sectionIndex).SectionName
         End Function
 
         Public Function FirstSlide(sectionIndex As Integer) As Integer
-            Return Presentations.ItemAt(Starts, sectionIndex).SlideIndex
+            Return ItemAt(Starts, sectionIndex).SlideIndex
         End Function
 
         ''' <summary>Starts a section at the slide; slides before the first section get a
@@ -470,19 +432,12 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>The slides of a presentation, by 1-based index.</summary>
     Public Class Slides
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Slide)
+        Inherits StandInCollection(Of Slide)
         Private ReadOnly pres As Presentation
 
         Friend Sub New(pres As Presentation)
             Me.pres = pres
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As Presentation
             Get
@@ -497,7 +452,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                     If s Is Nothing Then Throw New COMException("Slide not found: " & CStr(Index))
                     Return s
                 End If
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
 
@@ -552,30 +507,19 @@ Namespace Microsoft.Office.Interop.PowerPoint
             List.Insert(Math.Max(0, Math.Min(index - 1, List.Count)), s)
             pres.Saved = MsoTriState.msoFalse
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>Some slides; acts for its first slide where a single slide is meant.</summary>
     Public Class SlideRange
-        Implements IEnumerable
-        Friend ReadOnly List As List(Of Slide)
+        Inherits StandInCollection(Of Slide)
 
         Friend Sub New(slides As IEnumerable(Of Slide))
-            List = slides.ToList()
+            MyBase.New(slides.ToList())
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As Slide
             Get
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
 
@@ -608,10 +552,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 s.Delete()
             Next
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
     Public Class SlideShowTransition
@@ -736,19 +676,13 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>The shapes of a slide (or notes page), by 1-based index or by name, in z-order.</summary>
     Public Class Shapes
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Shape)
+        Inherits StandInCollection(Of Shape)
         Private ReadOnly slide As Slide
 
         Friend Sub New(slide As Slide)
+            MyBase.New(loopOverCopy:=True)
             Me.slide = slide
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As Object
             Get
@@ -763,7 +697,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                     If s Is Nothing Then Throw New COMException("The item with the specified name wasn't found: " & CStr(Index))
                     Return s
                 End If
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
 
@@ -831,35 +765,20 @@ Namespace Microsoft.Office.Interop.PowerPoint
             s.Name = "Placeholder " & s.Id
             Return s
         End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class Placeholders
-        Implements IEnumerable
-        Private ReadOnly list As List(Of Shape)
+        Inherits StandInCollection(Of Shape)
 
         Friend Sub New(shapes As IEnumerable(Of Shape))
-            list = shapes.ToList()
+            MyBase.New(shapes.ToList())
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Integer) As Shape
             Get
-                Return Presentations.ItemAt(list, Index)
+                Return ItemAt(List, Index)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return list.GetEnumerator()
-        End Function
     End Class
 
     Public Class PlaceholderFormat
@@ -1042,9 +961,9 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Sub
     End Class
 
-    ''' <summary>The text frame of a shape (PowerPoint text model).</summary>
-    Public Class TextFrame
-        Private ReadOnly shape As Shape
+    ''' <summary>What TextFrame and TextFrame2 share: whether their shape holds text, and its wrapping.</summary>
+    Public MustInherit Class TextFrameBase
+        Protected ReadOnly shape As Shape
 
         Friend Sub New(shape As Shape)
             Me.shape = shape
@@ -1055,6 +974,24 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 Return If(shape.Text.Text.Length > 0, MsoTriState.msoTrue, MsoTriState.msoFalse)
             End Get
         End Property
+
+        Public Property WordWrap As MsoTriState
+            Get
+                Return shape.WordWrapValue
+            End Get
+            Set(value As MsoTriState)
+                shape.WordWrapValue = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>The text frame of a shape (PowerPoint text model).</summary>
+    Public Class TextFrame
+        Inherits TextFrameBase
+
+        Friend Sub New(shape As Shape)
+            MyBase.New(shape)
+        End Sub
 
         Public ReadOnly Property TextRange As TextRange
             Get
@@ -1070,30 +1007,15 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 shape.VerticalAnchorValue = value
             End Set
         End Property
-
-        Public Property WordWrap As MsoTriState
-            Get
-                Return shape.WordWrapValue
-            End Get
-            Set(value As MsoTriState)
-                shape.WordWrapValue = value
-            End Set
-        End Property
     End Class
 
     ''' <summary>The text frame of a shape (Office text model); TextRange is an Office TextRange2.</summary>
     Public Class TextFrame2
-        Private ReadOnly shape As Shape
+        Inherits TextFrameBase
 
         Friend Sub New(shape As Shape)
-            Me.shape = shape
+            MyBase.New(shape)
         End Sub
-
-        Public ReadOnly Property HasText As MsoTriState
-            Get
-                Return If(shape.Text.Text.Length > 0, MsoTriState.msoTrue, MsoTriState.msoFalse)
-            End Get
-        End Property
 
         Public ReadOnly Property TextRange As TextRange2
             Get
@@ -1109,53 +1031,17 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 shape.AutoSizeValue = value
             End Set
         End Property
-
-        Public Property WordWrap As MsoTriState
-            Get
-                Return shape.WordWrapValue
-            End Get
-            Set(value As MsoTriState)
-                shape.WordWrapValue = value
-            End Set
-        End Property
     End Class
 
     ''' <summary>A part of a shape's text (PowerPoint text model).</summary>
     Public Class TextRange
-        Inherits TextPart
+        Inherits TextRangePart
         Private ReadOnly shape As Shape
 
         Friend Sub New(shape As Shape, parentStart As Integer, parentLength As Integer, start As Integer, length As Integer)
             Me.shape = shape
             SetPart(shape.Text, parentStart, parentLength, start, length)
         End Sub
-
-        Public Property Text As String
-            Get
-                Return PartText
-            End Get
-            Set(value As String)
-                PartText = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Length As Integer
-            Get
-                Return PartLength
-            End Get
-        End Property
-
-        Public ReadOnly Property Start As Integer
-            Get
-                Return PartStart + 1
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return PartLength
-            End Get
-        End Property
 
         Public Function Characters(Optional Start As Integer = -1, Optional Length As Integer = -1) As TextRange
             Return New TextRange(shape, PartStart, PartLength, Start, Length)
@@ -1191,7 +1077,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>Font of a part of a text (PowerPoint text model).</summary>
     Public Class Font
-        Inherits TextPart
+        Inherits FontPart
 
         ''' <summary>Of mixed sizes the first character's is read.</summary>
         Public Property Size As Single
@@ -1200,33 +1086,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             End Get
             Set(value As Single)
                 Store.WriteFormat(PartStart, PartLength, Sub(f) f.Size = value)
-            End Set
-        End Property
-
-        Public Property Name As String
-            Get
-                Return CStr(Store.ReadFormat(PartStart, PartLength, Function(f) f.Name))
-            End Get
-            Set(value As String)
-                Store.WriteFormat(PartStart, PartLength, Sub(f) f.Name = value)
-            End Set
-        End Property
-
-        Public Property Bold As MsoTriState
-            Get
-                Return Tri(Store.ReadFormat(PartStart, PartLength, Function(f) f.Bold))
-            End Get
-            Set(value As MsoTriState)
-                Store.WriteFormat(PartStart, PartLength, Sub(f) f.Bold = IsTrue(value))
-            End Set
-        End Property
-
-        Public Property Italic As MsoTriState
-            Get
-                Return Tri(Store.ReadFormat(PartStart, PartLength, Function(f) f.Italic))
-            End Get
-            Set(value As MsoTriState)
-                Store.WriteFormat(PartStart, PartLength, Sub(f) f.Italic = IsTrue(value))
             End Set
         End Property
 
@@ -1303,7 +1162,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Property
 
         Public Function Cell(Row As Integer, Column As Integer) As Cell
-            Return Presentations.ItemAt(Presentations.ItemAt(CellRows, Row), Column)
+            Return ItemAt(ItemAt(CellRows, Row), Column)
         End Function
 
         Friend ReadOnly Property ColumnCount As Integer
@@ -1356,7 +1215,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
 
         Default Public ReadOnly Property Item(Index As Integer) As Row
             Get
-                Dim cells = Presentations.ItemAt(table.CellRows, Index)
+                Dim cells = ItemAt(table.CellRows, Index)
                 Return New Row With {.Remover = Sub() table.CellRows.Remove(cells)}
             End Get
         End Property
@@ -1411,14 +1270,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class AddIns
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of AddIn)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Inherits StandInCollection(Of AddIn)
 
         Default Public ReadOnly Property Item(Index As Object) As AddIn
             Get
@@ -1427,13 +1279,9 @@ Namespace Microsoft.Office.Interop.PowerPoint
                     If a Is Nothing Then Throw New COMException("Add-in not found: " & CStr(Index))
                     Return a
                 End If
-                Return Presentations.ItemAt(List, CInt(Index))
+                Return ItemAt(List, CInt(Index))
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

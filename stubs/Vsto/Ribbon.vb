@@ -156,7 +156,8 @@ Namespace Microsoft.Office.Tools.Ribbon
         Public ReadOnly Property Items As New List(Of RibbonControl)
     End Class
 
-    Public Class RibbonToggleButton
+    ''' <summary>What the toggle button and the check box share (the stand-in's own base class).</summary>
+    Public MustInherit Class RibbonCheckable
         Inherits RibbonControl
         Public Property Checked As Boolean
 
@@ -167,14 +168,12 @@ Namespace Microsoft.Office.Tools.Ribbon
         End Sub
     End Class
 
-    Public Class RibbonCheckBox
-        Inherits RibbonControl
-        Public Property Checked As Boolean
+    Public Class RibbonToggleButton
+        Inherits RibbonCheckable
+    End Class
 
-        Public Overrides Sub PerformClick()
-            Checked = Not Checked
-            MyBase.PerformClick()
-        End Sub
+    Public Class RibbonCheckBox
+        Inherits RibbonCheckable
     End Class
 
     Public Class RibbonDropDownItem
