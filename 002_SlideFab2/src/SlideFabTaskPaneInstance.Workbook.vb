@@ -25,6 +25,12 @@ Partial Public Class SlideFabTaskPaneInstance
         AM.WBCallBack = wbCallBack
         Advanced.WBCallBack = wbCallBack
         Preflight.WBCallBack = wbCallBack
+        ' The reference fields suggest the workbook's tables, their columns and its names.
+        AutoCompleteSuggestionSet = RenleDex.ReferenceEdit.GetAutoCompleteSuggestionSet(workbook)
+        Dim suggestions As RenleDex.ReferenceEdit.GetAutoCompleteSuggestionSetDelegate = Function() AutoCompleteSuggestionSet
+        SS.AutoCompleteSuggestionSetCallback = suggestions
+        AM.AutoCompleteSuggestionSetCallback = suggestions
+        Advanced.AutoCompleteSuggestionSetCallback = suggestions
         SS.SetRangeValidityCheck(m_RangeValidityCheck)
         AM.SetRangeValidityCheck(m_RangeValidityCheck)
         Advanced.SetRangeValidityCheck(m_RangeValidityCheck)
@@ -32,6 +38,7 @@ Partial Public Class SlideFabTaskPaneInstance
         AM.PPT = Globals.ThisAddIn.Application
         Advanced.PPT = Globals.ThisAddIn.Application
         Preflight.PPT = Globals.ThisAddIn.Application
+        Preflight.IsAtLeastPowerPoint365or2019 = IsAtLeastOffice365or2019
         AM.ActivePresentation = Pres
     End Sub
 

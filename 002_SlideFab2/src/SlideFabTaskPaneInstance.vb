@@ -690,7 +690,11 @@ Partial Public Class SlideFabTaskPaneInstance
             Release(xls)
         End If
         If Success Then
+            ' A path chosen relative stays relative under the workbook's new name.
+            Dim relative As Boolean = FileFunctions.IsPathRelative(ExcelSourcePathHandling.Path)
             ExcelSourcePathHandling.Path = WB.FullName
+            If relative Then ExcelSourcePathHandling.MakePathRelative()
+            WorkbookName = WB.Name
             PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILENAMEABSOLUTE", ExcelSourcePathHandling.AbsolutePath)
             PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILENAMERELATIVE", ExcelSourcePathHandling.RelativePath)
             PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_EXCELFILEPATHSELECTMODERELATIVE", FileFunctions.IsPathRelative(ExcelSourcePathHandling.Path).ToString())
