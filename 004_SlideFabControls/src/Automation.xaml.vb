@@ -224,6 +224,7 @@ GetType(Automation))
 
         ' This is raised here because edits made through the binding skip the property setter.
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ModelBaseAndVariantNotNullRequired"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PivotFilterVisibility"))
 
     End Sub
 

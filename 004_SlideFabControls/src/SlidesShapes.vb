@@ -67,10 +67,10 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
         ActiveShapeVerticalAlignment = 0
         ' The four sort lists must exist before ActiveShapes is first assigned, because its setter
         ' calls Clear on them and would throw on Nothing.
-        ChartRangeSortSeriesColumnsCollectionPrimary = New List(Of String)
-        ChartRangeSortSeriesRowsCollectionPrimary = New List(Of String)
-        ChartRangeSortSeriesColumnsCollectionSecondary = New List(Of String)
-        ChartRangeSortSeriesRowsCollectionSecondary = New List(Of String)
+        ChartRangeSortSeriesColumnsCollectionPrimary = New ObservableCollection(Of String)
+        ChartRangeSortSeriesRowsCollectionPrimary = New ObservableCollection(Of String)
+        ChartRangeSortSeriesColumnsCollectionSecondary = New ObservableCollection(Of String)
+        ChartRangeSortSeriesRowsCollectionSecondary = New ObservableCollection(Of String)
         ' Notifications and the ReferenceEdit controls are XAML elements, so they can only be used
         ' after InitializeComponent.
         Notifications.Locale = locale
@@ -204,7 +204,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     ''' </summary>
     Private ActiveSlide As Core.PowerPoint.Slide
     ''' <summary>
-    ''' Chart found for the shape source in Chart mode, otherwise Nothing; the chart visibility
+    ''' Chart found for the shape source in Excel chart mode, otherwise Nothing; the chart visibility
     ''' properties read it.
     ''' </summary>
     Private cha As Core.Excel.Chart
@@ -286,7 +286,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
             _ActiveShapes = value
             ' Sort state from the previous selection is cleared first. The lists are emptied in
             ' place, so the instances created in the constructor stay the ones the combo boxes are
-            ' bound to.
+            ' bound to. The previous shape is let go first, so the sort combo boxes that this empties
+            ' write no empty sort tag to it.
+            ActiveShape = Nothing
             chartHasCategoryAxis = False
             ChartRangeSortSeriesColumnsPrimary = Nothing
             ChartRangeSortSeriesRowsPrimary = Nothing
@@ -395,9 +397,9 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
                 ' selection when the mode is not Chart or the lookup fails.
                 cha = Nothing
 
-                ' Series and category lists are built only in Chart mode, and only when the source
+                ' Series and category lists are built only in Excel chart mode, and only when the source
                 ' address resolves to a chart in the workbook.
-                If ActiveShapeExportMode = SM_Shape.SM_ExportMode.Chart Then
+                If ActiveShapeExportMode = SM_Shape.SM_ExportMode.ExcelChart Then
                     cha = RangeFunctions.GetChartFromString(WB, ShapeSourceAddress)
 
                     If Not IsNothing(cha) Then
@@ -983,20 +985,20 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     ''' </summary>
     Public ReadOnly Property ChartColumnHandlingVisibility As Boolean
         Get
-            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.Chart) AndAlso Not chartHasCategoryLikeValueAxis
+            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.ExcelChart) AndAlso Not chartHasCategoryLikeValueAxis
         End Get
     End Property
 
     Public ReadOnly Property ChartRowHandlingVisibility As Boolean
         Get
-            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.Chart) AndAlso Not chartHasCategoryLikeValueAxis
+            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.ExcelChart) AndAlso Not chartHasCategoryLikeValueAxis
         End Get
     End Property
 
     Public ReadOnly Property ChartHandlingVisibilityPrimary As Boolean
         Get
             ' Needs both a plain category axis found by the axis scan and a resolved chart.
-            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.Chart) AndAlso chartHasCategoryAxis AndAlso Not IsNothing(cha)
+            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.ExcelChart) AndAlso chartHasCategoryAxis AndAlso Not IsNothing(cha)
         End Get
     End Property
 
@@ -1006,7 +1008,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     Public ReadOnly Property ChartHandlingVisibilitySecondary As Boolean
         Get
             'secondary just should not appear if chart does not have one
-            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.Chart) AndAlso Not IsNothing(WB) AndAlso Not IsNothing(cha) AndAlso ChartHelper.ChartHasSecondaryAxis(cha)
+            Return ActiveShapeExportMode.Equals(SM_Shape.SM_ExportMode.ExcelChart) AndAlso Not IsNothing(WB) AndAlso Not IsNothing(cha) AndAlso ChartHelper.ChartHasSecondaryAxis(cha)
         End Get
     End Property
 
@@ -1409,12 +1411,12 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
     ''' Bound as ItemsSource. The ActiveShapes setter changes the list in place with Clear and Add
     ''' rather than assigning a new one.
     ''' </summary>
-    Public Shared ReadOnly _ChartRangeSortSeriesColumnsCollectionPrimary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesColumnsCollectionPrimary", GetType(List(Of String)), GetType(SlidesShapes))
-    Public Property ChartRangeSortSeriesColumnsCollectionPrimary As List(Of String)
+    Public Shared ReadOnly _ChartRangeSortSeriesColumnsCollectionPrimary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesColumnsCollectionPrimary", GetType(ObservableCollection(Of String)), GetType(SlidesShapes))
+    Public Property ChartRangeSortSeriesColumnsCollectionPrimary As ObservableCollection(Of String)
         Get
             Return GetValue(_ChartRangeSortSeriesColumnsCollectionPrimary)
         End Get
-        Set(value As List(Of String))
+        Set(value As ObservableCollection(Of String))
             SetValue(_ChartRangeSortSeriesColumnsCollectionPrimary, value)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ChartRangeSortSeriesColumnsCollectionPrimary"))
         End Set
@@ -1431,12 +1433,12 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
         End Set
     End Property
 
-    Public Shared ReadOnly _ChartRangeSortSeriesRowsCollectionPrimary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesRowsCollectionPrimary", GetType(List(Of String)), GetType(SlidesShapes))
-    Public Property ChartRangeSortSeriesRowsCollectionPrimary As List(Of String)
+    Public Shared ReadOnly _ChartRangeSortSeriesRowsCollectionPrimary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesRowsCollectionPrimary", GetType(ObservableCollection(Of String)), GetType(SlidesShapes))
+    Public Property ChartRangeSortSeriesRowsCollectionPrimary As ObservableCollection(Of String)
         Get
             Return GetValue(_ChartRangeSortSeriesRowsCollectionPrimary)
         End Get
-        Set(value As List(Of String))
+        Set(value As ObservableCollection(Of String))
             SetValue(_ChartRangeSortSeriesRowsCollectionPrimary, value)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ChartRangeSortSeriesRowsCollectionPrimary"))
         End Set
@@ -1546,12 +1548,12 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
         End Set
     End Property
 
-    Public Shared ReadOnly _ChartRangeSortSeriesColumnsCollectionSecondary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesColumnsCollectionSecondary", GetType(List(Of String)), GetType(SlidesShapes))
-    Public Property ChartRangeSortSeriesColumnsCollectionSecondary As List(Of String)
+    Public Shared ReadOnly _ChartRangeSortSeriesColumnsCollectionSecondary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesColumnsCollectionSecondary", GetType(ObservableCollection(Of String)), GetType(SlidesShapes))
+    Public Property ChartRangeSortSeriesColumnsCollectionSecondary As ObservableCollection(Of String)
         Get
             Return GetValue(_ChartRangeSortSeriesColumnsCollectionSecondary)
         End Get
-        Set(value As List(Of String))
+        Set(value As ObservableCollection(Of String))
             SetValue(_ChartRangeSortSeriesColumnsCollectionSecondary, value)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ChartRangeSortSeriesColumnsCollectionSecondary"))
         End Set
@@ -1568,12 +1570,12 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
         End Set
     End Property
 
-    Public Shared ReadOnly _ChartRangeSortSeriesRowsCollectionSecondary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesRowsCollectionSecondary", GetType(List(Of String)), GetType(SlidesShapes))
-    Public Property ChartRangeSortSeriesRowsCollectionSecondary As List(Of String)
+    Public Shared ReadOnly _ChartRangeSortSeriesRowsCollectionSecondary As DependencyProperty = DependencyProperty.Register("ChartRangeSortSeriesRowsCollectionSecondary", GetType(ObservableCollection(Of String)), GetType(SlidesShapes))
+    Public Property ChartRangeSortSeriesRowsCollectionSecondary As ObservableCollection(Of String)
         Get
             Return GetValue(_ChartRangeSortSeriesRowsCollectionSecondary)
         End Get
-        Set(value As List(Of String))
+        Set(value As ObservableCollection(Of String))
             SetValue(_ChartRangeSortSeriesRowsCollectionSecondary, value)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ChartRangeSortSeriesRowsCollectionSecondary"))
         End Set
@@ -1642,7 +1644,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
                     If IsNothing(sourceRange) OrElse IsNothing(RangeFunctions.GetShapeFromString(WB, sourceRange.Value2)) Then
                         Return New Tuple(Of ReferenceEdit.StatusItem, String)(-1, CStr(TryFindResource("ReferenceEditShapeWarningFalseReference")))
                     End If
-                Case SM_Shape.SM_ExportMode.Chart
+                Case SM_Shape.SM_ExportMode.ExcelChart
                     ' A chart source must contain "!" and resolve to a chart. Uniqueness is
                     ' checked only when something follows the "!".
                     If Not ShapeSourceAddress.Contains("!") OrElse IsNothing(RangeFunctions.GetChartFromString(WB, ShapeSourceAddress)) Then

@@ -440,8 +440,12 @@ Partial Public Class Advanced
         End Set
     End Property
 
+    ''' <summary>
+    ''' The item raises Selected before the list box hands its value to CustomSortOrderDirection, so
+    ''' the picked item's own direction is stored, as its number.
+    ''' </summary>
     Private Sub SelectCustomSortOrderDirection(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        WriteTag(ActivePresentation, "SLIDEFAB_CUSTOMSORTORDERDIRECTION", CustomSortOrderDirection)
+        WriteTag(ActivePresentation, "SLIDEFAB_CUSTOMSORTORDERDIRECTION", CInt(DirectCast(sender, ListBoxItem).Tag))
     End Sub
 
     Public Property CustomSortOrderCellAddress As String
