@@ -1,5 +1,3 @@
-Imports System.Windows.Documents
-
 Namespace BalloonTipAdorning
 
     ''' <summary>

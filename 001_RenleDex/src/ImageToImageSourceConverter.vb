@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Windows.Data
 Imports GarveVio
 
 ''' <summary>

@@ -1,6 +1,4 @@
 Imports System.Globalization
-Imports System.Windows.Data
-Imports System.Windows.Media.Imaging
 
 ''' <summary>
 ''' The converters of MakePreparation.xaml. The bindings without a path hand over the whole

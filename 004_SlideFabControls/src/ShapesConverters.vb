@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Windows.Data
 
 ''' <summary>
 ''' Turns True into False and back (Shapes.xaml: BooleanInvert, BoolInvert).
