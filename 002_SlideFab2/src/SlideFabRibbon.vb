@@ -341,16 +341,16 @@ Public Class SlideFabRibbon
 
     Public Sub SBExcelSelect_SetOpen()
         SBExcelSelect.Label = My.Resources.SlideFabRibbonButtonOpenExcel_Open
-        Dim FolderImage As System.Drawing.Image = My.Resources.folder_open
+        Dim FolderImage As Drawing.Image = My.Resources.folder_open
         ' The icon colour marks the state: black is replaced with (69, 251, 181) when open and
         ' with (255, 145, 140) when closed.
-        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(System.Drawing.Color.Black, System.Drawing.Color.FromArgb(69, 251, 181), ListColors(FolderImage)))
+        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(Drawing.Color.Black, Drawing.Color.FromArgb(69, 251, 181), ListColors(FolderImage)))
     End Sub
 
     Public Sub SBExcelSelect_SetClosed()
         SBExcelSelect.Label = My.Resources.SlideFabRibbonButtonOpenExcel_Closed
-        Dim FolderImage As System.Drawing.Image = My.Resources.folder
-        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(System.Drawing.Color.Black, System.Drawing.Color.FromArgb(255, 145, 140), ListColors(FolderImage)))
+        Dim FolderImage As Drawing.Image = My.Resources.folder
+        SBExcelSelect.Image = ReplaceColors(FolderImage, PrepareColorReplacement(Drawing.Color.Black, Drawing.Color.FromArgb(255, 145, 140), ListColors(FolderImage)))
     End Sub
 
     Public Sub Enable()

@@ -388,7 +388,7 @@ Partial Public Class SlideFabTaskPaneInstance
         ' visibility, whatever caused it.
         Globals.Ribbons.SlideFabRibbon.TBSlidesShapes.Checked = PaneSlidesShapes.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEISLIDESSHAPES", PaneSlidesShapes.Visible.ToString())
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEISLIDESSHAPES", PaneSlidesShapes.Visible)
         End If
 
         If PaneSlidesShapes.Visible Then
@@ -398,7 +398,7 @@ Partial Public Class SlideFabTaskPaneInstance
     Private Sub PaneAutomation_VisibleChanged(sender As Object, e As EventArgs)
         Globals.Ribbons.SlideFabRibbon.TBAutomation.Checked = PaneAutomation.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEAUTOMATION", PaneAutomation.Visible.ToString())
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEAUTOMATION", PaneAutomation.Visible)
         End If
 
         If PaneAutomation.Visible Then
@@ -408,7 +408,7 @@ Partial Public Class SlideFabTaskPaneInstance
     Private Sub PaneAdvanced_VisibleChanged(sender As Object, e As EventArgs)
         Globals.Ribbons.SlideFabRibbon.TBAdvanced.Checked = PaneAdvanced.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEINPUTOUTPUT", PaneAdvanced.Visible.ToString())
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEINPUTOUTPUT", PaneAdvanced.Visible)
         End If
 
         If PaneAdvanced.Visible Then
@@ -420,7 +420,7 @@ Partial Public Class SlideFabTaskPaneInstance
     Private Sub PanePreflight_VisibleChanged(sender As Object, e As EventArgs)
         Globals.Ribbons.SlideFabRibbon.TBPreflight.Checked = PanePreflight.Visible
         If Pres IsNot Nothing Then
-            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEPREFLIGHT", PanePreflight.Visible.ToString())
+            PowerpointFunctions.WriteTag(Pres, "SLIDEFAB_PANEOPENSTATEPREFLIGHT", PanePreflight.Visible)
         End If
 
         If PanePreflight.Visible Then

@@ -1,10 +1,10 @@
 ''' <summary>
-''' Debug to Fatal rise with severity; None (0) is the enum's default value. Info and Exception are
-''' other names for Information and Error. OK marks a completed step and Start, the same value, the
-''' entry that opens one; both are logged as information.
+''' Debug to Fatal rise with severity; NotDefined (0) is the enum's default value. None, Info and
+''' Exception are other names for NotDefined, Information and Error. OK marks a completed step
+''' and Start, the same value, the entry that opens one; both are logged as information.
 ''' </summary>
 Public Enum LoggingEventType As Integer
-    None = 0
+    NotDefined = 0
     Debug = 1
     Information = 2
     Warning = 3
@@ -14,4 +14,5 @@ Public Enum LoggingEventType As Integer
     Info = Information
     Exception = [Error]
     Start = OK
+    None = NotDefined
 End Enum

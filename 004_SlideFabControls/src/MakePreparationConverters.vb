@@ -1,33 +1,12 @@
 Imports System.Globalization
 
 ''' <summary>
-''' The converters of MakePreparation.xaml. The bindings without a path hand over the whole
-''' window, and the converters read its run state from it.
+''' The converters of MakePreparation.xaml. The previews of Statistics.Images become image sources;
+''' the bindings without a path hand over the whole window, and the converters read its run state
+''' from it.
 ''' </summary>
 Public Class MakePreparationSelectedImageToBrushConverter
-    Implements IValueConverter
-
-    ''' <summary>
-    ''' Turns a preview of Statistics.Images (a System.Drawing.Image) into an image source.
-    ''' </summary>
-    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Dim img = TryCast(value, System.Drawing.Image)
-        If IsNothing(img) Then Return Nothing
-        Dim stream As New IO.MemoryStream
-        img.Save(stream, System.Drawing.Imaging.ImageFormat.Png)
-        stream.Position = 0
-        Dim bitmap As New BitmapImage
-        bitmap.BeginInit()
-        bitmap.CacheOption = BitmapCacheOption.OnLoad
-        bitmap.StreamSource = stream
-        bitmap.EndInit()
-        bitmap.Freeze()
-        Return bitmap
-    End Function
-
-    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Throw New NotSupportedException()
-    End Function
+    Inherits RenleDex.ImageToImageSourceConverter
 End Class
 
 ''' <summary>

@@ -7,14 +7,12 @@ Namespace Core
     ''' mode.
     ''' </summary>
     Public Enum SMExportmode
-        NotSet = SM_Shape.SM_ExportMode.NotSet
         Picture = SM_Shape.SM_ExportMode.Picture
         Table = SM_Shape.SM_ExportMode.Table
         PlainText = SM_Shape.SM_ExportMode.Text
         PlainTextWithFormatting = SM_Shape.SM_ExportMode.Text
         IndirectShape = SM_Shape.SM_ExportMode.Shape
         Thinkcell = SM_Shape.SM_ExportMode.ThinkCell
-        Chart = SM_Shape.SM_ExportMode.Chart
         PowerpointWaterfall = SM_Shape.SM_ExportMode.Chart
         Filename = SM_Shape.SM_ExportMode.Filename
         LinkedElement = SM_Shape.SM_ExportMode.LinkedElement

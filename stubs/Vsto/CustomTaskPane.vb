@@ -10,11 +10,9 @@ Namespace Microsoft.Office.Tools
 
         Friend Sub New(control As UserControl, title As String)
             Me.Control = control
-            Me.Title = title
         End Sub
 
         Public ReadOnly Property Control As UserControl
-        Public ReadOnly Property Title As String
         Public Property DockPosition As Microsoft.Office.Core.MsoCTPDockPosition = Microsoft.Office.Core.MsoCTPDockPosition.msoCTPDockPositionRight
 
         Public Property Visible As Boolean

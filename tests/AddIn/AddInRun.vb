@@ -7,7 +7,7 @@ Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 ''' The add-in loaded as the host example loads it (ThisAddIn on the PowerPoint stand-in, its
 ''' automation object taken as COMAddIn.Object hands it out), with a temp folder holding a workbook
 ''' and a template made for it: variants Data!A2:A4 (1, 2, 3) through the model-base cell Data!B1,
-''' and one slide of text shapes linked to C1 (B1*10), D1 ("Item " and B1) and E1 (B1+100).
+''' C1 = B1*10, D1 = "Item "&amp;B1, E1 = B1+100, and slides of text shapes linked to its cells.
 ''' </summary>
 Public Class AddInRun
     Implements IDisposable
@@ -17,6 +17,7 @@ Public Class AddInRun
     Public ReadOnly AddIn As New SlideFab2.ThisAddIn(New Microsoft.Office.Tools.Factory, PowerPoint)
     Public ReadOnly Api As Object
     Public ReadOnly WorkbookPath As String = Path.Combine(Folder, "model.xlsx")
+    Public ReadOnly TemplatePath As String = Path.Combine(Folder, "template.xml")
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -33,24 +34,31 @@ Public Class AddInRun
         Api = AddIn.GetAutomationObject()
     End Sub
 
-    ''' <summary>Writes the template (with the given presentation tags, name and value in turn) linking its first shapeCount cells of C1:E1.</summary>
-    Public Function Template(shapeCount As Integer, ParamArray tags As String()) As String
-        Dim file As String = Path.Combine(Folder, "template.xml")
-        Dim x = <presentation>
-                    <tag name="SLIDEFAB_VARIANTS" value="Data!$A$2:$A$4"/>
-                    <tag name="SLIDEFAB_MODELBASE" value="Data!$B$1"/>
-                    <%= From i In Enumerable.Range(0, tags.Length \ 2) Select <tag name=<%= tags(2 * i) %> value=<%= tags(2 * i + 1) %>/> %>
-                    <slide>
-                        <%= From c In "CDE".Take(shapeCount) Select
-                            <shape name=<%= c %>>
-                                <tag name="SLIDEFAB_SHAPESOURCE" value=<%= "Data!$" & c & "$1" %>/>
-                                <tag name="SLIDEFAB_EXPORTMODE" value="4"/>
-                                <run>template</run>
-                            </shape> %>
-                    </slide>
-                </presentation>
-        x.Save(file)
-        Return file
+    ''' <summary>Writes the template: the variant tags, then the given presentation tags (name and value in turn) and slides.</summary>
+    Public Function Template(tags As String(), ParamArray slides As XElement()) As String
+        Call <presentation>
+                 <tag name="SLIDEFAB_VARIANTS" value="Data!$A$2:$A$4"/>
+                 <tag name="SLIDEFAB_MODELBASE" value="Data!$B$1"/>
+                 <%= AsTags(tags) %>
+                 <%= slides %>
+             </presentation>.Save(TemplatePath)
+        Return TemplatePath
+    End Function
+
+    ''' <summary>Tags of the given names and values in turn; an enum value is written as its number.</summary>
+    Public Shared Function AsTags(namesAndValues As Object()) As IEnumerable(Of XElement)
+        Return From i In Enumerable.Range(0, namesAndValues.Length \ 2) Let v = namesAndValues(2 * i + 1)
+               Select <tag name=<%= namesAndValues(2 * i) %> value=<%= If(TypeOf v Is [Enum], CInt(v).ToString, v.ToString) %>/>
+    End Function
+
+    ''' <summary>A text box linked in Text mode to a cell of sheet Data (or a full address), with further tags (name and value in turn).</summary>
+    Public Shared Function Linked(cell As String, ParamArray tags As String()) As XElement
+        Return <shape name=<%= cell %>>
+                   <tag name="SLIDEFAB_SHAPESOURCE" value=<%= If(cell.Contains("!"), cell, "Data!" & cell) %>/>
+                   <tag name="SLIDEFAB_EXPORTMODE" value="4"/>
+                   <%= AsTags(tags) %>
+                   <run>template</run>
+               </shape>
     End Function
 
     ''' <summary>Opens a made presentation and returns each slide's shape texts joined by "|".</summary>

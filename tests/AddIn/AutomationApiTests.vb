@@ -15,6 +15,11 @@ Public Class AutomationApiTests
         run.Dispose()
     End Sub
 
+    ''' <summary>A template whose one slide links the first shapeCount cells of C1:E1, with presentation tags (name and value in turn).</summary>
+    Private Function Template(shapeCount As Integer, ParamArray tags As String()) As String
+        Return run.Template(tags, <slide><%= From c In {"C1", "D1", "E1"}.Take(shapeCount) Select AddInRun.Linked(c) %></slide>)
+    End Function
+
     <Fact>
     Public Sub Hello()
         Assert.Equal("Hi", run.Api.Hello())
@@ -23,14 +28,14 @@ Public Class AutomationApiTests
     <Fact>
     Public Sub MakeSlidesFromXlsxPath_MakesOneSlidePerVariantAtTheGivenPath()
         Dim output As String = Path.Combine(run.Folder, "result.xml")
-        run.Api.MakeSlidesFromXlsxPath(run.Template(2), run.WorkbookPath, output)
+        run.Api.MakeSlidesFromXlsxPath(Template(2), run.WorkbookPath, output)
         Assert.Equal(expected, run.Texts(output))
     End Sub
 
     <Fact>
     Public Sub MakeSlidesFromWb_ResolvesARelativeTemplateAgainstTheWorkbookFolder()
         Dim wb = run.OpenWorkbook()
-        run.Template(2)
+        Template(2)
         Dim output As String = Path.Combine(run.Folder, "result.xml")
         run.Api.MakeSlidesFromWb("template.xml", wb, output)
         wb.Close(False)
@@ -48,7 +53,7 @@ Public Class AutomationApiTests
     <InlineData(Nothing, "missing/absolute.xml", "relative.xml", "relative.xml")>
     <InlineData(Nothing, "missing/absolute.xml", "missing/relative.xml", "template2*.xml")>
     Public Sub MakeSlides_SavesAtTheGivenPathOrTheOutputTagsPath(given As String, absolute As String, relative As String, expectedFile As String)
-        Dim p = run.PowerPoint.Presentations.Open(run.Template(2, "SLIDEFAB_POWERPOINTFILENAMEABSOLUTE", Path.Combine(run.Folder, absolute), "SLIDEFAB_POWERPOINTFILENAMERELATIVE", relative))
+        Dim p = run.PowerPoint.Presentations.Open(Template(2, "SLIDEFAB_POWERPOINTFILENAMEABSOLUTE", Path.Combine(run.Folder, absolute), "SLIDEFAB_POWERPOINTFILENAMERELATIVE", relative))
         Dim wb = run.OpenWorkbook()
         If given Is Nothing Then
             run.Api.MakeSlides(p, wb)
@@ -63,7 +68,7 @@ Public Class AutomationApiTests
     <Fact>
     Public Sub UnlicensedRun_FillsOnlyTheFirstTwoLinkedShapesOfASlide()
         Dim output As String = Path.Combine(run.Folder, "result.xml")
-        run.Api.MakeSlidesFromXlsxPath(run.Template(3), run.WorkbookPath, output)
+        run.Api.MakeSlidesFromXlsxPath(Template(3), run.WorkbookPath, output)
         Assert.Equal(expected.Select(Function(t) t & "|template"), run.Texts(output))
     End Sub
 End Class

@@ -35,7 +35,7 @@ Public Class ExportModeRun
                    left=<%= b(0) %> top=<%= b(1) %> width=<%= b(2) %> height=<%= b(3) %>>
                    <tag name="SLIDEFAB_EXPORTMODE" value=<%= CInt(mode) %>/>
                    <%= If(source = "", Nothing, <tag name="SLIDEFAB_SHAPESOURCE" value=<%= "Data!" & source %>/>) %>
-                   <%= From i In Enumerable.Range(0, tags.Length \ 2) Select <tag name=<%= tags(2 * i) %> value=<%= If(TypeOf tags(2 * i + 1) Is [Enum], CInt(tags(2 * i + 1)).ToString, tags(2 * i + 1).ToString) %>/> %>
+                   <%= AddInRun.AsTags(tags) %>
                </shape>
     End Function
 

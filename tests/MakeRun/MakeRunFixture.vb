@@ -8,7 +8,7 @@ Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 ''' <summary>
 ''' A make run on a template and workbook made for one test: the add-in's test run (AddInRun:
 ''' variants Data!A2:A4 = 1, 2, 3 through Data!B1; C1 = B1*10, D1 = "Item "&amp;B1, E1 = B1+100) with
-''' further cells, a template of the given presentation tags and slides, and AutomationMaker.Make
+''' further cells, its template (AddInRun.Template), and AutomationMaker.Make
 ''' called as the COM API calls it, its log kept.
 ''' </summary>
 Public Class MakeRunFixture
@@ -16,7 +16,6 @@ Public Class MakeRunFixture
 
     Public ReadOnly Run As New AddInRun
     Public ReadOnly Log As New log4net.Appender.MemoryAppender
-    Public ReadOnly TemplatePath As String = Path.Combine(Run.Folder, "template.xml")
     Public ReadOnly OutputPath As String = Path.Combine(Run.Folder, "output.xml")
 
     ''' <summary>Sets cells of sheet Data: address and value in turn; a text starting with "=" is a formula.</summary>
@@ -31,33 +30,12 @@ Public Class MakeRunFixture
         End Using
     End Sub
 
-    ''' <summary>Writes the template: the variant tags, then the given presentation tags (name and value in turn) and slides.</summary>
-    Public Sub Template(tags As String(), ParamArray slides As XElement())
-        Dim x = <presentation>
-                    <tag name="SLIDEFAB_VARIANTS" value="Data!$A$2:$A$4"/>
-                    <tag name="SLIDEFAB_MODELBASE" value="Data!$B$1"/>
-                    <%= From i In Enumerable.Range(0, tags.Length \ 2) Select <tag name=<%= tags(2 * i) %> value=<%= tags(2 * i + 1) %>/> %>
-                    <%= slides %>
-                </presentation>
-        x.Save(TemplatePath)
-    End Sub
-
-    ''' <summary>A text box linked in Text mode to a cell of sheet Data (or a full address), with further tags (name and value in turn).</summary>
-    Public Shared Function Linked(cell As String, ParamArray tags As String()) As XElement
-        Return <shape name=<%= cell %>>
-                   <tag name="SLIDEFAB_SHAPESOURCE" value=<%= If(cell.Contains("!"), cell, "Data!" & cell) %>/>
-                   <tag name="SLIDEFAB_EXPORTMODE" value="4"/>
-                   <%= From i In Enumerable.Range(0, tags.Length \ 2) Select <tag name=<%= tags(2 * i) %> value=<%= tags(2 * i + 1) %>/> %>
-                   <run>template</run>
-               </shape>
-    End Function
-
     ''' <summary>Makes the output as the COM API's MakeSlides does, with the given partition size.</summary>
     Public Function Make(Optional partitionSize As Integer = 100) As String
         Dim repository = log4net.LogManager.CreateRepository(Guid.NewGuid.ToString)
         log4net.Config.BasicConfigurator.Configure(repository, Log)
         Dim logger As New AltaVel.HSLogger(log4net.LogManager.GetLogger(repository.Name, "MakeRun"))
-        Dim p As PowerPoint.Presentation = Run.PowerPoint.Presentations.Open(TemplatePath)
+        Dim p As PowerPoint.Presentation = Run.PowerPoint.Presentations.Open(Run.TemplatePath)
         Dim wb = Run.OpenWorkbook()
         Dim am As New AutomationMaker(p.Application.Version, True, New LicenseValidation) With {.OutputPresentationPartitionSizeInSlides = partitionSize}
         am.Make(p, wb, False, logger, Dispatcher.CurrentDispatcher, OutputPath)
@@ -68,7 +46,7 @@ Public Class MakeRunFixture
 
     ''' <summary>Runs the preflight on the template for the workbook's current state (one pass).</summary>
     Public Function PreFlight() As List(Of PF_Presentation)
-        Dim p As PowerPoint.Presentation = Run.PowerPoint.Presentations.Open(TemplatePath)
+        Dim p As PowerPoint.Presentation = Run.PowerPoint.Presentations.Open(Run.TemplatePath)
         Dim am As New AutomationMaker(p.Application.Version, True, New LicenseValidation)
         Return am.PreFlight(p, Run.OpenWorkbook(), True)
     End Function

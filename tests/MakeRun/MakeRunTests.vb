@@ -1,5 +1,5 @@
 Imports System.IO
-Imports SlideFab.Tests.MakeRunFixture
+Imports SlideFab.Tests.AddInRun
 Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 
 ''' <summary>
@@ -29,23 +29,23 @@ Public Class MakeRunTests
     <Fact>
     Public Sub AVariantWhoseConditionIsNotTrueMakesNoSlides()
         f.Cells("F1", "=B1<>2")
-        f.Template({"SLIDEFAB_VARIANTCONDITION", "Data!$F$1"}, <slide><%= Linked("C1") %></slide>)
+        f.Run.Template({"SLIDEFAB_VARIANTCONDITION", "Data!$F$1"}, <slide><%= Linked("C1") %></slide>)
         Assert.Equal({"10", "30"}, Texts(f.Make()))
     End Sub
 
+    ''' <summary>Each line of a macro tag reaches Application.Run, before and after each variant's assignment.</summary>
     <Fact>
     Public Sub MacrosTheHostCannotRunAreLoggedAndTheRunGoesOn()
-        f.Template({"SLIDEFAB_CODEBEFOREASSIGNMENT", "Before", "SLIDEFAB_CODEAFTERASSIGNMENT", "After 1,2"}, <slide><%= Linked("C1") %></slide>)
+        f.Run.Template({"SLIDEFAB_CODEBEFOREASSIGNMENT", "Before" & vbCrLf & "Second", "SLIDEFAB_CODEAFTERASSIGNMENT", "After 1,2"}, <slide><%= Linked("C1") %></slide>)
         Assert.Equal({"10", "20", "30"}, Texts(f.Make()))
         Dim errors = f.Logged(log4net.Core.Level.Error).Where(Function(m) m.Contains("Error running VBA code")).ToArray
-        Assert.Equal(3, errors.Count(Function(m) m.Contains("'model.xlsx'!Before")))
-        Assert.Equal(3, errors.Count(Function(m) m.Contains("'model.xlsx'!After")))
+        Assert.Equal({3, 3, 3}, {"Before", "Second", "After"}.Select(Function(n) errors.Count(Function(m) m.Contains("'model.xlsx'!" & n))))
     End Sub
 
     <Fact>
     Public Sub ALoopedSlideIsMadeOncePerIterationAndDeletedForACountOfZero()
         f.Cells("F1", "=B1&""-""&G1", "H1", "=B1-1")
-        f.Template(noTags, <slide>
+        f.Run.Template(noTags, <slide>
                                <tag name="SLIDEFAB_SLIDELOOPITERATOR" value="Data!$G$1"/>
                                <tag name="SLIDEFAB_SLIDELOOPCOUNT" value="Data!$H$1"/>
                                <%= Linked("F1") %>
@@ -57,7 +57,7 @@ Public Class MakeRunTests
     <Fact>
     Public Sub SlideAndShapeConditions()
         f.Cells("F1", "=B1<>2")
-        f.Template(noTags,
+        f.Run.Template(noTags,
                    <slide><tag name="SLIDEFAB_SLIDECONDITION" value="Data!$F$1"/><%= Linked("C1") %></slide>,
                    <slide>
                        <%= Linked("C1", "SLIDEFAB_SHAPECONDITION", "Data!$F$1") %>
@@ -68,7 +68,7 @@ Public Class MakeRunTests
 
     <Fact>
     Public Sub NotesGoIntoTheNotesPagesBodyPlaceholder()
-        f.Template(noTags, <slide>
+        f.Run.Template(noTags, <slide>
                                <tag name="SLIDEFAB_SLIDENOTES" value="Data!$D$1"/>
                                <%= Linked("C1") %>
                                <notes><shape type="Placeholder" placeholder="Body"><run>notes</run></shape></notes>
@@ -83,41 +83,42 @@ Public Class MakeRunTests
     <InlineData("1", New String() {"20", "10", "30"})>
     Public Sub CustomSortOrderSortsBySortCellValue(direction As String, expected As String())
         f.Cells("I1", "=IF(B1=1,9,IF(B1=2,10,1))")
-        f.Template({"SLIDEFAB_CUSTOMSORTORDER", "True", "SLIDEFAB_CUSTOMSORTORDERDIRECTION", direction, "SLIDEFAB_CUSTOMSORTORDERDIRECTIONCELL", "Data!$I$1"},
+        f.Run.Template({"SLIDEFAB_CUSTOMSORTORDER", "True", "SLIDEFAB_CUSTOMSORTORDERDIRECTION", direction, "SLIDEFAB_CUSTOMSORTORDERDIRECTIONCELL", "Data!$I$1"},
                    <slide><%= Linked("C1") %></slide>)
         Assert.Equal(expected, Texts(f.Make()))
     End Sub
 
     <Fact>
     Public Sub EachVariantStartsASectionNamedAfterIt()
-        f.Template({"SLIDEFAB_CREATESECTIONS", "True"}, <slide><%= Linked("C1") %></slide>, <slide><%= Linked("D1") %></slide>)
+        f.Run.Template({"SLIDEFAB_CREATESECTIONS", "True"}, <slide><%= Linked("C1") %></slide>, <slide><%= Linked("D1") %></slide>)
         Dim sections = Open(f.Make()).SectionProperties
         Assert.Equal({"1", "2", "3"}, Enumerable.Range(1, sections.Count).Select(Function(i) sections.Name(i)))
         Assert.Equal({1, 3, 5}, Enumerable.Range(1, sections.Count).Select(Function(i) sections.FirstSlide(i)))
     End Sub
 
     <Fact>
-    Public Sub DecompositionWritesOneFilePerVariantNamedByTheFileNameCell()
+    Public Sub DecompositionWritesOneFilePerVariantNamedByTheFileNameCellEachWithAPdfCopy()
         f.Cells("J1", "=""part""&B1")
-        f.Template({"SLIDEFAB_DECOMPOSEOUTPUT", "True", "SLIDEFAB_DECOMPOSEOUTPUTFILENAME", "Data!$J$1"}, <slide><%= Linked("C1") %></slide>)
+        f.Run.Template({"SLIDEFAB_DECOMPOSEOUTPUT", "True", "SLIDEFAB_DECOMPOSEOUTPUTFILENAME", "Data!$J$1", "SLIDEFAB_ALSOSAVEPDF", "True"}, <slide><%= Linked("C1") %></slide>)
         Assert.Equal({"10", "20", "30"}, Texts(f.Make()))
         Assert.Equal({"10"}, Texts(Path.Combine(f.Run.Folder, "part1.pptx")))
         Assert.Equal({"20"}, Texts(Path.Combine(f.Run.Folder, "part2.pptx")))
         Assert.Equal({"30"}, Texts(Path.Combine(f.Run.Folder, "part3.pptx")))
+        Assert.Equal({"part1.pdf", "part2.pdf", "part3.pdf"}, Directory.GetFiles(f.Run.Folder, "*.pdf").Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n))
     End Sub
 
     <Fact>
-    Public Sub APdfCopyIsSavedBesideEachDecomposedFile()
-        f.Cells("J1", "=""part""&B1")
-        f.Template({"SLIDEFAB_DECOMPOSEOUTPUT", "True", "SLIDEFAB_DECOMPOSEOUTPUTFILENAME", "Data!$J$1", "SLIDEFAB_ALSOSAVEPDF", "True"}, <slide><%= Linked("C1") %></slide>)
+    Public Sub DecompositionWritesTheLastFileWhenTheVariantValueIsEmpty()
+        f.Cells("J1", "part")
+        f.Run.Template({"SLIDEFAB_VARIANTS", "", "SLIDEFAB_DECOMPOSEOUTPUT", "True", "SLIDEFAB_DECOMPOSEOUTPUTFILENAME", "Data!$J$1"}, <slide><%= Linked("C1") %></slide>)
         f.Make()
-        Assert.Equal({"part1.pdf", "part2.pdf", "part3.pdf"}, Directory.GetFiles(f.Run.Folder, "*.pdf").Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n))
+        Assert.Equal({"0"}, Texts(Path.Combine(f.Run.Folder, "part.pptx")))
     End Sub
 
     <Fact>
     Public Sub PartitionsSmallerThanTheSlidesMadeGiveTheSameOutput()
         f.Cells("F1", "=B1&""-""&G1")
-        f.Template(noTags, <slide>
+        f.Run.Template(noTags, <slide>
                                <tag name="SLIDEFAB_SLIDELOOPITERATOR" value="Data!$G$1"/>
                                <tag name="SLIDEFAB_SLIDELOOPCOUNT" value="Data!$B$1"/>
                                <%= Linked("F1") %>
@@ -128,7 +129,7 @@ Public Class MakeRunTests
 
     <Fact>
     Public Sub TheOutputKeepsNoSlideFabTags()
-        f.Template({"SLIDEFAB_CREATESECTIONS", "True"}, <slide><tag name="SLIDEFAB_SLIDENOTES" value="Data!$D$1"/><%= Linked("C1") %><%= Linked("D1") %></slide>)
+        f.Run.Template({"SLIDEFAB_CREATESECTIONS", "True"}, <slide><tag name="SLIDEFAB_SLIDENOTES" value="Data!$D$1"/><%= Linked("C1") %><%= Linked("D1") %></slide>)
         Dim output = Open(f.Make())
         Dim tags As New List(Of PowerPoint.Tags) From {output.Tags}
         For Each s As PowerPoint.Slide In output.Slides

@@ -1,4 +1,4 @@
-Imports SlideFab.Tests.MakeRunFixture
+Imports SlideFab.Tests.AddInRun
 
 ''' <summary>
 ''' AutomationMaker.PreFlight's findings for a template with a non-numeric loop count and shapes
@@ -17,7 +17,7 @@ Public Class PreflightTests
     <Fact>
     Public Sub PreflightReportsTheTemplatesFaults()
         f.Cells("K1", "many")
-        f.Template({}, <slide>
+        f.Run.Template({}, <slide>
                            <tag name="SLIDEFAB_SLIDELOOPITERATOR" value="Data!$G$1"/>
                            <tag name="SLIDEFAB_SLIDELOOPCOUNT" value="Data!$K$1"/>
                            <%= Linked("C1") %>

@@ -1,36 +1,5 @@
-Imports System.IO
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
-
-''' <summary>
-''' Rules of the make run, each through a make run of MakeRunFixture.
-''' </summary>
-<Collection("Statistics")>
-Public Class SlipTests
-    Implements IDisposable
-
-    Private ReadOnly f As New MakeRunFixture
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        f.Dispose()
-    End Sub
-
-    <Fact>
-    Public Sub EachLineOfAMacroTagReachesApplicationRun()
-        f.Template({"SLIDEFAB_CODEBEFOREASSIGNMENT", "First" & vbCrLf & "Second"}, <slide><%= MakeRunFixture.Linked("C1") %></slide>)
-        f.Make()
-        Dim errors = f.Logged(log4net.Core.Level.Error).Where(Function(m) m.Contains("Error running VBA code")).ToArray
-        Assert.Equal({3, 3}, {"First", "Second"}.Select(Function(n) errors.Count(Function(m) m.Contains("'model.xlsx'!" & n))))
-    End Sub
-
-    <Fact>
-    Public Sub DecompositionWritesTheLastFileWhenTheVariantValueIsEmpty()
-        f.Cells("J1", "part")
-        f.Template({"SLIDEFAB_VARIANTS", "", "SLIDEFAB_DECOMPOSEOUTPUT", "True", "SLIDEFAB_DECOMPOSEOUTPUTFILENAME", "Data!$J$1"}, <slide><%= MakeRunFixture.Linked("C1") %></slide>)
-        f.Make()
-        Assert.Equal({"0"}, f.Run.Texts(Path.Combine(f.Run.Folder, "part.pptx")))
-    End Sub
-End Class
 
 ''' <summary>
 ''' The chart data of an Excel chart: its values are copied onto the chart's own sheet, where an
