@@ -201,8 +201,9 @@ Public Class ThisAddIn
 
     Friend Function WorkbookIsOpen(fileName As String) As Boolean
         Dim xls As Excel.Application = GetActiveXls(fileName)
+        Dim found As Boolean = xls IsNot Nothing
         GarveVio.MarshalHelper.Release(xls)
-        Return xls IsNot Nothing
+        Return found
     End Function
 
     ''' <summary>

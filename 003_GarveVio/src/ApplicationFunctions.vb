@@ -60,11 +60,11 @@ Public Module ApplicationFunctions
         Try
             ' For a quoted workbook prefix, the split point is searched only after "'!", so spaces
             ' inside the workbook name do not end the macro name. Example: "'My Book.xlsm'!Macro
-            ' a,b" passes "a,b" as parameters. A leading quote without "'!" falls through to the
-            ' first-space split.
+            ' a,b" gives command "'My Book.xlsm'!Macro" and parameters " a,b". A leading quote
+            ' without "'!" falls through to the first-space split.
             If command.StartsWith("'") AndAlso command.Contains("'!") Then
                 If command.Substring(InStr(command, "'!") + 1).Contains(" ") Then
-                    i = InStr(command.Substring(InStr(command, "'!") + 1), " ") + InStr(command, "'!") + 1
+                    i = InStr(command.Substring(InStr(command, "'!") + 1), " ") + InStr(command, "'!")
                 End If
             ElseIf command.Contains(" ") Then
                 ' InStr is 1-based, so this is the 0-based index of the first space. Example:

@@ -11,47 +11,23 @@ Namespace Microsoft.Office.Core
         msoFalse = 0
         msoCTrue = 1
         msoTriStateMixed = -2
-        msoTriStateToggle = -3
     End Enum
 
     Public Enum MsoAutoSize
-        msoAutoSizeMixed = -2
         msoAutoSizeNone = 0
-        msoAutoSizeShapeToFitText = 1
-        msoAutoSizeTextToFitShape = 2
     End Enum
 
     Public Enum MsoAutoShapeType
-        msoShapeMixed = -2
         msoShapeRectangle = 1
     End Enum
 
     Public Enum MsoShapeType
-        msoShapeTypeMixed = -2
         msoAutoShape = 1
-        msoCallout = 2
         msoChart = 3
-        msoComment = 4
-        msoFreeform = 5
-        msoGroup = 6
-        msoEmbeddedOLEObject = 7
-        msoFormControl = 8
-        msoLine = 9
-        msoLinkedOLEObject = 10
-        msoLinkedPicture = 11
-        msoOLEControlObject = 12
         msoPicture = 13
         msoPlaceholder = 14
-        msoTextEffect = 15
-        msoMedia = 16
         msoTextBox = 17
-        msoScriptAnchor = 18
         msoTable = 19
-        msoCanvas = 20
-        msoDiagram = 21
-        msoInk = 22
-        msoInkComment = 23
-        msoSmartArt = 24
     End Enum
 
     Public Enum MsoZOrderCmd
@@ -59,62 +35,37 @@ Namespace Microsoft.Office.Core
         msoSendToBack = 1
         msoBringForward = 2
         msoSendBackward = 3
-        msoBringInFrontOfText = 4
-        msoSendBehindText = 5
     End Enum
 
     Public Enum MsoTextOrientation
-        msoTextOrientationMixed = -2
         msoTextOrientationHorizontal = 1
-        msoTextOrientationUpward = 2
-        msoTextOrientationDownward = 3
-        msoTextOrientationVerticalFarEast = 4
-        msoTextOrientationVertical = 5
-        msoTextOrientationHorizontalRotatedFarEast = 6
     End Enum
 
     Public Enum MsoVerticalAnchor
-        msoVerticalAnchorMixed = -2
         msoAnchorTop = 1
-        msoAnchorTopBaseline = 2
         msoAnchorMiddle = 3
         msoAnchorBottom = 4
-        msoAnchorBottomBaseLine = 5
     End Enum
 
     Public Enum MsoLineDashStyle
-        msoLineDashStyleMixed = -2
         msoLineSolid = 1
-        msoLineSquareDot = 2
         msoLineRoundDot = 3
         msoLineDash = 4
         msoLineDashDot = 5
         msoLineDashDotDot = 6
-        msoLineLongDash = 7
         msoLineLongDashDot = 8
-        msoLineSysDash = 10
-        msoLineSysDot = 11
         msoLineSysDashDot = 12
     End Enum
 
     Public Enum MsoGradientStyle
-        msoGradientMixed = -2
         msoGradientHorizontal = 1
-        msoGradientVertical = 2
-        msoGradientDiagonalUp = 3
-        msoGradientDiagonalDown = 4
         msoGradientFromCorner = 5
-        msoGradientFromTitle = 6
         msoGradientFromCenter = 7
     End Enum
 
     Public Enum MsoLineStyle
-        msoLineStyleMixed = -2
         msoLineSingle = 1
         msoLineThinThin = 2
-        msoLineThinThick = 3
-        msoLineThickThin = 4
-        msoLineThickBetweenThin = 5
     End Enum
 
     Public Enum XlChartType
@@ -130,7 +81,6 @@ Namespace Microsoft.Office.Core
 
     Public Enum MsoPictureCompress
         msoPictureCompressDocDefault = -1
-        msoPictureCompressFalse = 0
         msoPictureCompressTrue = 1
     End Enum
 
@@ -208,7 +158,6 @@ Namespace Microsoft.Office.Core
         Public Property Description As String
         Public Property Connect As Boolean
         Public Property [Object] As Object
-        Public Property Guid As String
     End Class
 
     Public Class COMAddIns
@@ -377,7 +326,6 @@ Namespace Microsoft.Office.Core
 
         Public Property TintAndShade As Single
         Public Property Brightness As Single
-        Public Property ObjectThemeColor As Integer
     End Class
 
     Public Class FillFormat
@@ -531,14 +479,10 @@ Namespace Microsoft.Office.Core
 
     Public Enum MsoCTPDockPosition
         msoCTPDockPositionLeft = 0
-        msoCTPDockPositionTop = 1
         msoCTPDockPositionRight = 2
-        msoCTPDockPositionBottom = 3
-        msoCTPDockPositionFloating = 4
     End Enum
 
     Public Enum RibbonControlSize
-        RibbonControlSizeRegular = 0
         RibbonControlSizeLarge = 1
     End Enum
 

@@ -137,12 +137,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return result
         End Function
 
-        Public Function Union(Arg1 As Range, Arg2 As Range, ParamArray more() As Object) As Range
-            Dim all As Range() = {Arg1, Arg2}.Concat(more.OfType(Of Range)).ToArray
-            If all.Any(Function(r) r.Sheet IsNot Arg1.Sheet) Then Throw ExcelError.Create("Method 'Union' of object '_Application' failed")
-            Return New Range(Arg1.Sheet, all.SelectMany(Function(r) r.Blocks).ToArray)
-        End Function
-
         ''' <summary>
         ''' The stand-in cannot run VBA, so every macro fails as one Excel cannot find.
         ''' </summary>
@@ -155,10 +149,6 @@ Namespace Microsoft.Office.Interop.Excel
             For Each wb As Workbook In Workbooks.List
                 wb.XL.RecalculateAllFormulas()
             Next
-        End Sub
-
-        Public Sub CalculateFull()
-            Calculate()
         End Sub
 
         Public Sub Quit()
@@ -594,12 +584,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public Function ChartObjects(Optional Index As Object = Nothing) As Object
-            Dim cos As New ChartObjects(Me)
-            If IsOmitted(Index) Then Return cos
-            Return cos.Item(Index)
-        End Function
-
         Public Sub Activate()
             _wb.Activate()
             _wb.SetActiveSheet(Me)
@@ -832,12 +816,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public ReadOnly Property RangeSelection As Range
-            Get
-                Return TryCast(Selection, Range)
-            End Get
-        End Property
-
         ''' <summary>30 rows by 15 columns at 100 % zoom, from the scroll position.</summary>
         Public ReadOnly Property VisibleRange As Range
             Get
@@ -918,12 +896,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public ReadOnly Property DisplayName As String
-            Get
-                Return XL.Name
-            End Get
-        End Property
-
         Public ReadOnly Property Range As Range
             Get
                 Return Block(XL)
@@ -936,21 +908,9 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property ShowTotals As Boolean
-            Get
-                Return XL.ShowTotalsRow
-            End Get
-        End Property
-
         Public ReadOnly Property HeaderRowRange As Range
             Get
                 Return If(XL.ShowHeaderRow, Block(XL.HeadersRow()), Nothing)
-            End Get
-        End Property
-
-        Public ReadOnly Property TotalsRowRange As Range
-            Get
-                Return If(XL.ShowTotalsRow, Block(XL.TotalsRow()), Nothing)
             End Get
         End Property
 
@@ -1461,7 +1421,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property AxisGroup As XlAxisGroup = XlAxisGroup.xlPrimary
         Public Property Values As Object
         Public Property XValues As Object
-        Public Property PlotOrder As Integer = 1
         Public Property ChartType As Integer
         Public Property IsFiltered As Boolean
         Private ReadOnly _points As New List(Of Point)
@@ -1579,31 +1538,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class AxisTitle
         Public Property Caption As String = ""
-    End Class
-
-    Public Class ChartObjects
-        Inherits Microsoft.Office.Core.StandInCollection(Of ChartObject)
-
-        Private ReadOnly _ws As Worksheet
-
-        Friend Sub New(ws As Worksheet)
-            _ws = ws
-        End Sub
-
-        Friend Overrides Function All() As IList(Of ChartObject)
-            Return _ws.ShapeList.Where(Function(s) s.ChartObjectValue IsNot Nothing).Select(Function(s) s.ChartObjectValue).ToList
-        End Function
-
-        Public Function Item(Index As Object) As ChartObject
-            Return ExcelError.Pick(All(), Index, Function(c) c.Name)
-        End Function
-
-        Public Function Add(Left As Double, Top As Double, Width As Double, Height As Double) As ChartObject
-            Dim shp As Shape = New Shapes(_ws).AddShape(1, CSng(Left), CSng(Top), CSng(Width), CSng(Height))
-            shp.Name = "Chart " & _ws.ShapeList.Count
-            shp.ChartObjectValue = New ChartObject(shp)
-            Return shp.ChartObjectValue
-        End Function
     End Class
 
     Public Class ChartObject

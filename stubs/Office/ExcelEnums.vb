@@ -24,15 +24,9 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlCellType
-        xlCellTypeSameValidation = -4175
-        xlCellTypeAllValidation = -4174
-        xlCellTypeSameFormatConditions = -4173
-        xlCellTypeAllFormatConditions = -4172
-        xlCellTypeComments = -4144
         xlCellTypeFormulas = -4123
         xlCellTypeConstants = 2
         xlCellTypeBlanks = 4
-        xlCellTypeLastCell = 11
         xlCellTypeVisible = 12
     End Enum
 
@@ -44,11 +38,9 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlCalculation
         xlCalculationManual = -4135
         xlCalculationAutomatic = -4105
-        xlCalculationSemiautomatic = 2
     End Enum
 
     Public Enum XlWindowState
-        xlMaximized = -4137
         xlMinimized = -4140
         xlNormal = -4143
     End Enum
@@ -61,14 +53,10 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlBordersIndex
-        xlDiagonalDown = 5
-        xlDiagonalUp = 6
         xlEdgeLeft = 7
         xlEdgeTop = 8
         xlEdgeBottom = 9
         xlEdgeRight = 10
-        xlInsideVertical = 11
-        xlInsideHorizontal = 12
     End Enum
 
     Public Enum XlLineStyle
@@ -83,9 +71,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlHAlign
-        xlHAlignGeneral = 1
-        xlHAlignFill = 5
-        xlHAlignCenterAcrossSelection = 7
         xlHAlignCenter = -4108
         xlHAlignDistributed = -4117
         xlHAlignJustify = -4130
@@ -96,14 +81,11 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlVAlign
         xlVAlignBottom = -4107
         xlVAlignCenter = -4108
-        xlVAlignDistributed = -4117
-        xlVAlignJustify = -4130
         xlVAlignTop = -4160
     End Enum
 
     Public Enum XlPattern
         xlPatternSolid = 1
-        xlPatternAutomatic = -4105
         xlPatternNone = -4142
         xlPatternLinearGradient = 4000
         xlPatternRectangularGradient = 4001
@@ -111,8 +93,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlUnderlineStyle
         xlUnderlineStyleSingle = 2
-        xlUnderlineStyleSingleAccounting = 4
-        xlUnderlineStyleDoubleAccounting = 5
         xlUnderlineStyleDouble = -4119
         xlUnderlineStyleNone = -4142
     End Enum
@@ -129,15 +109,10 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlLookAt
         xlWhole = 1
-        xlPart = 2
     End Enum
 
     Public Enum XlChartType
         xlColumnClustered = 51
-        xlLine = 4
-        xlPie = 5
-        xlBarClustered = 57
-        xlCombination = -4111
         xlWaterfall = 119
     End Enum
 

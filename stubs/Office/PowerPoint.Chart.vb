@@ -11,8 +11,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
         ppBorderLeft = 2
         ppBorderBottom = 3
         ppBorderRight = 4
-        ppBorderDiagonalDown = 5
-        ppBorderDiagonalUp = 6
     End Enum
 
     Public Enum XlAxisGroup
@@ -32,29 +30,21 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Enum
 
     Public Enum XlDataLabelsType
-        xlDataLabelsShowNone = -4142
         xlDataLabelsShowValue = 2
-        xlDataLabelsShowPercent = 3
-        xlDataLabelsShowLabel = 4
-        xlDataLabelsShowLabelAndPercent = 5
-        xlDataLabelsShowBubbleSizes = 6
     End Enum
 
     Public Enum PpActionType
-        ppActionMixed = -2
         ppActionNone = 0
         ppActionHyperlink = 7
     End Enum
 
     Public Enum PpUpdateOption
-        ppUpdateOptionMixed = -2
         ppUpdateOptionManual = 1
         ppUpdateOptionAutomatic = 2
     End Enum
 
     Public Enum PpMouseActivation
         ppMouseClick = 1
-        ppMouseOver = 2
     End Enum
 
     ''' <summary>A colour by its RGB value, as the Office core one.</summary>
@@ -76,15 +66,11 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public Property Visible As MsoTriState = MsoTriState.msoTrue
         Public Property Transparency As Single
         Public Property GradientAngle As Single
-        Public ReadOnly Property GradientStyle As MsoGradientStyle
-        Public ReadOnly Property GradientVariant As Integer
 
         Public Sub Solid()
         End Sub
 
         Public Sub TwoColorGradient(Style As MsoGradientStyle, [Variant] As Integer)
-            _GradientStyle = Style
-            _GradientVariant = [Variant]
         End Sub
     End Class
 

@@ -9,39 +9,18 @@ Imports Microsoft.Office.Core
 Namespace Microsoft.Office.Interop.PowerPoint
 
     Public Enum PpPlaceholderType
-        ppPlaceholderMixed = -2
-        ppPlaceholderTitle = 1
         ppPlaceholderBody = 2
-        ppPlaceholderCenterTitle = 3
-        ppPlaceholderSubtitle = 4
-        ppPlaceholderVerticalTitle = 5
-        ppPlaceholderVerticalBody = 6
         ppPlaceholderObject = 7
-        ppPlaceholderChart = 8
         ppPlaceholderBitmap = 9
-        ppPlaceholderMediaClip = 10
-        ppPlaceholderOrgChart = 11
-        ppPlaceholderTable = 12
-        ppPlaceholderSlideNumber = 13
-        ppPlaceholderHeader = 14
-        ppPlaceholderFooter = 15
-        ppPlaceholderDate = 16
-        ppPlaceholderVerticalObject = 17
         ppPlaceholderPicture = 18
     End Enum
 
     Public Enum PpSaveAsFileType
-        ppSaveAsPresentation = 1
-        ppSaveAsTemplate = 5
         ppSaveAsDefault = 11
-        ppSaveAsJPG = 17
-        ppSaveAsPNG = 18
-        ppSaveAsOpenXMLPresentation = 24
         ppSaveAsPDF = 32
     End Enum
 
     Public Enum PpParagraphAlignment
-        ppAlignmentMixed = -2
         ppAlignLeft = 1
         ppAlignCenter = 2
         ppAlignRight = 3
@@ -607,18 +586,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        ''' <summary>The index of the section the slide is in (0 when there are none).</summary>
-        Public ReadOnly Property sectionIndex As Integer
-            Get
-                Dim n As Integer = 0
-                For Each s In pres.Slides.List
-                    If s.SectionName IsNot Nothing Then n += 1
-                    If s Is Me Then Return n
-                Next
-                Return n
-            End Get
-        End Property
-
         Public ReadOnly Property NotesPage As SlideRange
             Get
                 Return New SlideRange({NotesSlide})
@@ -810,7 +777,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Private widthValue, heightValue As Single
         Public Property Rotation As Single
         Public Property Visible As MsoTriState = MsoTriState.msoTrue
-        Public Property AlternativeText As String = ""
         Public Property Title As String = ""
         Public ReadOnly Property Tags As New Tags
         Public Property LockAspectRatio As MsoTriState = MsoTriState.msoFalse

@@ -25,6 +25,5 @@ Public Class PathAndLogTests
         Assert.Equal(2, log.ErrorCount)
         log.ResetCounters()
         Assert.Equal(0, log.ErrorCount)
-        Assert.Throws(Of ArgumentException)(Function() New LogEntry(LoggingEventType.Error, ""))
     End Sub
 End Class

@@ -33,13 +33,14 @@ Public Class MakeRunTests
         Assert.Equal({"10", "30"}, Texts(f.Make()))
     End Sub
 
-    ''' <summary>Each line of a macro tag reaches Application.Run, before and after each variant's assignment.</summary>
+    ''' <summary>Each line of a macro tag reaches Application.Run, before and after each variant's assignment; a quoted workbook's macro name ends before its parameters.</summary>
     <Fact>
     Public Sub MacrosTheHostCannotRunAreLoggedAndTheRunGoesOn()
-        f.Run.Template({"SLIDEFAB_CODEBEFOREASSIGNMENT", "Before" & vbCrLf & "Second", "SLIDEFAB_CODEAFTERASSIGNMENT", "After 1,2"}, <slide><%= Linked("C1") %></slide>)
+        f.Run.Template({"SLIDEFAB_CODEBEFOREASSIGNMENT", "Before" & vbCrLf & "Second", "SLIDEFAB_CODEAFTERASSIGNMENT", "After 1,2" & vbCrLf & "'other book.xlsm'!Other x"}, <slide><%= Linked("C1") %></slide>)
         Assert.Equal({"10", "20", "30"}, Texts(f.Make()))
         Dim errors = f.Logged(log4net.Core.Level.Error).Where(Function(m) m.Contains("Error running VBA code")).ToArray
         Assert.Equal({3, 3, 3}, {"Before", "Second", "After"}.Select(Function(n) errors.Count(Function(m) m.Contains("'model.xlsx'!" & n))))
+        Assert.Equal(3, errors.Count(Function(m) m.Contains("""command"":""'other book.xlsm'!Other""")))
     End Sub
 
     <Fact>

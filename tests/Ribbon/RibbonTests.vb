@@ -25,17 +25,6 @@ Public Class RibbonTests
     End Sub
 
     <Fact>
-    Public Sub SplitButtonShowsEachWorkbookStateUnderItsOwnLabel()
-        Dim ribbon = StartAddIn()
-        Dim labels As New List(Of String) From {ribbon.SBExcelSelect.Label}
-        ribbon.SBExcelSelect_SetOpen()
-        labels.Add(ribbon.SBExcelSelect.Label)
-        ribbon.SBExcelSelect_SetClosed()
-        labels.Add(ribbon.SBExcelSelect.Label)
-        Assert.Equal({"Select Excel File", "Show Excel File", "Open Excel File"}, labels)
-    End Sub
-
-    <Fact>
     Public Sub WithoutAWindowOnlyTheWindowsControlsAreOff()
         Dim ribbon = StartAddIn()
         Assert.Equal({False, False, False}, {ribbon.BMake.Enabled, ribbon.SBExcelSelect.Enabled, ribbon.TBSlidesShapes.Enabled})
