@@ -74,6 +74,14 @@ Public Class ImagePlus
         End Set
     End Property
 
+    Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+        MyBase.OnPropertyChanged(e)
+        If e.Property Is _TargetColor OrElse e.Property Is SourceProperty Then
+            Me.m_BitmapImage = Nothing
+            If e.Property Is _TargetColor Then Me.InvalidateVisual()
+        End If
+    End Sub
+
     Protected Overrides Sub OnRender(dc As Windows.Media.DrawingContext)
 
         ' Without a source or a colour, the normal Image rendering is used.
@@ -94,18 +102,20 @@ Public Class ImagePlus
                     encoder.Frames.Add(BitmapFrame.Create(Me.Source))
                     encoder.Save(ms)
                     bitmapImage = New Drawing.Bitmap(ms)
+                    Dim loadedImage As Drawing.Image = bitmapImage
 
                     ' This runs while ms is still open, because a Bitmap read from a stream needs
                     ' that stream. The WPF colour is copied channel by channel, alpha included.
                     bitmapImage = ImageFunctionality.ReplaceColors(bitmapImage, ImageFunctionality.PrepareColorReplacement(System.Drawing.Color.Black, Drawing.Color.FromArgb(Me.TargetColor.Color.A, Me.TargetColor.Color.R, Me.TargetColor.Color.G, Me.TargetColor.Color.B), ImageFunctionality.ListColors(bitmapImage), 255))
+                    If Not ReferenceEquals(loadedImage, bitmapImage) Then loadedImage.Dispose()
                 End Using
                 m_BitmapImage = converter.Convert(bitmapImage, Nothing, Nothing, Nothing)
+                bitmapImage.Dispose()
 
             End Using
 
         End If
-        ' Draws into the explicit Width and Height, not the arranged size. Both are NaN unless
-        ' they are set.
-        dc.DrawImage(Me.m_BitmapImage, New Windows.Rect(0, 0, Me.Width, Me.Height))
+        ' Draws into the arranged size.
+        dc.DrawImage(Me.m_BitmapImage, New Windows.Rect(Me.RenderSize))
     End Sub
 End Class
