@@ -51,7 +51,7 @@ Public Class LocalizableUserControl
                     ' All replacements are built before anything is removed. An exception,
                     ' such as a missing resource file, is swallowed and leaves the old
                     ' dictionaries in place.
-                    For Each stringResouceDictionary In (control.Resources.MergedDictionaries.Where(Function(r) r.Source.OriginalString.Contains("StringResources.")))
+                    For Each stringResouceDictionary In (control.Resources.MergedDictionaries.Where(Function(r) r.Source IsNot Nothing AndAlso r.Source.OriginalString.Contains("StringResources.")))
                         ' The second-to-last dot segment is the locale. For example,
                         ' "Resources/StringResources.en-US.xaml" gives
                         ' [Resources/StringResources, en-US, xaml], and index 1 becomes the
