@@ -83,7 +83,7 @@ Public Class NamedRangePick
             LBItems.ScrollIntoView(EntriesSelected.First())
 
         Else
-            If (EntriesFiltered.Count > 0) Then LBItems.ScrollIntoView(0)
+            If Not IsNothing(EntriesFiltered) AndAlso EntriesFiltered.Count > 0 Then LBItems.ScrollIntoView(EntriesFiltered.First())
         End If
 
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("EntriesFiltered"))
