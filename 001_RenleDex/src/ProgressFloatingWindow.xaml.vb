@@ -14,6 +14,7 @@ Public Class ProgressFloatingWindow
         Set(value As Integer)
             SetValue(_Maximum, value)
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Maximum"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ProgressPercent"))
             ' Running an empty handler at Background priority waits until pending higher-priority
             ' work, such as bindings and rendering, is done, so the bar repaints while the caller
             ' keeps the UI thread busy.
@@ -28,6 +29,7 @@ Public Class ProgressFloatingWindow
         Set(value As Integer)
             SetValue(_Minimum, value)
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Minimum"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ProgressPercent"))
             Dispatcher.Invoke(AddressOf DoEventsHandler, Threading.DispatcherPriority.Background)
         End Set
     End Property
@@ -38,7 +40,7 @@ Public Class ProgressFloatingWindow
         Set(value As Integer)
             SetValue(_Value, value)
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Value"))
-            ' ProgressPercent is computed from Value, so its listeners are told here.
+            ' ProgressPercent is computed from Value, Minimum and Maximum, so its listeners are told here.
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ProgressPercent"))
             Dispatcher.Invoke(AddressOf DoEventsHandler, Threading.DispatcherPriority.Background)
         End Set
