@@ -23,13 +23,17 @@ Public Class SlideFabAPI
     Sub MakeSlidesFromXlsxPath(ByVal pptInputPath As String, ByVal xlsxPath As String, ByVal pptOutputPath As String, Optional updateLinks As Boolean = False) Implements ISlideFabAPI.MakeSlidesFromXlsxPath
         Dim p As PP.Presentation = Globals.ThisAddIn.Application.Presentations.Open(pptInputPath, MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
         Dim xlApp = New Excel.Application
-        ' The workbook opens read-only and is closed below without saving.
-        Dim wb As Excel.Workbook = xlApp.Workbooks.Open(xlsxPath, updateLinks, TriState.True)
-        MakeSlides(p, wb, pptOutputPath)
-        p.Close()
-        wb.Close(False)
-        ' This Excel instance was created here, so it is quit here.
-        xlApp.Quit()
+        Dim wb As Excel.Workbook = Nothing
+        Try
+            ' The workbook opens read-only and is closed below without saving.
+            wb = xlApp.Workbooks.Open(xlsxPath, updateLinks, TriState.True)
+            MakeSlides(p, wb, pptOutputPath)
+        Finally
+            p.Close()
+            If wb IsNot Nothing Then wb.Close(False)
+            ' This Excel instance was created here, so it is quit here.
+            xlApp.Quit()
+        End Try
 
     End Sub
 
@@ -40,9 +44,12 @@ Public Class SlideFabAPI
             pptInputPath = IO.Path.Combine(mypath, pptInputPath)
         End If
         Dim p As PP.Presentation = Globals.ThisAddIn.Application.Presentations.Open(pptInputPath, MsoTriState.msoFalse, MsoTriState.msoFalse, withWindow)
-        MakeSlides(p, wb, pptOutputPath)
-        ' The caller's workbook stays open; only the presentation is closed.
-        p.Close()
+        Try
+            MakeSlides(p, wb, pptOutputPath)
+        Finally
+            ' The caller's workbook stays open; only the presentation is closed.
+            p.Close()
+        End Try
     End Sub
 
     <STAThreadAttribute>

@@ -30,6 +30,9 @@ Public Class AutomationApiTests
         Dim output As String = Path.Combine(run.Folder, "result.xml")
         run.Api.MakeSlidesFromXlsxPath(Template(2), run.WorkbookPath, output)
         Assert.Equal(expected, run.Texts(output))
+        ' A workbook that cannot be opened fails the call and leaves no template open.
+        Assert.ThrowsAny(Of Exception)(Sub() run.Api.MakeSlidesFromXlsxPath(Template(2), Path.Combine(run.Folder, "missing.xlsx"), output))
+        Assert.Equal(0, run.PowerPoint.Presentations.Count)
     End Sub
 
     <Fact>
