@@ -120,7 +120,7 @@ Attempt:
             clip_try = clip_try + 1
         Loop While (measureA = measureB AndAlso clip_try <= numRetries)
         ' Test for reasdon we broke the above copy/paste repeat loop.
-        Return clip_try <= numRetries
+        Return measureA <> measureB
     End Function
 
     ''' <summary>
@@ -138,11 +138,11 @@ Attempt:
             clipSuccess = True
             Try
                 ' Windows.Clipboard needs an STA thread, so calls from any other apartment are
-                ' handed to a dispatcher instead.
+                ' handed to a new STA thread instead.
                 If Threading.Thread.CurrentThread.GetApartmentState() = Threading.ApartmentState.STA Then
                     Windows.Clipboard.Clear()
                 Else
-                    Await Windows.Threading.Dispatcher.CurrentDispatcher.InvokeAsync(Sub() Windows.Clipboard.Clear()).Task
+                    ClearClipboardOnSta()
                 End If
             Catch ex As COMException
                 If clip_try = numRetries Then log.Log(New LogEntry(LoggingEventType.Error,
@@ -168,5 +168,20 @@ Attempt:
             End If
             clip_try = clip_try + 1
         Loop Until clipSuccess OrElse clip_try > numRetries
+    End Sub
+
+    Private Sub ClearClipboardOnSta()
+        Dim err As Exception = Nothing
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Windows.Clipboard.Clear()
+                                          Catch ex As Exception
+                                              err = ex
+                                          End Try
+                                      End Sub)
+        t.SetApartmentState(Threading.ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If err IsNot Nothing Then Throw err
     End Sub
 End Module
