@@ -10,7 +10,7 @@ Public Module FileFunctions
             ' The directory and volume separators are left in place unless cleanPathSeparator
             ' is True, so a full path keeps its structure.
             If (cleanPathSeparator Or ("\/:*?<>|"(k - 1) <> Path.DirectorySeparatorChar And "\/:*?<>|"(k - 1) <> Path.VolumeSeparatorChar)) Then
-                filename = filename.Replace("\/:*?<>|"(k - 1), Nothing)
+                filename = filename.Replace(CStr("\/:*?<>|"(k - 1)), "")
             End If
         Next
         Return filename
@@ -67,13 +67,13 @@ Public Module FileFunctions
         ' string are compared like for like. Both explicit and inherited rules are included.
         Dim User = WindowsIdentity.GetCurrent().User.Value
 
-        ' Rights are compared for equality, so only a rule whose rights are exactly WriteData
+        ' Rights are tested by flag, so any rule whose rights include WriteData
         ' counts here. If no matching Allow rule is found, the function returns False.
-        If Rules.OfType(Of FileSystemAccessRule).Any(Function(r As FileSystemAccessRule) (UserGroups.Contains(r.IdentityReference) Or r.IdentityReference.Value = User) And r.AccessControlType = AccessControlType.Deny And r.FileSystemRights = FileSystemRights.WriteData) Then Return False
+        If Rules.OfType(Of FileSystemAccessRule).Any(Function(r As FileSystemAccessRule) (UserGroups.Contains(r.IdentityReference) Or r.IdentityReference.Value = User) And r.AccessControlType = AccessControlType.Deny And (r.FileSystemRights And FileSystemRights.WriteData) = FileSystemRights.WriteData) Then Return False
 
         ' Now it checks for the more elusive WRITE permission
         ' If the file is coming from a network, it could be that a USER on a different domain has been given permission, or the entire domain has been granted WRITE permission.
-        Return Rules.OfType(Of FileSystemAccessRule).Any(Function(r As FileSystemAccessRule) (UserGroups.Contains(r.IdentityReference) Or r.IdentityReference.Value = User) And r.AccessControlType = AccessControlType.Allow And (r.FileSystemRights = FileSystemRights.WriteData Or r.FileSystemRights = FileSystemRights.FullControl))
+        Return Rules.OfType(Of FileSystemAccessRule).Any(Function(r As FileSystemAccessRule) (UserGroups.Contains(r.IdentityReference) Or r.IdentityReference.Value = User) And r.AccessControlType = AccessControlType.Allow And (r.FileSystemRights And FileSystemRights.WriteData) = FileSystemRights.WriteData)
 
     End Function
 
@@ -108,7 +108,7 @@ Public Module FileFunctions
                     ' This strips leading folders until bar holds the last foo + 1 segments.
                     ' For example, with reference "X:\a\b\c.dwg" and path "..\d.dwg", bar
                     ' becomes "b\c.dwg" and the prefix becomes "X:\a\".
-                    For k As Long = 1 To referencePath.Length - referencePath.Replace(IO.Path.DirectorySeparatorChar, Nothing).Length - foo
+                    For k As Long = 1 To referencePath.Length - referencePath.Replace(CStr(IO.Path.DirectorySeparatorChar), "").Length - foo
                         bar = bar.Substring(bar.IndexOf(IO.Path.DirectorySeparatorChar) + 1)
                     Next
                 Else
@@ -135,14 +135,14 @@ Public Module FileFunctions
             Return absolutePath
         End If
         Try
-            ' The drive letters are compared case-sensitively by first character. A different
+            ' The drive letters are compared case-insensitively by first character. A different
             ' drive throws, and the catch below returns just the file name.
-            If referencePath.First = absolutePath.First Then
+            If Char.ToUpperInvariant(referencePath.First) = Char.ToUpperInvariant(absolutePath.First) Then
                 Dim offset As Integer = 0
                 Dim lastbackslash As Integer = 0
                 ' Walks the common prefix, remembering the last separator both paths share.
                 While offset < Math.Min(absolutePath.Length, referencePath.Length)
-                    If referencePath.ElementAt(offset) = absolutePath.ElementAt(offset) Then
+                    If Char.ToUpperInvariant(referencePath.ElementAt(offset)) = Char.ToUpperInvariant(absolutePath.ElementAt(offset)) Then
                         If referencePath.ElementAt(offset) = Path.DirectorySeparatorChar Then lastbackslash = offset
                     Else
                         Exit While
@@ -172,9 +172,10 @@ Public Module FileFunctions
     Public Function GetRootedFilePath(absolute As String, relative As String) As String
         ' A rooted second argument is returned unchanged.
         If Not Path.IsPathRooted(relative) Then
-            ' The argument 1 is Replace's start position, not a count, so every doubled
-            ' separator in the combined path is collapsed.
-            relative = Replace(Path.Combine(absolute, relative), Path.DirectorySeparatorChar & Path.DirectorySeparatorChar, Path.DirectorySeparatorChar, 1)
+            ' Replace starts at the second character, so a leading doubled separator of a
+            ' network path is kept while later doubled separators are collapsed.
+            relative = Path.Combine(absolute, relative)
+            relative = Left(relative, 1) & Replace(relative, Path.DirectorySeparatorChar & Path.DirectorySeparatorChar, Path.DirectorySeparatorChar, 2)
         End If
         Return relative
     End Function
@@ -191,15 +192,17 @@ Public Module FileFunctions
         ' Any failure, including a missing OneDrive key, leaves Path unchanged.
         Try
             ' Open the main provider registry key
-            With Registry.CurrentUser.OpenSubKey(NSubKey)
+            Using ProviderKey As RegistryKey = Registry.CurrentUser.OpenSubKey(NSubKey)
+            With ProviderKey
 
                 For Each Element As String In .GetSubKeyNames
-                    ' The first provider entry that has a UrlNamespace is used and ends the
-                    ' search. The URL itself is not compared against that namespace.
-                    If .OpenSubKey(Element).GetValueNames.Contains("UrlNamespace") Then
+                    Using ElementKey As RegistryKey = .OpenSubKey(Element)
+                    ' The first provider entry whose UrlNamespace starts the URL is used and
+                    ' ends the search.
+                    If ElementKey.GetValueNames.Contains("UrlNamespace") AndAlso Path.StartsWith(CStr(ElementKey.GetValue("UrlNamespace")), StringComparison.OrdinalIgnoreCase) Then
 
-                        UNS = .OpenSubKey(Element).GetValue("UrlNamespace")
-                        MP = .OpenSubKey(Element).GetValue("MountPoint")
+                        UNS = ElementKey.GetValue("UrlNamespace")
+                        MP = ElementKey.GetValue("MountPoint")
                         ' Mid is 1-based, so the last character of the namespace is kept. A
                         ' trailing "/" therefore becomes the leading backslash of ShortPath.
                         ShortPath = Replace(Mid(Path, Len(UNS)), "/", "\")
@@ -213,8 +216,10 @@ Public Module FileFunctions
                         End While
                         Exit For
                     End If
+                    End Using
                 Next
             End With
+            End Using
         Catch ex As Exception
         End Try
         ' Once a provider entry is used, the mapped path is returned even if it does not
