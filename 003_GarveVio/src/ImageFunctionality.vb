@@ -31,8 +31,9 @@ Public Class ImageFunctionality
 
 
     Public Shared Function ReplaceColors(Image As Image, IA As ImageAttributes) As Image
-        Dim TextureBrush As New TextureBrush(Image, New Rectangle(0, 0, Image.Width, Image.Height), IA)
-        Return TextureBrush.Image
+        Using TextureBrush As New TextureBrush(Image, New Rectangle(0, 0, Image.Width, Image.Height), IA)
+            Return TextureBrush.Image
+        End Using
     End Function
 #End Region
 
@@ -44,20 +45,20 @@ Public Class ImageFunctionality
     ''' <returns></returns>
     Public Shared Function ListColors(b As Bitmap) As HashSet(Of Color)
         Dim colorList As New HashSet(Of Color)
-        Dim bmDat As BitmapData = b.LockBits(New Rectangle(0, 0, b.Width, b.Height), ImageLockMode.ReadOnly, b.PixelFormat)
+        Dim bmDat As BitmapData = b.LockBits(New Rectangle(0, 0, b.Width, b.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
         Dim ptr As IntPtr = bmDat.Scan0
         ' Stride is negative for bottom-up bitmaps, hence Abs. Stride 40 and height 5 give 200
         ' bytes.
         Dim bytes As Integer = (Math.Abs(bmDat.Stride)) * b.Height
-        ' Row padding is divided in too. Width 10 at 32 bpp gives stride 40, so 4. At 24 bpp the
-        ' padded stride 32 gives 3.2, which rounds to 3.
+        ' The bits are locked as 32 bpp ARGB, whose rows carry no padding. Width 10 gives stride
+        ' 40, so 4.
         Dim pixSize As Integer = bmDat.Stride / b.Width
         Dim rgbValues(bytes - 1) As Byte
         System.Runtime.InteropServices.Marshal.Copy(ptr, rgbValues, 0, bytes)
+        b.UnlockBits(bmDat)
         For cI As Integer = 0 To rgbValues.Length - 1 Step pixSize
-            ' Bytes at offsets 0, 1 and 2 are taken as blue, green and red. Alpha is never read,
-            ' so every listed color is opaque.
-            colorList.Add(Color.FromArgb(rgbValues(cI + 2), rgbValues(cI + 1), rgbValues(cI)))
+            ' Bytes at offsets 0, 1, 2 and 3 are taken as blue, green, red and alpha.
+            colorList.Add(Color.FromArgb(rgbValues(cI + 3), rgbValues(cI + 2), rgbValues(cI + 1), rgbValues(cI)))
         Next
         Return colorList
     End Function
@@ -68,7 +69,9 @@ Public Class ImageFunctionality
     ''' <param name="Image"></param>
     ''' <returns></returns>
     Public Shared Function ListColors(Image As Image) As HashSet(Of Color)
-        Return ListColors(New Bitmap(Image))
+        Using bm As New Bitmap(Image)
+            Return ListColors(bm)
+        End Using
     End Function
 
 
@@ -134,7 +137,9 @@ Public Class ImageFunctionality
             be.Save(ms)
             ' Image.FromStream needs its stream for the image's lifetime. Copying into a new
             ' Bitmap lets the Using close ms.
-            returnImage = New Bitmap(Drawing.Image.FromStream(ms))
+            Using streamImage As Image = Drawing.Image.FromStream(ms)
+                returnImage = New Bitmap(streamImage)
+            End Using
         End Using
 
         Return returnImage
