@@ -154,7 +154,9 @@ Public Module ListObjectFunctions
         If Not IsNothing(wb) Then
             Dim lo As Excel.ListObject = GetListObjectInWorkbook(wb, strListObjectName)
             If Not IsNothing(lo) Then
-                Return GetListColmnPluses(lo)
+                Dim result As List(Of ListColumnPlus) = GetListColmnPluses(lo)
+                MarshalHelper.Release(lo)
+                Return result
             End If
         End If
         Return New List(Of ListColumnPlus)
@@ -168,12 +170,17 @@ Public Module ListObjectFunctions
             ' There is no Try here. An unknown sheet name or table name raises a COM error to the
             ' caller, unlike the other overloads.
             Dim ws As Excel.Worksheet = wb.Worksheets(sheetName)
-            Dim lo As Excel.ListObject = ws.ListObjects.Item(strListObjectName)
+            Dim los As Excel.ListObjects = ws.ListObjects
+            Dim lo As Excel.ListObject = los.Item(strListObjectName)
+            Dim result As New List(Of ListColumnPlus)
             If Not IsNothing(lo) Then
-                Return GetListColmnPluses(lo)
+                result = GetListColmnPluses(lo)
+                MarshalHelper.Release(lo)
             End If
 
+            MarshalHelper.Release(los)
             MarshalHelper.Release(ws)
+            Return result
         End If
         Return New List(Of ListColumnPlus)
     End Function
@@ -317,6 +324,7 @@ Public Module ListObjectFunctions
 
             MarshalHelper.Release(lo)
         Next
+        MarshalHelper.Release(ListObjectsOnSheet)
         MarshalHelper.Release(app)
         Return ReturnDict
     End Function
@@ -330,6 +338,7 @@ Public Module ListObjectFunctions
     Public Sub ReapplyListobjectFormatting(ByRef rng As Excel.Range, loStyle As Dictionary(Of String, String), ByRef log As AltaVel.HSLogger)
         Dim sheet As Excel.Worksheet = rng.Worksheet
         ReapplyListobjectFormatting(sheet, loStyle, log)
+        MarshalHelper.Release(sheet)
     End Sub
 
     Public Sub ReapplyListobjectFormatting(ByRef ws As Excel.Worksheet, loStyle As Dictionary(Of String, String), ByRef log As AltaVel.HSLogger)
