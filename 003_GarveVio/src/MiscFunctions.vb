@@ -78,7 +78,7 @@ Public Module MiscFunctions
             retry += 1
         Loop Until success OrElse retry > numRetries
 
-        Return retry <= numRetries
+        Return success
 
     End Function
 
