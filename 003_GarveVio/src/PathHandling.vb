@@ -146,7 +146,7 @@ Public Class PathHandling
                         ' The result is stored relative only when its first character, the drive
                         ' letter, matches the reference. Example: "D:\x.xlsx" against "C:\Data\"
                         ' stays absolute.
-                        If output(0).Equals(Me.ReferencePath(0)) Then
+                        If Char.ToUpperInvariant(output(0)).Equals(Char.ToUpperInvariant(Me.ReferencePath(0))) Then
                             MakePathRelative(output)
                         Else
                             Me.Path = output
