@@ -53,7 +53,9 @@ Public Module PivotTableFunctions
         If Not IsNothing(wb) Then
             Dim pivTable As Microsoft.Office.Interop.Excel.PivotTable = GetPivotTableInWorkbook(wb, strWorksheetName, strPivotTableName)
             If Not IsNothing(pivTable) Then
-                Return GetPivotRowAndColumnFieldPluses(pivTable)
+                Dim pivotFieldPluses As List(Of PivotFieldPlus) = GetPivotRowAndColumnFieldPluses(pivTable)
+                Marshalhelper.Release(pivTable)
+                Return pivotFieldPluses
             End If
         End If
         Return New List(Of PivotFieldPlus)
@@ -108,6 +110,7 @@ Public Module PivotTableFunctions
                 If Not IsNothing(worksheetPivotTables) Then
                     bRetVal = True
                 End If
+                Marshalhelper.Release(worksheetPivotTables)
                 Marshalhelper.Release(ws)
                 If bRetVal Then
                     Exit For
@@ -123,7 +126,10 @@ Public Module PivotTableFunctions
     ''' </summary>
     Public Function GetPivotTableInWorkbook(wb As Microsoft.Office.Interop.Excel.Workbook, worksheetName As String, pivotName As String) As Microsoft.Office.Interop.Excel.PivotTable
         If Not IsNothing(wb) AndAlso Not IsNothing(worksheetName) AndAlso WorkbookFunctions.WorksheetExists(wb, worksheetName) Then
-            Return CType(CType(wb.Worksheets(worksheetName), Microsoft.Office.Interop.Excel.Worksheet).PivotTables(pivotName), Microsoft.Office.Interop.Excel.PivotTable)
+            Try
+                Return CType(CType(wb.Worksheets(worksheetName), Microsoft.Office.Interop.Excel.Worksheet).PivotTables(pivotName), Microsoft.Office.Interop.Excel.PivotTable)
+            Catch ex As COMException
+            End Try
         End If
         Return Nothing
     End Function
@@ -149,7 +155,10 @@ Public Module PivotTableFunctions
                 If pivName.Contains(pivotDelimLeft) Then
                     pivName = pivName.Substring(0, pivName.IndexOf(pivotDelimLeft))
                     Dim wsh As Microsoft.Office.Interop.Excel.Worksheet = wb.Worksheets(strWorksheetName)
-                    tgtPivotTable = CType(wsh.PivotTables(pivName), Microsoft.Office.Interop.Excel.PivotTable)
+                    Try
+                        tgtPivotTable = CType(wsh.PivotTables(pivName), Microsoft.Office.Interop.Excel.PivotTable)
+                    Catch ex As COMException
+                    End Try
                     Marshalhelper.Release(wsh)
                 End If
             Else 'try to find the pivot table in all sheets
@@ -197,6 +206,7 @@ Public Module PivotTableFunctions
                 Dim pivotFieldName As String = worksheetPivotTableFieldName.Substring(worksheetPivotTableFieldName.IndexOf(pivotDelimLeft) + pivotDelimLeft.Length)
                 pivotFieldName = pivotFieldName.Substring(0, pivotFieldName.IndexOf(pivotDelimRight))
                 retValPivotField = CType(pivotTableInWorkbook.PivotFields(pivotFieldName), Microsoft.Office.Interop.Excel.PivotField)
+                Marshalhelper.Release(pivotTableInWorkbook)
             End If
         End If
         Return retValPivotField
