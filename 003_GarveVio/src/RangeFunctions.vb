@@ -70,7 +70,7 @@ Public Module RangeFunctions
             Dim c As Chart = wb.ActiveChart
             If IsNothing(c) Then
                 Dim selection As Object = wb.Application.Selection
-                If IsNothing(selection) Then Return Nothing
+                If IsNothing(selection) OrElse Not TypeName(selection).Equals(GetType(Range).Name) Then Return Nothing
                 Dim rng As Range = CType(selection, Range)
                 s = GetNameFromRange(rng)
                 If s = Nothing Then
@@ -157,7 +157,7 @@ Public Module RangeFunctions
             AndAlso range1.Count = range2.Count Then
             Dim a As Application = range1.Application
             Dim rng As Range = a.Intersect(range1, range2)
-            If rng.Count = range1.Count Then b = True
+            If rng IsNot Nothing AndAlso rng.Count = range1.Count Then b = True
             MarshalHelper.Release(a)
             MarshalHelper.Release(rng)
         End If
@@ -478,7 +478,9 @@ Public Module RangeFunctions
                                 If Not ctr Then
                                     ctr = True
                                 Else
-                                    Return False
+                                    ctr = False
+                                    MarshalHelper.Release(shp)
+                                    Exit For
                                 End If
                             End If
                             MarshalHelper.Release(shp)
