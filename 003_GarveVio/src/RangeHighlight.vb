@@ -59,6 +59,7 @@ Public Class RangeHighlight
         ' Only events are disabled here. Screen updating stays on.
         Dim EPM As ApplicationFunctions.ExcelProcessingMode = New ApplicationFunctions.ExcelProcessingMode(WB.Application)
         EPM.DisableEvents()
+        Try
         Dim wss As Sheets = WB.Worksheets
         ' Every worksheet is scanned because a marker may sit on any sheet. The dictionary entry
         ' is left, and AddRangeHighlight copes with it.
@@ -75,7 +76,9 @@ Public Class RangeHighlight
             MarshalHelper.Release(ws)
         Next
         MarshalHelper.Release(wss)
-        EPM.RestoreEvents()
+        Finally
+            EPM.RestoreEvents()
+        End Try
     End Sub
 
 End Class
