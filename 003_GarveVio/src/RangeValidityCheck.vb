@@ -440,9 +440,9 @@ Public Class RangeValidityCheck
                             EndColumn = (input.Substring(input.IndexOf("]:[", 0) + 3, input.IndexOf("]]", 0) - input.IndexOf("]:[", 0) - 3))
 
                         Else
-                            ' Takes everything after the first "[" and removes every "]", e.g.
+                            ' Takes everything after the last "[" and removes every "]", e.g.
                             ' "Sales[Amount]" gives "Amount".
-                            StartColumn = (input.Substring(input.IndexOf("[") + 1).Replace("]", ""))
+                            StartColumn = (input.Substring(input.LastIndexOf("[") + 1).Replace("]", ""))
                             EndColumn = StartColumn
                         End If
 
