@@ -11,6 +11,7 @@ Public Module StringFunctions
             startIndex = haystack.IndexOf(needleStart, startIndex)
             If startIndex > -1 Then
                 Dim stringStartIndex As Integer = haystack.IndexOf(needleEnd, startIndex)
+                If stringStartIndex < 0 Then Exit While
                 Dim tmpString As String = haystack.Substring(startIndex, stringStartIndex - startIndex)
                 tmpString = tmpString.Replace(needleStart, "")
                 output.Add(tmpString)
