@@ -10,21 +10,21 @@ Public Module WindowCalls
 
     'handy structures
     Public Structure WP_RECT
-        Dim Left As Long
-        Dim Top As Long
-        Dim Right As Long
-        Dim Bottom As Long
+        Dim Left As Integer
+        Dim Top As Integer
+        Dim Right As Integer
+        Dim Bottom As Integer
     End Structure
 
     Public Structure WP_POINTAPI
-        Dim x As Long
-        Dim y As Long
+        Dim x As Integer
+        Dim y As Integer
     End Structure
 
     Public Structure WINDOWPLACEMENT
-        Dim Length As Long
-        Dim flags As Long
-        Dim showCmd As Long
+        Dim Length As Integer
+        Dim flags As Integer
+        Dim showCmd As Integer
         Dim ptMinPosition As WP_POINTAPI
         Dim ptMaxPosition As WP_POINTAPI
         Dim rcNormalPosition As WP_RECT
@@ -52,7 +52,7 @@ Public Module WindowCalls
     ''' </summary>
     Declare Function ShowWindow Lib "User32.dll" (ByVal hwnd As IntPtr, ByVal nCmdShow As Integer) As Boolean
     Declare Function BringWindowToTop Lib "User32.dll" (ByVal hwnd As IntPtr) As Boolean
-    Declare Function GetWindowPlacement Lib "user32" (ByVal hWnd As IntPtr, ByVal lpwndpl As WINDOWPLACEMENT) As Long
+    Declare Function GetWindowPlacement Lib "user32" (ByVal hWnd As IntPtr, ByRef lpwndpl As WINDOWPLACEMENT) As Long
 
     Function GetWindowState(hWnd As IntPtr) As Long
         Dim lpwndpl As WINDOWPLACEMENT
