@@ -42,18 +42,23 @@ Public Module WorkbookFunctions
                                chartName As String) As Boolean
         If IsNothing(wb) Then Return False
 
+        Dim charts As EXCELINTEROP.Sheets
         Dim obj As Object
+        charts = wb.Charts
         obj = Nothing
         Try
             ' Only chart sheets are searched, so a worksheet with that name yields False.
-            obj = wb.Charts.Item(chartName)
+            obj = charts.Item(chartName)
         Catch ex2 As System.Runtime.InteropServices.COMException
 
         Catch ex As Exception
 
         End Try
 
-        If obj Is Nothing Then
+        Dim exists As Boolean = Not obj Is Nothing
+        MarshalHelper.Release(charts)
+        MarshalHelper.Release(obj)
+        If Not exists Then
             Return False
         Else
             Return True
@@ -90,9 +95,10 @@ Public Module WorkbookFunctions
             ' workbook's folder.
             If Not IO.Path.IsPathRooted(filePath) Then
                 Dim xlsApp As EXCELINTEROP.Application = wb.Application
-                ' Doubled separators are collapsed, e.g. "C:\Data" and "out.csv" give
+                ' Doubled separators are collapsed, except a leading share prefix, e.g. "C:\Data" and "out.csv" give
                 ' "C:\Data\out.csv". An unsaved workbook has an empty Path, giving "\out.csv".
                 filePath = Replace(wb.Path + xlsApp.PathSeparator + filePath, xlsApp.PathSeparator + xlsApp.PathSeparator, xlsApp.PathSeparator)
+                If wb.Path.StartsWith(xlsApp.PathSeparator + xlsApp.PathSeparator) Then filePath = xlsApp.PathSeparator + filePath
                 MarshalHelper.Release(xlsApp)
             End If
         Catch ex As Exception
@@ -149,6 +155,7 @@ Public Module WorkbookFunctions
                 End If
                 ' Non-matching workbooks are released before the next one is fetched.
                 MarshalHelper.Release(xlsWorkbook)
+                xlsWorkbook = Nothing
             Next
             MarshalHelper.Release(xlsWorkbooks)
         Catch ex As Runtime.InteropServices.COMException

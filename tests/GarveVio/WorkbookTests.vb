@@ -55,6 +55,12 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
+    Public Sub GetWorkbookFromRunningXls_FindsOnlyAnOpenWorkbookOfThatName()
+        Assert.Same(wb, WorkbookFunctions.GetWorkbookFromRunningXls(app, Path.Combine(folder, "model.xlsx")))
+        Assert.Null(WorkbookFunctions.GetWorkbookFromRunningXls(app, Path.Combine(folder, "other.xlsx")))
+    End Sub
+
+    <Fact>
     Public Sub GetListObjectPluses_ListsTablesWithAddress()
         Dim tables As List(Of ListObjectPlus) = ListObjectFunctions.GetListObjectPluses(wb, True)
         Dim sales As ListObjectPlus = Assert.Single(tables)
