@@ -290,6 +290,7 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
             ' write no empty sort tag to it.
             ActiveShape = Nothing
             chartHasCategoryAxis = False
+            chartHasCategoryLikeValueAxis = False
             ChartRangeSortSeriesColumnsPrimary = Nothing
             ChartRangeSortSeriesRowsPrimary = Nothing
             ChartRangeSortSeriesColumnsCollectionPrimary.Clear
@@ -536,11 +537,20 @@ Public Class SlidesShapes : Inherits UserControlLocalizable : Implements INotify
                                     For i As Integer = 1 To numberOfCategories
                                         If chartGroup.AxisGroup = Core.Excel.XlAxisGroup.xlSecondary Then
                                             Dim category As Core.Excel.ChartCategory = CType(chartGroup.FullCategoryCollection, Core.Excel.CategoryCollection).Item(i)
-                                            ChartRangeSortSeriesRowsCollectionSecondary.Add(i & ": " & category.Name)
+                                            Dim catHasName As Boolean = True
+                                            Try
+                                                Dim name As String = category.Name
+                                            Catch ex As Exception
+                                                catHasName = False
+                                            End Try
 
-                                            If orderKeyRowsSecondary = CStr(i) Then
-                                                ChartRangeSortSeriesRowsSecondary = i & ": " & category.Name
-                                                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ChartRangeSortSeriesRows"))
+                                            If catHasName Then
+                                                ChartRangeSortSeriesRowsCollectionSecondary.Add(i & ": " & category.Name)
+
+                                                If orderKeyRowsSecondary = CStr(i) Then
+                                                    ChartRangeSortSeriesRowsSecondary = i & ": " & category.Name
+                                                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ChartRangeSortSeriesRows"))
+                                                End If
                                             End If
                                         End If
                                     Next
