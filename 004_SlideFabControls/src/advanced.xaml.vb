@@ -281,6 +281,7 @@ Partial Public Class Advanced
         CBDisableRefresh.IsChecked = ReadTag(ActivePresentation, "SLIDEFAB_DISABLEREFRESH").Equals(True.ToString)
         CBCreateSections.IsChecked = ReadTag(ActivePresentation, "SLIDEFAB_CREATESECTIONS").Equals(True.ToString)
         CBDecomposeOutput.IsChecked = ReadTag(ActivePresentation, "SLIDEFAB_DECOMPOSEOUTPUT").Equals(True.ToString)
+        OpenExcelAutomatically = ReadTag(ActivePresentation, "SLIDEFAB_OPENEXCELSOURCEAUTOMATICALLY").Equals(True.ToString)
 
         ' Checked fires on any change to IsChecked, not only on user input. Binding this checks
         ' the global or (inverted) the local radio, and its handler writes the same tag back during
