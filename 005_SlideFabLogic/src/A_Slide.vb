@@ -26,7 +26,9 @@ Public Class A_Slide
         Get
             Dim errors As New List(Of String)
             ' Messages shared by several loops appear once, in first-seen order.
-            errors.AddRange(PFSlideLoops.SelectMany(Function(sl) sl.GetErrorString).Distinct)
+            If Not IsNothing(PFSlideLoops) Then
+                errors.AddRange(PFSlideLoops.SelectMany(Function(sl) sl.GetErrorString).Distinct)
+            End If
             Return errors
         End Get
     End Property
