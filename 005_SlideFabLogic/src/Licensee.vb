@@ -480,7 +480,7 @@ Public Class Licensee
                                     If IO.Directory.Exists(destination) Then
                                         IO.Directory.Delete(destination, True)
                                     End If
-                                    My.Computer.FileSystem.RenameDirectory(backupFolder, (Split(destination, IO.Path.DirectorySeparatorChar)).Last)
+                                    My.Computer.FileSystem.RenameDirectory(backupFolder, (Split(destination.TrimEnd(IO.Path.DirectorySeparatorChar), IO.Path.DirectorySeparatorChar)).Last)
                                 End Try
                             Finally
                                 If IO.Directory.Exists(backupFolder) Then
@@ -524,6 +524,9 @@ Public Class Licensee
                                 ' The source and destination directory trees are  
                                 ' completely synchronized.
                                 ' This can only happen if the new version is the same as the current version
+                                updaterInstallSuccess = True
+                            Case 2 To 7
+                                ' Files were copied and/or extra files were removed without failures.
                                 updaterInstallSuccess = True
                             Case -2147467259
                                 ' A generic Robocopy error code. But still, in the initial version where this occured it successfully copied the add-in
