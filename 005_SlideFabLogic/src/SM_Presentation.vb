@@ -163,6 +163,7 @@ Imports System.Runtime.InteropServices
                                 Dim appEx As Excel.Application = wb.Application
                                 For i As Integer = 1 To targetNumbLoops
                                     Statistics.Add(CStr(i), Statistics.StatItemLevel.Loop)
+                                    Dim loopSlideDuplicate As SM_Slide = Nothing
                                     Try
                                         log.Log(New LogEntry(LoggingEventType.Information, New JSONLogEntryBase("Starting loop", "i", i, "Name", slide.Slide.Name).Serialize))
                                         Try
@@ -187,7 +188,6 @@ Imports System.Runtime.InteropServices
                                         Catch ex As Exception
                                             log.Log(New LogEntry(LoggingEventType.Error, New JSONLogEntryException("Error assigning current loop value", ex, "Slide", slide.Slide, "i", i).Serialize, ex))
                                         End Try
-                                        Dim loopSlideDuplicate As SM_Slide = Nothing
                                         ' Every run except the last duplicates the slide
                                         ' before filling it, so the copy still holds the
                                         ' unfilled template for the next run. The last run
@@ -200,16 +200,18 @@ Imports System.Runtime.InteropServices
                                             cntr += 1
                                         End If
                                         If VM.AM.Abort Then
-                                            Return 0
-                                        End If
-                                        If Not IsNothing(loopSlideDuplicate) Then
-                                            slide = loopSlideDuplicate
+                                            ' The iterator cell is reset and the ranges released
+                                            ' below before the abort returns.
+                                            Exit For
                                         End If
                                     Catch ex As Runtime.InteropServices.COMException
                                         log.Log(New LogEntry(LoggingEventType.Error, New JSONLogEntryException("Error looping slides", ex, "Slide", slide.Slide, "i", i).Serialize, ex))
                                     Catch ex As Exception
                                         log.Log(New LogEntry(LoggingEventType.Error, New JSONLogEntryException("Error looping slides", ex, "Slide", slide.Slide, "i", i).Serialize, ex))
                                     Finally
+                                        If Not IsNothing(loopSlideDuplicate) Then
+                                            slide = loopSlideDuplicate
+                                        End If
                                         Statistics.CurrentStop(LoggingEventType.Information)
                                     End Try
                                 Next
