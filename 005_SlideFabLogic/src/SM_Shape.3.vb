@@ -288,7 +288,7 @@ Partial Public Class SM_Shape
             Dim originalFontSize = originalFont.Size
             Dim targetTextFrame As Excel.TextFrame2 = xlsShape.TextFrame2
             Dim targetTextRange As TextRange2 = targetTextFrame.TextRange
-            targetTextRange.Text = originalTextRange.Text
+            targetTextRange.Font.Size = originalFontSize
             MarshalHelper.Release(originalTextRange)
             MarshalHelper.Release(originalFont)
             MarshalHelper.Release(targetTextFrame)
