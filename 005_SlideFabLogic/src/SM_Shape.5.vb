@@ -183,8 +183,8 @@ Partial Public Class SM_Shape
                     ' copied.
                     Try
                         ' Only the left edge is compared to decide whether the outline changed;
-                        ' colour, weight and dash below are read from the whole Borders
-                        ' collection.
+                        ' colour and weight below are read from that edge, and dash from the
+                        ' whole Borders collection.
                         If CInt(displayBorder.LineStyle) <> CInt(rangeBorder.LineStyle) Then
                             Select Case CInt(displayBorder.LineStyle)
                                 Case Excel.XlLineStyle.xlLineStyleNone
@@ -193,13 +193,13 @@ Partial Public Class SM_Shape
                                     shapeLine.Visible = MsoTriState.msoTrue
                                     Dim lineForeColor As PowerPoint.ColorFormat = shapeLine.ForeColor
                                     Dim lineBackColor As PowerPoint.ColorFormat = shapeLine.BackColor
-                                    lineForeColor.RGB = CInt(displayBorders.Color)
-                                    lineBackColor.RGB = CInt(displayBorders.Color)
+                                    lineForeColor.RGB = CInt(displayBorder.Color)
+                                    lineBackColor.RGB = CInt(displayBorder.Color)
                                     MarshalHelper.Release(lineForeColor)
                                     MarshalHelper.Release(lineBackColor)
                                     ' Weight map in points: hairline 1, thin 2, medium 3, thick 4.
                                     ' Any other weight keeps the current line weight.
-                                    Select Case CType(displayBorders.Weight, Excel.XlBorderWeight)
+                                    Select Case CType(displayBorder.Weight, Excel.XlBorderWeight)
                                         Case Excel.XlBorderWeight.xlThick
                                             shapeLine.Weight = 4
                                         Case Excel.XlBorderWeight.xlHairline
