@@ -16,6 +16,7 @@ Partial Public Class SM_Shape
         Dim textFrame As Excel.TextFrame2 = excelShape.TextFrame2
         Dim textRange As TextRange2 = textFrame.TextRange
         Dim textFormat As Font2 = textRange.Font
+        Dim originalRotation As Single? = Nothing
         Try
             ' Set text wrapping and sizing.
             textFrame.WordWrap = MsoTriState.msoTrue
@@ -30,7 +31,7 @@ Partial Public Class SM_Shape
             ' Rotation is cleared so that RotatedBounds returns an axis-aligned box, where x2-x1
             ' is the width and y4-y1 is the height. The original angle is restored after the
             ' search.
-            Dim originalRotation As Single = excelShape.Rotation
+            originalRotation = excelShape.Rotation
             excelShape.Rotation = 0
 
             textFormat.Size = Math.Min(1000, maxFontSize)
@@ -88,7 +89,12 @@ Partial Public Class SM_Shape
                 End If
             End With
 
-            excelShape.Rotation = originalRotation
+        Catch ex As Exception
+            log.Log(New LogEntry(LoggingEventType.Exception, New JSONLogEntryException("Error fitting text to shape", ex, "Name", excelShape.Name).Serialize, ex))
+        Finally
+            If originalRotation.HasValue Then
+                excelShape.Rotation = originalRotation.Value
+            End If
 
             MarshalHelper.Release(textFrame)
             MarshalHelper.Release(textRange)
@@ -97,9 +103,6 @@ Partial Public Class SM_Shape
             textFrame = Nothing
             textRange = Nothing
             textFormat = Nothing
-
-        Catch ex As Exception
-            log.Log(New LogEntry(LoggingEventType.Exception, New JSONLogEntryException("Error fitting text to shape", ex, "Name", excelShape.Name).Serialize, ex))
         End Try
 
     End Sub
@@ -179,8 +182,8 @@ Partial Public Class SM_Shape
                                     text = CStr(cell.Value2)
                                 End If
                             End With
-                            sheet = Nothing
                             MarshalHelper.Release(sheet)
+                            sheet = Nothing
                         Catch ex As Exception
                             ' Any failure while probing the width falls back to the raw
                             ' unformatted value.
@@ -203,15 +206,18 @@ Partial Public Class SM_Shape
             log.Log(New LogEntry(LoggingEventType.Exception, New JSONLogEntryException("Error formatting text. Most likely due to insufficient column width", ex, "Name", Me.Shape.Name).Serialize, ex))
         End Try
 
-        Dim retVal As MsoAutoSize = WriteTextToShape(text, sh, cell, log)
+        Dim retVal As MsoAutoSize
+        Try
+            retVal = WriteTextToShape(text, sh, cell, log)
+        Finally
+            If rowHidden Then
+                cellRow.Hidden = True
+            End If
 
-        If rowHidden Then
-            cellRow.Hidden = True
-        End If
-
-        If colHidden Then
-            cellCol.Hidden = True
-        End If
+            If colHidden Then
+                cellCol.Hidden = True
+            End If
+        End Try
 
         MarshalHelper.Release(cellRow)
         MarshalHelper.Release(cellCol)
@@ -278,6 +284,7 @@ Partial Public Class SM_Shape
                       blnColorNull OrElse
                       blnShadowNull Then
 
+                        Dim baseSize As Single = shapeTextFrame2LegacyTextRange.Font.Size
                         For j As Integer = 1 To shapeTextFrame2LegacyTextRange.Characters(-1, -1).Count
                             ' DisplayFormat includes conditional formatting in the source font.
                             Dim sourceFont As Excel.Font = sourceCell.DisplayFormat.Characters(j, 1).Font
@@ -293,7 +300,7 @@ Partial Public Class SM_Shape
                                     ' than copied. For example, with the shape at 18 pt, the first
                                     ' cell character at 10 pt and this one at 12 pt, the result is
                                     ' 18*12/10 = 21.6 pt.
-                                    .Size = CSng((shapeTextFrame2LegacyTextRange.Font.Size * sourceFont.Size) / sourceCell.Characters(1, 1).Font.Size)
+                                    .Size = CSng((baseSize * sourceFont.Size) / sourceCell.Characters(1, 1).Font.Size)
 
                                 End If
 
