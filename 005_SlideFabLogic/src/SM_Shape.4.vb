@@ -204,6 +204,7 @@ Partial Public Class SM_Shape
                             If nameNull OrElse sizeNull OrElse boldNull OrElse italicNull OrElse underNull OrElse superscriptNull OrElse subscriptNull OrElse strikethroughNull OrElse colorNull OrElse shadowNull Then
                                 ' Characters(-1, -1) covers the whole text, so the loop visits
                                 ' every character of the cell text once.
+                                Dim baseSize As Single = cellTextRange.Font.Size
                                 For characterIndex = 1 To cellTextRange.Characters(-1, -1).Count
                                     Dim excelCharacterValue As Microsoft.Office.Interop.Excel.Font = range.DisplayFormat.Characters(characterIndex, 1).Font
                                     Dim powerpointCharacterValue As Microsoft.Office.Interop.PowerPoint.Font = cellTextRange.Characters(characterIndex, 1).Font
@@ -216,7 +217,7 @@ Partial Public Class SM_Shape
                                         ' Excel character. For example, PowerPoint text at 12
                                         ' pt with the first Excel character at 10 pt and this
                                         ' one at 15 pt gives 12 * 15 / 10 = 18 pt.
-                                        powerpointCharacterValue.Size = cellTextRange.Font.Size * excelCharacterValue.Size / range.Characters(1, 1).Font.Size
+                                        powerpointCharacterValue.Size = baseSize * excelCharacterValue.Size / range.Characters(1, 1).Font.Size
                                     End If
                                     If boldNull = True Then
                                         powerpointCharacterValue.Bold = excelCharacterValue.Bold
