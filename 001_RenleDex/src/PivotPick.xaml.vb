@@ -138,7 +138,7 @@ Partial Public Class PivotPick
             EntriesSelectedPfp.Add(selected.First)
             LBItemsPfp.ScrollIntoView(EntriesSelectedPfp.First)
         ElseIf Not IsNothing(EntriesFilteredPfp) AndAlso EntriesFilteredPfp.Count > 0 Then
-            LBItemsPfp.ScrollIntoView(0)
+            LBItemsPfp.ScrollIntoView(EntriesFilteredPfp.First())
         End If
     End Sub
     Public Sub RefreshSelectedPtp(ByVal selectedWorksheet As String, ByVal selectedPivotName As String, ByVal enableHighlight As Boolean)
@@ -154,7 +154,7 @@ Partial Public Class PivotPick
             EntriesSelectedPtp.Add(selected.First)
             LBItemsPtp.ScrollIntoView(EntriesSelectedPtp.First)
         ElseIf Not IsNothing(EntriesFilteredPtp) AndAlso EntriesFilteredPtp.Count > 0 Then
-            LBItemsPtp.ScrollIntoView(0)
+            LBItemsPtp.ScrollIntoView(EntriesFilteredPtp.First())
         End If
     End Sub
 

@@ -156,7 +156,7 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
             LBItemsLcp.ScrollIntoView(EntriesSelectedLcp.First)
         Else
             'If no selection match is found scroll to Top for filteredList
-            If Not IsNothing(EntriesFilteredLcp) AndAlso EntriesFilteredLcp.Count > 0 Then LBItemsLcp.ScrollIntoView(0)
+            If Not IsNothing(EntriesFilteredLcp) AndAlso EntriesFilteredLcp.Count > 0 Then LBItemsLcp.ScrollIntoView(EntriesFilteredLcp.First())
         End If
     End Sub
 
@@ -177,7 +177,7 @@ Partial Public Class TablePick : Inherits UserControlLocalizable : Implements IN
             LBItemsLop.ScrollIntoView(EntriesSelectedLop.First)
         Else
             'If no selection match is found scroll to Top for filteredList
-            If Not IsNothing(EntriesFilteredLop) AndAlso EntriesFilteredLop.Count > 0 Then LBItemsLop.ScrollIntoView(0)
+            If Not IsNothing(EntriesFilteredLop) AndAlso EntriesFilteredLop.Count > 0 Then LBItemsLop.ScrollIntoView(EntriesFilteredLop.First())
         End If
     End Sub
 
