@@ -101,23 +101,23 @@ Public Module FileFunctions
 
                 ' Each "..\" is 3 characters long. For example, "..\..\a.dwg" shrinks from 11
                 ' to 5 characters, giving 2 levels up.
-                Dim foo As Integer = CInt((path.Length - path.Replace(".." & IO.Path.DirectorySeparatorChar, Nothing).Length) / 3)
-                Dim bar As String
-                If foo > 0 Then
-                    bar = referencePath
-                    ' This strips leading folders until bar holds the last foo + 1 segments.
-                    ' For example, with reference "X:\a\b\c.dwg" and path "..\d.dwg", bar
-                    ' becomes "b\c.dwg" and the prefix becomes "X:\a\".
-                    For k As Long = 1 To referencePath.Length - referencePath.Replace(CStr(IO.Path.DirectorySeparatorChar), "").Length - foo
-                        bar = bar.Substring(bar.IndexOf(IO.Path.DirectorySeparatorChar) + 1)
+                Dim levelsUp As Integer = CInt((path.Length - path.Replace(".." & IO.Path.DirectorySeparatorChar, Nothing).Length) / 3)
+                Dim referenceTail As String
+                If levelsUp > 0 Then
+                    referenceTail = referencePath
+                    ' This strips leading folders until referenceTail holds the last levelsUp + 1
+                    ' segments. For example, with reference "X:\a\b\c.dwg" and path "..\d.dwg",
+                    ' referenceTail becomes "b\c.dwg" and the prefix becomes "X:\a\".
+                    For k As Long = 1 To referencePath.Length - referencePath.Replace(CStr(IO.Path.DirectorySeparatorChar), "").Length - levelsUp
+                        referenceTail = referenceTail.Substring(referenceTail.IndexOf(IO.Path.DirectorySeparatorChar) + 1)
                     Next
                 Else
                     ' Without "..", the whole referencePath is kept as the prefix.
-                    bar = ""
+                    referenceTail = ""
                 End If
                 ' Every "..\" and ".\" is removed wherever it occurs in path, not only at the
                 ' start.
-                Return referencePath.Substring(0, referencePath.Length - bar.Length) & path.Replace(".." & IO.Path.DirectorySeparatorChar, Nothing).Replace("." & IO.Path.DirectorySeparatorChar, Nothing)
+                Return referencePath.Substring(0, referencePath.Length - referenceTail.Length) & path.Replace(".." & IO.Path.DirectorySeparatorChar, Nothing).Replace("." & IO.Path.DirectorySeparatorChar, Nothing)
             Catch ex As Exception
                 ' Any failure gives Nothing rather than the input path.
                 Return Nothing
