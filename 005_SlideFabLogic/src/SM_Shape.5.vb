@@ -231,7 +231,7 @@ Partial Public Class SM_Shape
                                                 shapeLine.DashStyle = Microsoft.Office.Core.MsoLineDashStyle.msoLineRoundDot
                                             Case Excel.XlLineStyle.xlDouble
                                                 shapeLine.Style = Microsoft.Office.Core.MsoLineStyle.msoLineThinThin
-                                            Case 13
+                                            Case Excel.XlLineStyle.xlSlantDashDot
                                                 shapeLine.Style = Microsoft.Office.Core.MsoLineStyle.msoLineSingle
                                                 shapeLine.DashStyle = Microsoft.Office.Core.MsoLineDashStyle.msoLineSysDashDot
                                         End Select
