@@ -68,14 +68,13 @@ Public Class ImagePlus
             Return GetValue(_TargetColor)
         End Get
         Set(value As Media.SolidColorBrush)
-            ' Clearing the cache makes the next render rebuild the bitmap with the new colour.
-            Me.m_BitmapImage = Nothing
             SetValue(_TargetColor, value)
         End Set
     End Property
 
     Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
         MyBase.OnPropertyChanged(e)
+        ' Clearing the cache makes the next render rebuild the bitmap with the new colour or source.
         If e.Property Is _TargetColor OrElse e.Property Is SourceProperty Then
             Me.m_BitmapImage = Nothing
             If e.Property Is _TargetColor Then Me.InvalidateVisual()
