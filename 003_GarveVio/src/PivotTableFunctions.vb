@@ -93,7 +93,7 @@ Public Module PivotTableFunctions
     End Function
 
     ''' <summary>
-    ''' Stops scanning at the first worksheet that returns a PivotTables collection.
+    ''' Stops scanning at the first worksheet whose PivotTables collection holds a pivot table.
     ''' </summary>
     Public Function WbHasPivotTables(wb As Microsoft.Office.Interop.Excel.Workbook) As Boolean
         Dim bRetVal As Boolean = False
@@ -107,7 +107,7 @@ Public Module PivotTableFunctions
                 Dim ws As Microsoft.Office.Interop.Excel.Worksheet = sheets(i)
 
                 Dim worksheetPivotTables As Object = ws.PivotTables
-                If Not IsNothing(worksheetPivotTables) Then
+                If Not IsNothing(worksheetPivotTables) AndAlso worksheetPivotTables.Count > 0 Then
                     bRetVal = True
                 End If
                 Marshalhelper.Release(worksheetPivotTables)

@@ -61,6 +61,19 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
+    Public Sub WbHasPivotTables_OnlyWhenASheetHoldsOne()
+        Assert.False(PivotTableFunctions.WbHasPivotTables(wb))
+        Dim file As String = Path.Combine(folder, "pivot.xlsx")
+        Using book As New XLWorkbook(Path.Combine(folder, "model.xlsx"))
+            book.Worksheets.Add("Pivot").PivotTables.Add("ByRegion", book.Worksheet("Pivot").Cell("A1"), book.Table("Sales")).RowLabels.Add("Region")
+            book.SaveAs(file)
+        End Using
+        Dim withPivot As Excel.Workbook = WorkbookFunctions.GetWorkbookFromFile(app, file)
+        Assert.True(PivotTableFunctions.WbHasPivotTables(withPivot))
+        withPivot.Close(False)
+    End Sub
+
+    <Fact>
     Public Sub GetListObjectPluses_ListsTablesWithAddress()
         Dim tables As List(Of ListObjectPlus) = ListObjectFunctions.GetListObjectPluses(wb, True)
         Dim sales As ListObjectPlus = Assert.Single(tables)
