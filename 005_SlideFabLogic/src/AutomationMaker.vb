@@ -800,7 +800,7 @@ Public Class AutomationMaker
                                 If absoluteFilename <> Nothing OrElse relativeFilename <> Nothing Then
                                     log.Log(New LogEntry(LoggingEventType.Information, New JSONLogEntryBase("Saving output file").Serialize(), Nothing))
                                     Dim outputPath As String = absoluteFilename
-                                    If Not IO.Directory.Exists(IO.Path.GetDirectoryName(outputPath)) Then
+                                    If outputPath = Nothing OrElse Not IO.Directory.Exists(IO.Path.GetDirectoryName(outputPath)) Then
                                         outputPath = relativeFilename
                                         outputPath = FileFunctions.GetRootedFilePath(FileFunctions.GetLocalPath(templatePresentation.Path), outputPath)
                                         If Not IO.Directory.Exists(IO.Path.GetDirectoryName(outputPath)) Then
@@ -882,13 +882,17 @@ Public Class AutomationMaker
                         MarshalHelper.Release(tempWorkbooks)
                         MarshalHelper.Release(tempWindows)
                         MarshalHelper.Release(tempWindow)
-                        ' On abort, the output presentation is closed without a save, and
-                        ' partition files that were never merged are deleted.
+                        ' On abort, the output presentation is closed without a save unless the
+                        ' save above closed it already, and partition files that were never
+                        ' merged are deleted.
                         If Abort Then
                             PowerpointFunctions.RestorePPTComAddins(pptApp, excludedAddins, comAddinStates, log)
                             PowerpointFunctions.RestorePPTAddins(pptApp, excludedAddins, addinStates, log)
                             If Not IsNothing(OutputPresentation) Then
-                                OutputPresentation.Close()
+                                Try
+                                    OutputPresentation.Close()
+                                Catch ex As Exception
+                                End Try
                             End If
                             For Each partitionPath As String In OutputPartitiosPaths
                                 If IO.File.Exists(partitionPath) Then

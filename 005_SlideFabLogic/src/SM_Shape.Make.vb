@@ -55,7 +55,7 @@ Partial Public Class SM_Shape
             If Not IsNothing(ShapeToCopy) OrElse ignoreConditionText = True Then
                 ' The condition is met when the cell holds True or text reading "1". Any other
                 ' value skips the export and sets shapeIsExcludedForScaling.
-                If IsNothing(conditionRange) OrElse conditionRange.Value(Type.Missing) = True OrElse CStr(conditionRange.Value(Type.Missing)) = "1" Then
+                If IsNothing(conditionRange) OrElse True.Equals(conditionRange.Value(Type.Missing)) OrElse CStr(conditionRange.Value(Type.Missing)) = "1" Then
                     'create shape to be used for export
                     Dim asPlaceholder As Boolean = True
                     ' Name and z-order of the original are kept so the replacement can take
@@ -1460,7 +1460,7 @@ Partial Public Class SM_Shape
                                         ' caption text is copied later, after the chart
                                         ' template is applied.
                                         For k = 1 To CInt(serie.Points.count)
-                                            If CType(serie.Points(k), Excel.Point).HasDataLabel Then
+                                            If Not IsNothing(serPPT) AndAlso CType(serie.Points(k), Excel.Point).HasDataLabel Then
                                                 CType(serPPT.Points(k), PowerPoint.Point).ApplyDataLabels(PowerPoint.XlDataLabelsType.xlDataLabelsShowValue)
                                             End If
                                         Next
@@ -1920,7 +1920,7 @@ Partial Public Class SM_Shape
                                                                                         ' together so labels stay aligned with the remaining
                                                                                         ' data.
                                                                                         CType(rangeData3(CInt(chartGr.AxisGroup) - 1).Columns(catNr), Excel.Range).Delete(Excel.XlDeleteShiftDirection.xlShiftToLeft)
-                                                                                        CType(rangeData1(CInt(chartGr.AxisGroup) - 1).Columns(catNr), Excel.Range).Delete(Excel.XlDeleteShiftDirection.xlShiftToLeft)
+                                                                                        CType(rangeData2(CInt(chartGr.AxisGroup) - 1).Columns(catNr), Excel.Range).Delete(Excel.XlDeleteShiftDirection.xlShiftToLeft)
                                                                                     End If
                                                                                 End If
                                                                             End If
@@ -2275,7 +2275,7 @@ Partial Public Class SM_Shape
             ' cell whose value is neither True nor "1". Shape is set to Nothing so the caller
             ' sees the removal.
             If ConditionMetActionDelete AndAlso Not IsNothing(Shape) AndAlso Not IsNothing(conditionRange) AndAlso
-                    conditionRange.Value(Type.Missing) <> True AndAlso CStr(conditionRange.Value(Type.Missing)) <> "1" Then
+                    Not True.Equals(conditionRange.Value(Type.Missing)) AndAlso CStr(conditionRange.Value(Type.Missing)) <> "1" Then
                 Shape.Delete()
                 Shape = Nothing
             End If

@@ -138,7 +138,7 @@ Partial Public Class SM_Shape
                 Else
                     PF.ConditionRangeValue = CStr(conditionRange.Value2)
                     ' The condition is met by a TRUE cell or by a value whose text is "1".
-                    PF.ConditionRangeFulfilled = (conditionRange.Value = CBool(True) OrElse CStr(conditionRange.Value) = "1")
+                    PF.ConditionRangeFulfilled = (True.Equals(conditionRange.Value) OrElse CStr(conditionRange.Value) = "1")
                 End If
                 PF.ConditionRangeAddress = CreateAddressStringFromRange(conditionRange, Me.Slide.Presentation.VM.AM.IsAtLeastOffice365or2019, False)
                 PF.ConditionRangeHasFormula = conditionRange.HasFormula
@@ -157,7 +157,7 @@ Partial Public Class SM_Shape
         End If
         ' Mode and scaling checks run only when there is no condition, or when the condition is
         ' met. Otherwise the report holds just the collected values.
-        If IsNothing(conditionRange) OrElse conditionRange.Value = CBool(True) OrElse CStr(conditionRange.Value) = "1" Then
+        If IsNothing(conditionRange) OrElse True.Equals(conditionRange.Value) OrElse CStr(conditionRange.Value) = "1" Then
             If IsNothing(sourceRange) AndAlso Not hasValidRangeForExcelChart Then
                 ' With scaling enabled, a missing source range is not flagged as corrupted.
                 PF.ErrorSourceRangeCorrupted = Not Me.EnableScaling

@@ -521,7 +521,7 @@ Public Class SM_Slide
         ' them unset while still being used by the rule below.
         If Not IsNothing(rangeCondition) AndAlso rangeCondition.Cells.Count = 1 Then
             PFSlide.ConditionRangeValue = rangeCondition.Value
-            PFSlide.ConditionRangeError = IsError(rangeCondition.Value2)
+            PFSlide.ConditionRangeError = TypeOf rangeCondition.Value2 Is Int32
             PFSlide.ConditionRangeAddress = RangeFunctions.CreateAddressStringFromRange(rangeCondition, Me.Presentation.VM.AM.IsAtLeastOffice365or2019, False)
             PFSlide.ConditionRangeHasFormula = rangeCondition.HasFormula
             ' Counts as empty only when the cell has no value and no formula. A formula that
@@ -531,7 +531,7 @@ Public Class SM_Slide
 
         If Not IsNothing(rangeNotes) AndAlso rangeNotes.Cells.Count = 1 Then
             PFSlide.NotesRangeValue = rangeNotes.Value
-            PFSlide.NotesRangeError = IsError(rangeNotes.Value2)
+            PFSlide.NotesRangeError = TypeOf rangeNotes.Value2 Is Int32
         End If
 
         'get and write the custom condition value set in the excel sort order

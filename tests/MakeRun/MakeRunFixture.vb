@@ -30,15 +30,15 @@ Public Class MakeRunFixture
         End Using
     End Sub
 
-    ''' <summary>Makes the output as the COM API's MakeSlides does, with the given partition size.</summary>
-    Public Function Make(Optional partitionSize As Integer = 100) As String
+    ''' <summary>Makes the output as the COM API's MakeSlides does, with the given partition size; without toOutputPath, where the template's tags say, as the ribbon's Make does.</summary>
+    Public Function Make(Optional partitionSize As Integer = 100, Optional toOutputPath As Boolean = True) As String
         Dim repository = log4net.LogManager.CreateRepository(Guid.NewGuid.ToString)
         log4net.Config.BasicConfigurator.Configure(repository, Log)
         Dim logger As New AltaVel.HSLogger(log4net.LogManager.GetLogger(repository.Name, "MakeRun"))
         Dim p As PowerPoint.Presentation = Run.PowerPoint.Presentations.Open(Run.TemplatePath)
         Dim wb = Run.OpenWorkbook()
         Dim am As New AutomationMaker(p.Application.Version, True, New LicenseValidation) With {.OutputPresentationPartitionSizeInSlides = partitionSize}
-        am.Make(p, wb, False, logger, Dispatcher.CurrentDispatcher, OutputPath)
+        am.Make(p, wb, False, logger, Dispatcher.CurrentDispatcher, If(toOutputPath, OutputPath, Nothing))
         p.Close()
         wb.Close(False)
         Return OutputPath

@@ -54,17 +54,18 @@ Public Class MakeRunTests
         Assert.Equal({"2-1", "3-1", "3-2"}, Texts(f.Make()))
     End Sub
 
-    ''' <summary>F1 is false for variant 2: the conditioned slide goes, the shape to delete goes, the shape to ignore keeps its template text.</summary>
+    ''' <summary>F1 is false for variant 2: the conditioned slide goes, the shape to delete goes, the shape to ignore keeps its template text. G1's text is no met condition either: its shape goes in every variant, and the next is made.</summary>
     <Fact>
     Public Sub SlideAndShapeConditions()
-        f.Cells("F1", "=B1<>2")
+        f.Cells("F1", "=B1<>2", "G1", "no")
         f.Run.Template(noTags,
                    <slide><tag name="SLIDEFAB_SLIDECONDITION" value="Data!$F$1"/><%= Linked("C1") %></slide>,
                    <slide>
                        <%= Linked("C1", "SLIDEFAB_SHAPECONDITION", "Data!$F$1") %>
                        <%= Linked("D1", "SLIDEFAB_SHAPECONDITION", "Data!$F$1", "SLIDEFAB_SHAPECONDITIONMETACTIONDELETE", "False") %>
-                   </slide>)
-        Assert.Equal({"10", "10|Item 1", "template", "30", "30|Item 3"}, Texts(f.Make()))
+                   </slide>,
+                   <slide><%= Linked("D1", "SLIDEFAB_SHAPECONDITION", "Data!$G$1") %><%= Linked("C1") %></slide>)
+        Assert.Equal({"10", "10|Item 1", "10", "template", "20", "30", "30|Item 3", "30"}, Texts(f.Make()))
     End Sub
 
     <Fact>
@@ -126,6 +127,13 @@ Public Class MakeRunTests
                            </slide>)
         Assert.Equal({"1-1", "2-1", "2-2", "3-1", "3-2", "3-3"}, Texts(f.Make(partitionSize:=2)))
         Assert.Equal(2, f.Logged(log4net.Core.Level.Info).Count(Function(m) m.Contains("Collecting slides from decomposition file")))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutAnAbsoluteFileNameTheOutputIsSavedUnderTheRelativeOneBesideTheTemplate()
+        f.Run.Template({"SLIDEFAB_POWERPOINTFILENAMERELATIVE", "relative.xml"}, <slide><%= Linked("C1") %></slide>)
+        f.Make(toOutputPath:=False)
+        Assert.Equal({"10", "20", "30"}, Texts(Path.Combine(f.Run.Folder, "relative.xml")))
     End Sub
 
     <Fact>

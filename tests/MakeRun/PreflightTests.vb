@@ -2,7 +2,8 @@ Imports SlideFab.Tests.AddInRun
 
 ''' <summary>
 ''' AutomationMaker.PreFlight's findings for a template with a non-numeric loop count and shapes
-''' linked to a missing, an empty and a hard-coded source.
+''' linked to a missing, an empty and a hard-coded source, one whose condition is text, and a slide whose
+''' condition cell shows an error.
 ''' </summary>
 <Collection("Statistics")>
 Public Class PreflightTests
@@ -22,14 +23,17 @@ Public Class PreflightTests
                            <tag name="SLIDEFAB_SLIDELOOPCOUNT" value="Data!$K$1"/>
                            <%= Linked("C1") %>
                        </slide>,
-                       <slide><%= Linked("Missing!A1") %><%= Linked("Z1") %><%= Linked("A3") %><%= Linked("C1") %></slide>)
+                       <slide><%= Linked("Missing!A1") %><%= Linked("Z1") %><%= Linked("A3") %><%= Linked("C1") %><%= Linked("C1", "SLIDEFAB_SHAPECONDITION", "Data!$K$1") %></slide>,
+                       <slide><tag name="SLIDEFAB_SLIDECONDITION" value="Data!$L$1"/></slide>)
+        f.Cells("L1", "=1/0")
         Dim loops = f.PreFlight().Single().PFSlideLoops
         Assert.True(loops(0).ErrorLoopCountNotNumeric)
         Assert.Empty(loops(0).PFSlides)
         Dim shapes = loops(1).PFSlides.Single().PFShapes
-        Assert.Equal({True, False, False, False}, shapes.Select(Function(s) s.ErrorSourceRangeCorrupted))
-        Assert.Equal({False, True, False, False}, shapes.Select(Function(s) s.ErrorSourceRangeEmpty))
-        Assert.Equal({False, True, True, False}, shapes.Select(Function(s) s.ErrorSourceRangeHardcoded))
-        Assert.Equal({True, True, True, False}, shapes.Select(Function(s) s.HasError))
+        Assert.Equal({True, False, False, False, False}, shapes.Select(Function(s) s.ErrorSourceRangeCorrupted))
+        Assert.Equal({False, True, False, False, False}, shapes.Select(Function(s) s.ErrorSourceRangeEmpty))
+        Assert.Equal({False, True, True, False, False}, shapes.Select(Function(s) s.ErrorSourceRangeHardcoded))
+        Assert.Equal({True, True, True, False, False}, shapes.Select(Function(s) s.HasError))
+        Assert.True(loops(2).PFSlides.Single().ErrorConditionRangeError)
     End Sub
 End Class
