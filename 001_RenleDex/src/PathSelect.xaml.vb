@@ -285,7 +285,13 @@ Public Class PathSelect
             StatusMessage = Nothing
             Exit Sub
         ElseIf Purpose = PathHandling.PurposeItem.FileSaveImplicit Then
-            Dim folderName As String = System.IO.Path.GetDirectoryName(Text)
+            ' A relative path is checked against ReferencePath. A path with characters that are
+            ' invalid in a path leaves folderName Nothing, which shows as an invalid folder.
+            Dim folderName As String = Nothing
+            Try
+                folderName = System.IO.Path.GetDirectoryName(AbsolutePath)
+            Catch ex As ArgumentException
+            End Try
 
             If System.IO.Directory.Exists(folderName) = False Then
                 Status = StatusItem.Err
@@ -296,7 +302,7 @@ Public Class PathSelect
             End If
             Exit Sub
         ElseIf Purpose = PathHandling.PurposeItem.FolderImplicit Then
-            If System.IO.Directory.Exists(Text) = False Then
+            If System.IO.Directory.Exists(AbsolutePath) = False Then
                 Status = StatusItem.Err
                 StatusMessage = FindResource("PathPickFolderInvalid")
             Else
@@ -342,12 +348,16 @@ Public Class PathSelect
     Private Sub MakePathRelative(sender As Object, e As RoutedEventArgs)
 
         PathHandling.MakePathRelative(Nothing)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Text"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsRelativePath"))
         RaiseEvent PathSelectModeChanged(Me, New EventArgs())
     End Sub
 
     Private Sub MakePathAbsolute(sender As Object, e As RoutedEventArgs)
 
         PathHandling.MakePathAbsolute(Nothing)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Text"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsRelativePath"))
         RaiseEvent PathSelectModeChanged(Me, New EventArgs())
 
     End Sub

@@ -510,6 +510,9 @@ Partial Public Class SlideFabTaskPaneInstance
                         Catch exc As Exception
                             KillExcel(-1)
                         End Try
+                        ' The killed Excel is not used again; a running one is looked up anew,
+                        ' else a new one is started below.
+                        xls = Nothing
                     End Try
                 End If
             Loop While repeatCheckCycle

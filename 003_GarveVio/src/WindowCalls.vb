@@ -30,8 +30,8 @@ Public Module WindowCalls
         Dim rcNormalPosition As WP_RECT
     End Structure
 
-    <DllImport("user32.dll")>
-    Public Function GetWindowRectangle(ByVal Handle As IntPtr, ByRef Rectangle As Windows.Shapes.Rectangle) As Boolean
+    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
+    Public Function GetWindowRectangle(ByVal Handle As IntPtr, ByRef Rectangle As WP_RECT) As Boolean
     End Function
 
     ''' <summary>

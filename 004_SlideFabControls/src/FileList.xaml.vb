@@ -57,7 +57,12 @@ Public Class FileList
         ' In VB an empty string compares equal to Nothing, so Refresh does nothing until a folder
         ' path is set.
         If PathSelectFiles.AbsolutePath <> Nothing Then
-            RefreshList()
+            ' A folder that is missing or cannot be read is reported, and the list stays as it was.
+            Try
+                RefreshList()
+            Catch ex As Exception
+                MsgBox(ex.Message)
+            End Try
         End If
     End Sub
 
