@@ -2,8 +2,8 @@ Imports SlideFab.Tests.AddInRun
 
 ''' <summary>
 ''' AutomationMaker.PreFlight's findings for a template with a non-numeric loop count and shapes
-''' linked to a missing, an empty and a hard-coded source, one whose condition is text, and a slide whose
-''' condition cell shows an error.
+''' linked to a missing, an empty and a hard-coded source, one whose condition is text, and a
+''' slide whose condition cell shows an error.
 ''' </summary>
 <Collection("Statistics")>
 Public Class PreflightTests
@@ -17,7 +17,7 @@ Public Class PreflightTests
 
     <Fact>
     Public Sub PreflightReportsTheTemplatesFaults()
-        f.Cells("K1", "many")
+        f.Cells("K1", "many", "L1", "=1/0")
         f.Run.Template({}, <slide>
                            <tag name="SLIDEFAB_SLIDELOOPITERATOR" value="Data!$G$1"/>
                            <tag name="SLIDEFAB_SLIDELOOPCOUNT" value="Data!$K$1"/>
@@ -25,7 +25,6 @@ Public Class PreflightTests
                        </slide>,
                        <slide><%= Linked("Missing!A1") %><%= Linked("Z1") %><%= Linked("A3") %><%= Linked("C1") %><%= Linked("C1", "SLIDEFAB_SHAPECONDITION", "Data!$K$1") %></slide>,
                        <slide><tag name="SLIDEFAB_SLIDECONDITION" value="Data!$L$1"/></slide>)
-        f.Cells("L1", "=1/0")
         Dim loops = f.PreFlight().Single().PFSlideLoops
         Assert.True(loops(0).ErrorLoopCountNotNumeric)
         Assert.Empty(loops(0).PFSlides)
